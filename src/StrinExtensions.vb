@@ -1,0 +1,6 @@
+Module StrinExtensions
+    Public Function IsNullOrWhiteSpace(value As String) As Boolean
+        ' Whitespace-only input counts as empty, because Trim leaves an empty string.
+        Return value Is Nothing OrElse String.IsNullOrEmpty(value.Trim())
+    End Function
+End Module

@@ -8,18 +8,19 @@ Namespace Handlers.Webshop.Payment.NetsEasyAPI
 
 
         ''' <summary>
-        ''' The Base URL is to point you towards the Nets Production and Test systems.
+        ''' The Base URL is to point you towards the Nets Production and Test systems
+        ''' (appSettings NetsEasy.BaseUrl and NetsEasy.TestBaseUrl).
         ''' </summary>
 
         Public Shared ReadOnly Property APIBaseUrl As Uri
             Get
-                Return New Uri("https://api.dibspayment.eu")
+                Return New Uri(Global.System.Configuration.ConfigurationManager.AppSettings("NetsEasy.BaseUrl"))
             End Get
         End Property
 
         Public Shared ReadOnly Property TestAPIBaseUrl As Uri
             Get
-                Return New Uri("https://test.api.dibspayment.eu")
+                Return New Uri(Global.System.Configuration.ConfigurationManager.AppSettings("NetsEasy.TestBaseUrl"))
             End Get
         End Property
 

@@ -12,7 +12,7 @@ Namespace Functions
 
 #Region " Local Props"
         ' #############################################################
-        Protected Friend Property CookieMain(ByVal Key As String) As String
+        Protected Friend Default Property CookieMain(ByVal Key As String) As String
             Get
                 ' Returns "" when the cookie or the key is missing, so an empty value cannot be
                 ' told from a missing one.

@@ -40,6 +40,11 @@ Namespace Functions
                 Return SystemFolder & Functions3DG.Files.TempFolderName & "/"
             End Get
         End Property
+        Default Public ReadOnly Property Item(ByVal LocalPath As Boolean) As String
+            Get
+                Return Folder_Temp(LocalPath)
+            End Get
+        End Property
         Public ReadOnly Property Folder_ForumAvatar() As String
             Get
                 Return SystemFolder & Functions3DG.Files.ForumAvatarFolderName & "/"

@@ -55,7 +55,7 @@ Public Class LoginHandler
     ''' With no function and group 0, any active user passes. Otherwise the user must match the
     ''' group, come from the function, or belong to a group that grants the function.
     ''' </summary>
-    Public ReadOnly Property IsLogedIn(Optional ByVal LoginType As DataTypes.SiteFunctions.PasswordProtection.tFromFunction = SiteFunctions.PasswordProtection.tFromFunction.None, Optional ByVal LoginGroup As Integer = 0) As Boolean
+    Public ReadOnly Property IsLogedIn(Optional ByVal LoginType As DataTypes.SiteFunctions.PasswordProtection.tFromFunction = DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, Optional ByVal LoginGroup As Integer = 0) As Boolean
         Get
             Dim ErrorState As Integer = 0
             Try
@@ -72,10 +72,10 @@ Public Class LoginHandler
                 End If
 
                 ErrorState = 30
-                If LoginType = SiteFunctions.PasswordProtection.tFromFunction.None And LoginGroup = 0 Then Return True
+                If LoginType = DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None And LoginGroup = 0 Then Return True
 
                 ErrorState = 35
-                If LoginType = SiteFunctions.PasswordProtection.tFromFunction.None And thisUser.LoginGroup = LoginGroup Then Return True
+                If LoginType = DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None And thisUser.LoginGroup = LoginGroup Then Return True
 
                 ErrorState = 40
                 ' Applies only when a function is requested.
@@ -87,13 +87,13 @@ Public Class LoginHandler
                     Dim thisGroup As New DataTypes.SiteFunctions.PasswordProtection.Groups
                     thisGroup = thisGroup.GroupsList.Find(Function(n) n.GroupId = thisUser.LoginGroup)
                     Select Case LoginType
-                        Case SiteFunctions.PasswordProtection.tFromFunction.WebshopMember
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember
                             If thisGroup.WebshopUsers Then Return True
-                        Case SiteFunctions.PasswordProtection.tFromFunction.Forum
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum
                             If thisGroup.Forum Then Return True
-                        Case SiteFunctions.PasswordProtection.tFromFunction.Booking
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking
                             If thisGroup.Booking Then Return True
-                        Case SiteFunctions.PasswordProtection.tFromFunction.Chat
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Chat
                             If thisGroup.Chat Then Return True
                     End Select
                     thisGroup = Nothing
@@ -104,6 +104,12 @@ Public Class LoginHandler
             Catch ex As Exception
                 Throw New Exception("Unable to check if user is logged in (Handlers.LoginHandler.IsLogedIn) [" + ErrorState.ToString + "] " + ex.Message, ex)
             End Try
+        End Get
+    End Property
+
+    Default Public ReadOnly Property Item(ByVal LoginType As DataTypes.SiteFunctions.PasswordProtection.tFromFunction, Optional ByVal LoginGroup As Integer = 0) As Boolean
+        Get
+            Return IsLogedIn(LoginType, LoginGroup)
         End Get
     End Property
 

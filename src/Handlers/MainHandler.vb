@@ -16,8 +16,8 @@ Namespace Handlers
 Public Class MainHandler
 
 #Region "Variables"
-    Private tSettings As New Settings(True)
-    Private tMobileSettings As New Settings.MobileSettings(True)
+    Private tSettings As New DataTypes.Settings(True)
+    Private tMobileSettings As New DataTypes.Settings.MobileSettings(True)
     Private tPage As New DataTypes.Page
     Private hTextHandler As New TextHandler
     Private hMenuHandler As MenuHandler = Nothing
@@ -225,7 +225,7 @@ Public Class MainHandler
                     Dim PWprot As New Controls.PasswordProtection
                     PWprot.LanguageId = LanguageId
                     PWprot.IsMobile = IsMobile
-                    Return PWprot.Page(PWprot.ThisMemType)
+                    Return PWprot(PWprot.ThisMemType)
                 Case PageType.WebshopCategory
                     ' Any failure, such as no matching category or no text in this language, falls
                     ' back to the page's own URL.
@@ -358,7 +358,7 @@ Public Class MainHandler
 
             Dim CSSfolder As String = "/" & Files.BaseFolderName & "/" & Files.CSS & "/"
 
-            For Each cssFile In (New Settings.CSS).CssList
+            For Each cssFile In (New DataTypes.Settings.CSS).CssList
                 Select Case cssFile.TypeId
                     Case QuasaDex.DataTypes.Settings.CSS.tTypeId.Main
                         CSSal &= CssLink(CSSfolder & cssFile.Filename, cssFile.FileVersion, "all")
@@ -470,7 +470,7 @@ Public Class MainHandler
             ' not signed in gets only the login control inside the classed div.
             If ThisPage.PageProtect > 0 Then
                 Dim hLogin As New LoginHandler
-                If Not (hLogin.UserSignedIn(QuasaDex.DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, ThisPage.PageProtect)) Then
+                If Not (hLogin.IsLogedIn(QuasaDex.DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, ThisPage.PageProtect)) Then
                     Dim PWprot As New Controls.PasswordProtection
                     PWprot.LanguageId = LanguageId
                     PWprot.GlobalData = _GlobalData

@@ -138,7 +138,7 @@ Public Class MenuHandler
                         ' webshop menu type is 8. OrElse stops at the first true operand, so the
                         ' member and reseller logins are checked only when the shop type and
                         ' MenuWithoutLogon do not already allow it.
-                        If (tSettingsWS.Type = DataTypes.Webshop.Settings.tType.Normal Or tSettingsWS.Type = DataTypes.Webshop.Settings.tType.MixShop Or tSettingsWS.MenuWithoutLogon) OrElse New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember) OrElse New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
+                        If (tSettingsWS.Type = DataTypes.Webshop.Settings.tType.Normal Or tSettingsWS.Type = DataTypes.Webshop.Settings.tType.MixShop Or tSettingsWS.MenuWithoutLogon) OrElse (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) OrElse (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
                             _Mainnav.Controls.Add(menuResponsiveNormalWithWebshop)
                         Else
                             _Mainnav.Controls.Add(menuResponsiveNormal)
@@ -182,7 +182,7 @@ Public Class MenuHandler
         ' Normal or MixShop, have MenuWithoutLogon on, or have a member or reseller logged in.
         ' AndAlso keeps the page lookup from running when PageId is 0, but the Or chains evaluate
         ' every operand, so both LoginHandlers are built each time.
-        If ((tSettings.LayoutWebshopMenu And Not _IsMobile) Or (tSettings.LayoutWebshopMenuMyPages And Not _IsMobile And _PageType = MainHandler.PageType.MyPages) Or (_PageId > 0 AndAlso tPage.Pages.Find(Function(n) n.PageId = _PageId).TypeID = DataTypes.Page.tType.Webshop)) AndAlso (tSettingsWS.Type = DataTypes.Webshop.Settings.tType.Normal Or tSettingsWS.Type = DataTypes.Webshop.Settings.tType.MixShop Or tSettingsWS.MenuWithoutLogon Or New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember) Or New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Then
+        If ((tSettings.LayoutWebshopMenu And Not _IsMobile) Or (tSettings.LayoutWebshopMenuMyPages And Not _IsMobile And _PageType = MainHandler.PageType.MyPages) Or (_PageId > 0 AndAlso tPage.Pages.Find(Function(n) n.PageId = _PageId).TypeID = DataTypes.Page.tType.Webshop)) AndAlso (tSettingsWS.Type = DataTypes.Webshop.Settings.tType.Normal Or tSettingsWS.Type = DataTypes.Webshop.Settings.tType.MixShop Or tSettingsWS.MenuWithoutLogon Or (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) Or (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0)) Then
             Select Case MenuTypeWebshop
                 Case 1 ' MenuTypeWebshop
                     _Shopnav = wmenuNormal(menuType.MainAndSub)
@@ -224,7 +224,7 @@ Public Class MenuHandler
                     End If
             End Select
             ' Shopping cart
-            If Not _ShopCartHide And (tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.No Or tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesIfNotLoggedin And (New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember) Or New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Or tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesIfNotReseller And New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Then
+            If Not _ShopCartHide And (tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.No Or tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesIfNotLoggedin And ((New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) Or (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0)) Or tSettingsWS.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesIfNotReseller And (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0)) Then
                 Select Case If(_IsMobile, tSettingsWS.ShopingcartPositionMobile, tSettingsWS.ShopingcartPosition)
                     ' Tagg fills neither slot, so both carts stay empty controls.
                     Case DataTypes.Webshop.Settings.tShopingcartPosition.Tagg
@@ -293,7 +293,7 @@ Public Class MenuHandler
         TmpCategories.Sort(Function(a, b) a.NodePosition.CompareTo(b.NodePosition))
 
         ' If we are logged in as reseller add info about what categories we have access to.
-        If New LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
+        If (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
             Dim tReseller As DataTypes.Webshop.Reseller = New DataTypes.Webshop.Reseller().Resellers.Find(Function(n) n.LoginGUID = New LoginHandler().GetUserGUID)
             ' FindAll returns a new list, so removing from TmpCategories inside this loop does not
             ' disturb the enumeration. Resellers keep a blocked category only where their

@@ -192,7 +192,7 @@ Namespace DataTypes.Booking
         ''' for Sweden and Europe and False for Asia. An empty string gives False for all
         ''' continents.
         ''' </summary>
-        Public ReadOnly Property IsSellToContinent(Continent As tContinent) As Boolean
+        Default Public ReadOnly Property IsSellToContinent(Continent As tContinent) As Boolean
             Get
                 If _AllowedContinents.Length > 0 AndAlso _AllowedContinents.IndexOf(CStr(CInt(Continent))) >= 0 Then Return True
                 Return False

@@ -496,6 +496,11 @@ Namespace DataTypes.SiteFunctions
                     Return returnUrl
                 End Get
             End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
+                End Get
+            End Property
             ''' <summary>
             ''' This passes Url through UrlLinkFix with AppInfo.TopLevelExtensions. An empty Url
             ''' goes in unchanged as "".

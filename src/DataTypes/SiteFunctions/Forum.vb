@@ -70,7 +70,7 @@ Namespace DataTypes.SiteFunctions
             End Set
         End Property
 
-        Protected Friend ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
+        Protected Friend Default ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
             Get
                 ' A mobile request falls back to the desktop page when no mobile page is set
                 ' (ShowOnPageMobile 0).
@@ -490,6 +490,11 @@ Namespace DataTypes.SiteFunctions
                     End If
                 End Get
             End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
+                End Get
+            End Property
 
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
@@ -894,6 +899,11 @@ Namespace DataTypes.SiteFunctions
                             End If
                         End If
                     End If
+                End Get
+            End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
                 End Get
             End Property
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String

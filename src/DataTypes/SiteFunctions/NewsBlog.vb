@@ -101,7 +101,7 @@ Namespace DataTypes.SiteFunctions
         ''' falls back to the desktop page. Example: IsMobile True with ShowOnPageMobile 0 gives
         ''' ShowOnPage.
         ''' </summary>
-        Protected Friend ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
+        Protected Friend Default ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
             Get
                 Dim ShowOnPageCurrent As Integer
                 If IsMobile And _ShowOnPageMobile > 0 Then
@@ -399,6 +399,11 @@ Namespace DataTypes.SiteFunctions
                     Return tResult
                 End Get
             End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
+                End Get
+            End Property
 
             ''' <summary>
             ''' Same address as Url, passed through UrlLinkFix with the site's top level extensions.
@@ -644,6 +649,11 @@ Namespace DataTypes.SiteFunctions
                     tResult &= "/" & _DateStart.Year & "/" & Functions3DG.Conversion.IntToString(DateStart.Month, 2) & "/" & Functions3DG.Conversion.IntToString(DateStart.Day, 2) & "/"
                     tResult &= Functions3DG.Conversion.UrlCharFix(_Title & "-nbi" & _PostId)
                     Return tResult
+                End Get
+            End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
                 End Get
             End Property
 

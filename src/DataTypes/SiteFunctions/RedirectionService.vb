@@ -55,7 +55,7 @@ Namespace DataTypes.SiteFunctions
         ''' CheckUrlFromFull is the full request URL and is used only for host and protocol.
         ''' CheckUrlFrom is the path that is compared with UrlFrom.
         ''' </summary>
-        ReadOnly Property IsMatch(CheckUrlFromFull As String, CheckUrlFrom As String) As Boolean
+        Default ReadOnly Property IsMatch(CheckUrlFromFull As String, CheckUrlFrom As String) As Boolean
             Get
                 Dim CheckStep As Integer = 0
                 Try
@@ -119,7 +119,7 @@ Namespace DataTypes.SiteFunctions
                     End If
 
                     CheckStep = 20
-                    Dim objDomains As New Domains
+                    Dim objDomains As New Site.Domains
                     CheckStep = 30
                     ' The host is compared case-insensitively, but the protocol must be equal. A
                     ' domain registered only as "http" therefore fails for https requests.

@@ -393,7 +393,7 @@ Namespace DataTypes.Webshop
             ''' out, entries for unknown ids are ignored, and the result follows the order of the
             ''' cached field list.
             ''' </summary>
-            Public ReadOnly Property ValuesList(Values As String) As List(Of DataTypes.Webshop.AdditionalFields.AddtionalFieldsWithValues)
+            Default Public ReadOnly Property ValuesList(Values As String) As List(Of DataTypes.Webshop.AdditionalFields.AddtionalFieldsWithValues)
                 Get
                     ' Progress marker shown in the error message to tell where building the list
                     ' failed.

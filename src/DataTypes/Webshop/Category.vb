@@ -269,6 +269,11 @@ Namespace DataTypes.Webshop
           End Try
         End Get
       End Property
+      Default ReadOnly Property Item(IsMobile As Boolean, Optional NoIdInString As Boolean = False) As String
+        Get
+          Return URL(IsMobile, NoIdInString)
+        End Get
+      End Property
 
 
       Public ReadOnly Property CategoryTexts() As List(Of CategoryText)
@@ -500,9 +505,9 @@ Namespace DataTypes.Webshop
             Select Case _ShowType
               Case tShowType.NotReseller
                 ' NotReseller gives the inverse of the reseller check.
-                Return Functions3DG.Conversion.BooleanReverse(LoginHandle.tcPasswordProtection(PasswordProtection.tFromFunction.WebshopReseller))
+                Return Functions3DG.Conversion.BooleanReverse(LoginHandle.IsLogedIn(PasswordProtection.tFromFunction.WebshopReseller))
               Case tShowType.IsReseller
-                Return LoginHandle.tcPasswordProtection(PasswordProtection.tFromFunction.WebshopReseller)
+                Return LoginHandle.IsLogedIn(PasswordProtection.tFromFunction.WebshopReseller)
             End Select
             LoginHandle = Nothing
 

@@ -784,6 +784,11 @@ Namespace DataTypes.Webshop
 				Return ReturnList
 			End Get
 		End Property
+		Default Public ReadOnly Property Item(LanguageId As Integer) As List(Of OrderDetail)
+			Get
+				Return OrderDetailList(LanguageId)
+			End Get
+		End Property
 		''' <summary>
 		''' Loads all pending checkout orders, newest TempDate first, cached for ten minutes after
 		''' last read. Pending rows have no order id, so OrderId is 0 and TempDate is exposed as

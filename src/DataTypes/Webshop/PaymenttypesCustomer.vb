@@ -219,6 +219,11 @@ Namespace DataTypes.Webshop
                 End Try
             End Get
         End Property
+        Default Protected Friend ReadOnly Property Item(ByVal ListFor As tUseFor) As List(Of PaymenttypesCustomer)
+            Get
+                Return PaymentList(ListFor)
+            End Get
+        End Property
 #End Region
 
 #Region "OwnDefinitionList"

@@ -175,6 +175,11 @@ Namespace DataTypes.Webshop
                 End Try
             End Get
         End Property
+        Default Public ReadOnly Property Item(ShowSubproducts As Boolean) As List(Of Product)
+            Get
+                Return Products(ShowSubproducts)
+            End Get
+        End Property
 
 
         Protected Friend Enum tListType

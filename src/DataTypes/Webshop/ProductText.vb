@@ -179,6 +179,11 @@ Namespace DataTypes.Webshop
                 End Try
             End Get
         End Property
+        Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+            Get
+                Return URL(IsMobile)
+            End Get
+        End Property
 
 
         Protected Friend ReadOnly Property MainCategoryId() As Integer

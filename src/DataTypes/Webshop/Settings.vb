@@ -118,7 +118,7 @@ Namespace DataTypes.Webshop
     ''' </summary>
     Public Structure structSearchSettings
         Private _ListType As Handlers.Webshop.Controls.ProductLists.tListType
-        Private _ButtonType As DataTypes.Category.tButtonType
+        Private _ButtonType As DataTypes.Webshop.Category.tButtonType
         Private _AvailabilityType As Integer
         Private _ProductPerPage As Integer
         Public Property ListType() As Handlers.Webshop.Controls.ProductLists.tListType

@@ -96,21 +96,21 @@ Namespace Handlers.Booking
         ''' Get list of available paymentTypes by PriceTotal
         ''' </summary>
         ''' <param name="PriceTotal">PriceTotal</param>
-        Public ReadOnly Property PaymentTypes(ByVal PriceTotal As Double) As List(Of PaymentTypesHandler)
+        Default Public ReadOnly Property PaymentTypes(ByVal PriceTotal As Double) As List(Of PaymentTypesHandler)
             Get
                 ' The step number in i goes into the wrapped exception message, so a failure
                 ' report shows which stage was reached.
                 Dim i As Integer = 0
                 Try
                     i = 1 : Dim myList As New List(Of PaymentTypesHandler)
-                    Dim PT As New Webshop.Paymenttypes
-                    Dim PTO As New Webshop.PaymenttypesCustomer.OwnDefinition
-                    Dim PTC As New Webshop.PaymenttypesCustomer
+                    Dim PT As New DataTypes.Webshop.Paymenttypes
+                    Dim PTO As New DataTypes.Webshop.PaymenttypesCustomer.OwnDefinition
+                    Dim PTC As New DataTypes.Webshop.PaymenttypesCustomer
 
                     i = 10 : ' Populate paymenttype
                     Dim TxtLang As New TextsStandard
                     TxtLang.LanguageId = _LanguageId
-                    For Each PTC0 As Webshop.PaymenttypesCustomer In PTC.PaymenttypesCustomerList(Webshop.PaymenttypesCustomer.tUseFor.Booking)
+                    For Each PTC0 As DataTypes.Webshop.PaymenttypesCustomer In PTC.PaymentList(DataTypes.Webshop.PaymenttypesCustomer.tUseFor.Booking)
                         ' MinAmount is inclusive. A MaxAmount of 0 means there is no upper limit:
                         ' with MinAmount 100 and MaxAmount 0, a total of 150 is offered, and with
                         ' MaxAmount 120 it is not.
@@ -121,10 +121,10 @@ Namespace Handlers.Booking
 
                             ' Ids below 1000 are standard payment types, looked up by their own
                             ' id.
-                            Dim CurrentPaymentType As Webshop.Paymenttypes = If(CurrentPaymentId < 1000, PT.PaymentTypes.Find(Function(n As Webshop.Paymenttypes) n.PaymentId = CurrentPaymentId), Nothing)
+                            Dim CurrentPaymentType As DataTypes.Webshop.Paymenttypes = If(CurrentPaymentId < 1000, PT.PaymentTypes.Find(Function(n As DataTypes.Webshop.Paymenttypes) n.PaymentId = CurrentPaymentId), Nothing)
                             ' Ids above 1000 are the customer's own definitions: 1003 maps to
                             ' DefinitionId 3. An id of exactly 1000 matches neither lookup.
-                            Dim CurrentPaymentTypeOwnDefinition As Webshop.PaymenttypesCustomer.OwnDefinition = If(CurrentPaymentId > 1000, PTO.OwnDefinitionList.Find(Function(n As Webshop.PaymenttypesCustomer.OwnDefinition) n.DefinitionId = (CurrentPaymentId - 1000)), Nothing)
+                            Dim CurrentPaymentTypeOwnDefinition As DataTypes.Webshop.PaymenttypesCustomer.OwnDefinition = If(CurrentPaymentId > 1000, PTO.OwnDefinitionList.Find(Function(n As DataTypes.Webshop.PaymenttypesCustomer.OwnDefinition) n.DefinitionId = (CurrentPaymentId - 1000)), Nothing)
 
                             i = 50 : ' Set some values that will be used later
                             ' Even when the amount fits, a method is left out if its provider
@@ -177,7 +177,7 @@ Namespace Handlers.Booking
         Private Function CheckSettings(ByVal PaymentId As Integer) As Boolean
             Select Case PaymentId
                 Case 7 ' Dibs 
-                    Dim Dibs As New Webshop.PaymenttypesCustomer.Settings.Dibs(Webshop.PaymenttypesCustomer.tUseFor.Booking)
+                    Dim Dibs As New DataTypes.Webshop.PaymenttypesCustomer.Settings.Dibs(DataTypes.Webshop.PaymenttypesCustomer.tUseFor.Booking)
                     ' Dibs is offered only if the merchant id and currency have at least 2
                     ' characters and the MAC key has at least 60.
                     If Dibs.MerchantID.Length < 2 Or Dibs.MacKey.Length < 60 Or Dibs.Currency.Length < 2 Then

@@ -898,7 +898,7 @@ Public Class CategoryHandler
                     ' come from the shop search settings, and the Specific type shows only the
                     ' given ProductsList.
                     Dim tProductLists As New Controls.ProductLists With {.LanguageId = _LanguageId, .IsMobile = _IsMobile, .GlobalData = _GlobalData, .ProductPerPage = tShopSettings.getSearchSettings.ProductPerPage, .ItemsPerSite = tShopSettings.getSearchSettings.ProductPerPage, .ListType = tShopSettings.getSearchSettings.ListType, .ButtonType = tShopSettings.getSearchSettings.ButtonType,
-                        .ShowCategory = True, .Type = Controls.ProductLists.tType.Specific, .ProductsList = tProductsList, .AvailabilityType = tShopSettings.getSearchSettings.AvailabilityType}
+                        .ShowCategory = True, .Type = Webshop.Controls.ProductLists.tType.Specific, .ProductsList = tProductsList, .AvailabilityType = tShopSettings.getSearchSettings.AvailabilityType}
 
                     currentStep = 230
                     myControl.Controls.Add(New WebControls.Literal() With {.Text = "<div id=""product_list"">"})

@@ -9,7 +9,7 @@ Imports QuasaDex.DataTypes
 
 Namespace Handlers.Webshop
 
-    Partial Public Class CheckOutHandler : Inherits Page
+    Partial Public Class CheckOutHandler : Inherits System.Web.UI.Page
 
 #Region "Klarna Checkout"
 

@@ -100,7 +100,7 @@ Namespace Handlers.Webshop
                         items.Add(New KcoAPI.Models.OrderLine() With {
                             .Type = "shipping_fee",
                             .Reference = "freight_" & BaseCheckout.tOrder.Delivery,
-                            .Name = text.Text(147, TextsStandardEnum.Webshop),
+                            .Name = text.Text(tWebshop:=147),
                             .Quantity = 1,
                             .UnitPrice = CInt(BaseCheckout.tOrder.FreightCost * 100),
                             .TaxRate = VatPercent * 100,
@@ -120,7 +120,7 @@ Namespace Handlers.Webshop
                         items.Add(New KcoAPI.Models.OrderLine() With {
                             .Type = "surcharge",
                             .Reference = "handling_1",
-                            .Name = text.Text(365, TextsStandardEnum.Webshop),
+                            .Name = text.Text(tWebshop:=365),
                             .Quantity = 1,
                             .UnitPrice = CInt(diff * 100),
                             .TaxRate = VatPercent * 100,

@@ -9,7 +9,7 @@ Imports System.Web
 
 Namespace Handlers.Webshop
 Partial Public Class CheckOutHandler
-    Inherits Page
+    Inherits System.Web.UI.Page
 #Region "Klarna Checkout"
     Partial Protected Friend Class KlarnaCheckout
 

@@ -202,8 +202,8 @@ Namespace Handlers.Webshop
                                                 'Bank/Faktura
                                                 icnt = 290
                                                 ' Any type not listed goes straight to
-                                                ' Confirmation(False), with no inline payment step.
-                                                oControl.Controls.Add(Confirmation(False))
+                                                ' Finish(False), with no inline payment step.
+                                                oControl.Controls.Add(Finish(False))
                                         End Select
 
                                     Case "finished"
@@ -221,7 +221,7 @@ Namespace Handlers.Webshop
                                                 tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                    Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                End Function)
-                                                oControl.Controls.Add(Confirmation(True))
+                                                oControl.Controls.Add(Finish(True))
 
                                             ElseIf iPaymentId = 16 Then
                                                 If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)
@@ -246,7 +246,7 @@ Namespace Handlers.Webshop
                                                     tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                        Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                    End Function)
-                                                    oControl.Controls.Add(Confirmation(True))
+                                                    oControl.Controls.Add(Finish(True))
                                                 Else
 
                                                     If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)
@@ -295,7 +295,7 @@ Namespace Handlers.Webshop
                                                     tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                        Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                    End Function)
-                                                    oControl.Controls.Add(Confirmation(True))
+                                                    oControl.Controls.Add(Finish(True))
                                                 Else
 
                                                     If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)

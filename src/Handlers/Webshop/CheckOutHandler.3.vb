@@ -8,7 +8,7 @@ Imports QuasaDex.DataTypes.SiteFunctions
 
 Namespace Handlers.Webshop
     Partial Public Class CheckOutHandler
-        Inherits Page
+        Inherits System.Web.UI.Page
 
 #Region "Properties"
 

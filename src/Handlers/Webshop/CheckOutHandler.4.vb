@@ -66,10 +66,10 @@ Partial Public Class CheckOutHandler
 
                 'Delivery types, check that selected is valid
                 tReturn = 150
-                If tDeliveryTypesHandler.Item(tOrder.Country, tOrder.Payment, tPrice, tCartAmount, tCartSizeLength, tCartPrice, tCartWeight, tCartShippingClass, tCartFreeShipping).Exists(Function(n) n.DeliveryId = tOrder.Delivery) Then
+                If tDeliveryTypesHandler.DeliveryTypes(tOrder.Country, tOrder.Payment, tPrice, tCartAmount, tCartSizeLength, tCartPrice, tCartWeight, tCartShippingClass, tCartFreeShipping).Exists(Function(n) n.DeliveryId = tOrder.Delivery) Then
                     ' The handler is replaced by the matching entry, so later reads of Price,
                     ' PriceNoVat and PriceVatOnly refer to the chosen delivery type.
-                    tDeliveryTypesHandler = tDeliveryTypesHandler.Item(tOrder.Country, tOrder.Payment, tPrice, tCartAmount, tCartSizeLength, tCartPrice, tCartWeight, tCartShippingClass, tCartFreeShipping).Find(Function(n) n.DeliveryId = tOrder.Delivery)
+                    tDeliveryTypesHandler = tDeliveryTypesHandler.DeliveryTypes(tOrder.Country, tOrder.Payment, tPrice, tCartAmount, tCartSizeLength, tCartPrice, tCartWeight, tCartShippingClass, tCartFreeShipping).Find(Function(n) n.DeliveryId = tOrder.Delivery)
                 Else
                     tValidationResult = False
                     tValidationErrorcode = 1001
@@ -100,7 +100,7 @@ Partial Public Class CheckOutHandler
                 Dim tPaymentTypesHandler As New PaymentTypesHandler(_LanguageId, _IsMobile)
                 ' This reads the price of the delivery type chosen above, so the delivery check
                 ' must run first. AndAlso keeps it from running when delivery already failed.
-                If tValidationResult AndAlso tPaymentTypesHandler.Item(tOrder.Country, tOrder.Delivery, tPrice, tDeliveryTypesHandler.Price, False).Exists(Function(n) n.PaymentId = tOrder.Payment) Then
+                If tValidationResult AndAlso tPaymentTypesHandler.PaymentTypes(tOrder.Country, tOrder.Delivery, tPrice, tDeliveryTypesHandler.Price, False).Exists(Function(n) n.PaymentId = tOrder.Payment) Then
                     ' As with delivery, the handler becomes the chosen payment type, and its Price
                     ' and name are used in the summary below.
                     tPaymentTypesHandler = tPaymentTypesHandler(tOrder.Country, tOrder.Delivery, tPrice, tDeliveryTypesHandler.Price, False).Find(Function(n) n.PaymentId = tOrder.Payment)
@@ -157,10 +157,10 @@ Partial Public Class CheckOutHandler
                 ' Bonus points apply only to logged-in webshop members when MemberBonus is on. The
                 ' choices offered depend on the cart price, and a choice not among them is reset
                 ' to 0.
-                If tValidationResult AndAlso tSettings.MemberBonus AndAlso (New LoginHandler).IsUserLoggedOn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) Then
+                If tValidationResult AndAlso tSettings.MemberBonus AndAlso (New LoginHandler).IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) Then
                     tReturn = 360
                     Dim tBonusHandler As New BonusHandler With {.LanguageId = _LanguageId}
-                    Dim tBonus As List(Of BonusHandler) = tBonusHandler.Item(tPrice)
+                    Dim tBonus As List(Of BonusHandler) = tBonusHandler.BonusList(tPrice)
                     tReturn = 370
                     If tBonus.Exists(Function(n) n.BonusId = tOrder.BonusPointsUse) Then
                         tReturn = 380
@@ -467,6 +467,11 @@ Partial Public Class CheckOutHandler
             End Try
         End Get
     End Property
+    Protected Friend Default ReadOnly Property Item(OnlyDisplay As Boolean) As Control
+        Get
+            Return Finish(OnlyDisplay)
+        End Get
+    End Property
 
     ''' <summary>
     ''' Normal and MixShop shops never require login, and an unknown type always does. A member shop
@@ -480,14 +485,14 @@ Partial Public Class CheckOutHandler
                 Case Settings.tType.Normal
                     Return False
                 Case Settings.tType.Member
-                    If tLoginHandler.IsUserLoggedOn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) OrElse
-                        (tLoginHandler.IsUserLoggedOn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) And tSettings.Reseller) Then
+                    If tLoginHandler.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) OrElse
+                        (tLoginHandler.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) And tSettings.Reseller) Then
                         Return False
                     Else
                         Return True
                     End If
                 Case Settings.tType.Reseller
-                    If tLoginHandler.IsUserLoggedOn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
+                    If tLoginHandler.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
                         Return False
                     Else
                         Return True

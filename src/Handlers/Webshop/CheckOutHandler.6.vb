@@ -288,7 +288,7 @@ Partial Public Class CheckOutHandler
 
                 ' The writer writes straight to the output stream as UTF-8. It must be closed at
                 ' the end, or the last part of the document may not be sent.
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 iStep = 50
 
@@ -480,7 +480,7 @@ Partial Public Class CheckOutHandler
 
                 context.Response.ContentType = "application/xml"
 
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 xmlWrt.WriteStartElement("getaddress_klarna")
 
@@ -607,7 +607,7 @@ Partial Public Class CheckOutHandler
 
                 context.Response.ContentType = "application/xml"
 
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 ' The root element is always written empty, whatever the number looked up.
                 xmlWrt.WriteStartElement("getaddress_handelsbanken")

@@ -64,7 +64,7 @@ Partial Public Class CheckOutHandler
 
         Private _LanguageId As Integer
         Private _IsMobile As Boolean = False
-        Public Sub New(ByVal LanguageId As Integer, ByVal IsMobile As Boolean)
+        Public Sub New(ByVal LanguageId As Integer, Optional ByVal IsMobile As Boolean = False)
             _LanguageId = LanguageId
             _IsMobile = IsMobile
         End Sub
@@ -127,7 +127,7 @@ Partial Public Class CheckOutHandler
         ''' </summary>
         Public Property UntilFree As Double = -1
 
-        Public ReadOnly Property DeliveryTypes(ByVal CountryId As Integer, ByVal PaymentType As Integer, ByVal PriceTotal As Double, ByVal Weight As Int64, ByVal Volume As Double, ByVal FixedFreight As Double, ByVal FixedFreightWeight As Int64, ByVal FixedFreightVolume As Double, ByVal Bulky As Boolean) As List(Of CheckOutHandler.DeliveryTypesHandler)
+        Default Public ReadOnly Property DeliveryTypes(ByVal CountryId As Integer, ByVal PaymentType As Integer, ByVal PriceTotal As Double, ByVal Weight As Int64, ByVal Volume As Double, ByVal FixedFreight As Double, ByVal FixedFreightWeight As Int64, ByVal FixedFreightVolume As Double, ByVal Bulky As Boolean) As List(Of CheckOutHandler.DeliveryTypesHandler)
             Get
                 Dim iStep As Integer = 0
 

@@ -6,7 +6,7 @@ Imports QuasaDex.DataTypes.Webshop
 
 Namespace Handlers.Webshop
     Partial Public Class CheckOutHandler
-        Inherits Page
+        Inherits System.Web.UI.Page
 
 #Region "Paymenttypes"
 

@@ -199,7 +199,7 @@ Namespace Handlers.Webshop
 						' appended last.
 						If tOrder.AdditionalFieldsData.Length > 0 Then
 							Dim strAddition As String = ""
-							For Each tF As AdditionalFields.AddtionalFieldsWithValues In tOrder.AdditionalFieldsDataList
+							For Each tF As DataTypes.Webshop.AdditionalFields.AddtionalFieldsWithValues In tOrder.AdditionalFieldsDataList
 								If tF.FieldsId <> CInt(Field) Then
 									' Each kept pair ends with "|", so the appended pair needs no
 									' leading separator. Example: "3¤a|5¤b" with field 5 set to

@@ -34,7 +34,7 @@ Partial Public Class CheckOutHandler
                 If Discount = 0 Then Return objTextsStandard.Text(Standard.Standard, Functions3DG.TextsStandardEnum.Webshop.Ordinary) Else Return Points & " " & objTextsStandard.Text(Standard.Standard, Functions3DG.TextsStandardEnum.Webshop.Points).ToLower & ", " & New ProductHandler().CurrencyCalculate(CDbl(Discount), "", -1) & " " & objTextsStandard.Text(Standard.Standard, Functions3DG.TextsStandardEnum.Webshop.Discounted).ToLower
             End Get
         End Property
-        Public ReadOnly Property BonusList(MaxBonus As Double) As List(Of CheckOutHandler.BonusHandler)
+        Default Public ReadOnly Property BonusList(MaxBonus As Double) As List(Of CheckOutHandler.BonusHandler)
             Get
                 Dim [Step] As Integer = 0
                 Try

@@ -200,7 +200,7 @@ Partial Public Class ProductHandler
     Private Function ResellerDiscount(ByVal _Price As Double, Optional NoFixedPrices As Boolean = False) As Double
         Dim Login As New LoginHandler
         If Login(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
-            Dim Reseller As DataTypes.Webshop.Reseller = New DataTypes.Webshop.Reseller().Resellers.Find(Function(n) n.ResellerId = LoginReseller.Login)
+            Dim Reseller As DataTypes.Webshop.Reseller = New DataTypes.Webshop.Reseller().Resellers.Find(Function(n) n.LoginGUID = Login.GetUserGUID)
             If NoFixedPrices = False AndAlso PriceGroupPrice(Reseller.PriceGroup) > 0 Then
                 _Price = PriceGroupPrice(Reseller.PriceGroup)
             End If
@@ -218,11 +218,6 @@ Partial Public Class ProductHandler
         End If
         Return _Price
     End Function
-    Protected Friend Enum tVAT
-        Standard
-        Include
-        Exclude
-    End Enum
     Protected Friend Function VATstandard() As tVAT
         ' Resellers follow PriceIncludeVAT_Resellers and everyone else follows PriceIncludeVAT.
         If (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
@@ -385,7 +380,7 @@ Partial Public Class ProductHandler
                         WriteReviewControl.GetType.GetProperty("IsLoggedIn").SetValue(WriteReviewControl, True, Nothing)
                         ' Each customer may write one review per product. IsAllowed stays unset
                         ' once a review by them exists.
-                        If ThisProduct.ProductReviews.Exists(Function(r) r.CustomerId = LoginCustomer.Login) = False Then
+                        If ThisProduct.ProductReviews.Exists(Function(r) r.LoginGUID = Login.GetUserGUID) = False Then
                             WriteReviewControl.GetType.GetProperty("IsAllowed").SetValue(WriteReviewControl, True, Nothing)
                         End If
                     End If

@@ -29,7 +29,7 @@ Partial Public Class ProductHandler
 					PropertyInfo.SetValue(rControl, _ProductId, Nothing)
 					' A product already on this member's wishlist sets WishListInfo to the "added"
 					' text. Otherwise WishListAdd gets the "add" text.
-					If WishList.Wishlist.Exists(Function(p) p.MemberId = Login.MemberId And p.ProductId = _ProductId) Then
+					If WishList.Wishlist.Exists(Function(p) p.LoginGUID = Login.GetUserGUID And p.ProductId = _ProductId) Then
 						PropertyInfo = rControl.GetType().GetProperty("WishListInfo")
 						PropertyInfo.SetValue(rControl, Texts.Text(Functions3DG.TextsStandardEnum.Standard.Standard, Functions3DG.TextsStandardEnum.Webshop.WishlistTextAdded), Nothing)
 					Else
@@ -67,14 +67,14 @@ Partial Public Class ProductHandler
 					If Not Login(QuasaDex.DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
 						Return False
 					Else
-						Dim Resellers = (New QuasaDex.DataTypes.Webshop.Reseller).Resellers.Find(Function(r) r.ResellerId = Login.ResellerId)
+						Dim Resellers = (New QuasaDex.DataTypes.Webshop.Reseller).Resellers.Find(Function(r) r.LoginGUID = Login.GetUserGUID)
 						If Not Resellers.ProductsList.Exists(Function(p) p.ProductId = ThisProduct.ProductId And p.Access = True) Then Return False
 					End If
 				ElseIf ThisCategory.Blocked Then
 					If Not Login(QuasaDex.DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
 						Return False
 					Else
-						Dim Resellers = (New QuasaDex.DataTypes.Webshop.Reseller).Resellers.Find(Function(r) r.ResellerId = Login.ResellerId)
+						Dim Resellers = (New QuasaDex.DataTypes.Webshop.Reseller).Resellers.Find(Function(r) r.LoginGUID = Login.GetUserGUID)
 						If Not Resellers.CategoryList.Exists(Function(c) c.CategoryId = ThisCategory.CategoryId And c.Access = True) Then Return False
 					End If
 				ElseIf ThisCategory.OnlyResellers Then

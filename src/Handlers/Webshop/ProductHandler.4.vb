@@ -14,7 +14,7 @@ Imports AjaxControlToolkit
 
 Namespace Handlers.Webshop
   Partial Public Class ProductHandler
-    Inherits Page
+    Inherits System.Web.UI.Page
 
 #Region " Public Properties "
 
@@ -251,7 +251,7 @@ Namespace Handlers.Webshop
       Get
         ' The package size is shown only when the function is allowed, the size is above 1, and
         ' the visitor is logged in as a reseller.
-        If _WebshopSettings.IsFunctionAllowed(tFunction.SizeRetailPackage) AndAlso ThisProduct.SizeRetailPackage > 1 AndAlso New LoginHandler With {.GlobalData = _GlobalData}(SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
+        If _WebshopSettings.IsFunctionAllowed(tFunction.SizeRetailPackage) AndAlso ThisProduct.SizeRetailPackage > 1 AndAlso (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then
           Return True
         Else : Return False
         End If
@@ -311,7 +311,7 @@ Namespace Handlers.Webshop
             OrElse _WebshopSettings.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesShowPrice _
             OrElse (_WebshopSettings.AvailabilityShow = tAvailabilityShow.Yes And ThisProduct.Stock < Amount And Not ThisProduct.StockStatus = eStockStatus.AdvanceBooking And Not ThisProduct.StockStatus = eStockStatus.OrderProduct) _
             OrElse ThisCategory.TypeID = Category.tTypeID.OnlyShow _
-            OrElse (ThisCategory.TypeID = Category.tTypeID.OnlyShowForNonResellers AndAlso Not New LoginHandler With {.GlobalData = _GlobalData}(SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Then
+            OrElse (ThisCategory.TypeID = Category.tTypeID.OnlyShowForNonResellers AndAlso Not (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Then
           Return False
         Else : Return True
         End If
@@ -330,7 +330,7 @@ Namespace Handlers.Webshop
             Else If Not ShowPrice OrElse (Price(True) = 0 AndAlso DiscountPercentNumeric < 100) _
             OrElse _WebshopSettings.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesShowPrice _
             OrElse ThisCategory.TypeID = Category.tTypeID.OnlyShow Then Return True _
-            Else If ThisCategory.TypeID = Category.tTypeID.OnlyShowForNonResellers Then Return Not New LoginHandler With {.GlobalData = _GlobalData}(SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) _
+            Else If ThisCategory.TypeID = Category.tTypeID.OnlyShowForNonResellers Then Return Not (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) _
             Else Return False
 
       End Get
@@ -343,7 +343,7 @@ Namespace Handlers.Webshop
         ' Minimums below 1 count as 1, and the reseller minimum applies only to a logged-in
         ' reseller. The larger value wins, so MinOrder 0 with reseller minimum 5 gives 5 for
         ' resellers and 1 for others.
-        If New LoginHandler With {.GlobalData = _GlobalData}(SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then MinReseller = If(IsAlternativeProduct, If(ThisMainProduct.MinOrderReseller < 1, 1, ThisMainProduct.MinOrderReseller), If(ThisProduct.MinOrderReseller < 1, 1, ThisProduct.MinOrderReseller))
+        If (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller) Then MinReseller = If(IsAlternativeProduct, If(ThisMainProduct.MinOrderReseller < 1, 1, ThisMainProduct.MinOrderReseller), If(ThisProduct.MinOrderReseller < 1, 1, ThisProduct.MinOrderReseller))
         Min = If(IsAlternativeProduct, If(ThisMainProduct.MinOrder < 1, 1, ThisMainProduct.MinOrder), If(ThisProduct.MinOrder < 1, 1, ThisProduct.MinOrder))
         Return If(Min >= MinReseller, Min, MinReseller)
 

@@ -224,6 +224,11 @@ Namespace Handlers.Webshop
                 Return (_Price + _PriceAttribute) * Amount
             End Get
         End Property
+        Default Public ReadOnly Property Item(ByVal Amount As Integer, Optional ByVal Attribute As String = "", Optional ByVal UseDBvat As Boolean = False) As Double
+            Get
+                Return PriceActual(Amount, Attribute, UseDBvat)
+            End Get
+        End Property
 
         ''' <summary>
         ''' Returns "" when prices are hidden, when ShowPrice is false, or when the price is 0 and

@@ -337,6 +337,11 @@ Public Class ShoppingCartHandler
             End Try
         End Get
     End Property
+    Default Public ReadOnly Property Item(ByVal MainObject As Boolean) As String
+        Get
+            Return ShoppingcartEmbedded(MainObject)
+        End Get
+    End Property
 
     Private ReadOnly Property ShoppingcartLinks() As String
         Get

@@ -384,6 +384,11 @@ Namespace DataTypes.Booking.Objects
             End Try
         End Get
     End Property
+    Default Public ReadOnly Property Item(ByVal OverridePaymentCheck As Boolean) As List(Of Booking)
+        Get
+            Return BookingList(OverridePaymentCheck)
+        End Get
+    End Property
 
     Public Sub Save(Optional _Delete As Boolean = False)
         Try
@@ -496,7 +501,7 @@ Namespace DataTypes.Booking.Objects
         ''' </summary>
         Public Sub New()
             Dim Login As New Handlers.LoginHandler
-            If Login.CheckSpecialPermission(SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
+            If Login.IsLogedIn(SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
                 Dim Members As New Member
                 If Members.Members.Exists(Function(n) n.LoginGUID = Login.GetUserGUID And n.Discount > 0) Then
                     _Discount = Members.Members.Find(Function(n) n.LoginGUID = Login.GetUserGUID).Discount

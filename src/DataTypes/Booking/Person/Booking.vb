@@ -448,6 +448,11 @@ Namespace DataTypes.Booking.Person
             End Try
         End Get
     End Property
+    Default Public ReadOnly Property Item(ByVal OverridePaymentCheck As Boolean) As List(Of Booking)
+        Get
+            Return BookingList(OverridePaymentCheck)
+        End Get
+    End Property
 
     '----- This saves the current item
     Public Sub Save(Optional ByVal _Delete As Boolean = False)

@@ -57,9 +57,9 @@ Namespace DataTypes.Booking.Person
         ''' This builds a Category only to reach the cached category list. List.Find returns Nothing
         ''' when no category has this CategoryId, so callers must check for it.
         ''' </summary>
-        Public ReadOnly Property CategoryData() As DataTypes.Booking.Person.Category
+        Public ReadOnly Property CategoryData() As DataTypes.Booking.Category
             Get
-                Dim t As New DataTypes.Booking.Person.Category
+                Dim t As New DataTypes.Booking.Category
 
                 Return t.CategoriesList.Find(Function(n) n.CategoryId = _CategoryId)
             End Get

@@ -431,6 +431,11 @@ Namespace DataTypes.Booking.Place
                 End Try
             End Get
         End Property
+        Default Public ReadOnly Property Item(ByVal OverridePaymentCheck As Boolean) As List(Of Booking)
+            Get
+                Return BookingList(OverridePaymentCheck)
+            End Get
+        End Property
         '############################################################
         Public Sub Save(Optional ByVal _Delete As Boolean = False)
             ' The same stored procedure handles insert, update and delete. BookingId 0 means a

@@ -178,7 +178,7 @@ Public Class Objects
                     Case "otime"
                         If tSettings.Type = DataTypes.Booking.Settings.tType.Member Then
                             If Not tSettings.ShowForNotLoggedin = DataTypes.Booking.Settings.eShowForNotLoggedin.None Then
-                                If Not Handler.IsLoggedin( _
+                                If Not Handler.IsLogedIn( _
                                     DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
 
                                     Return ShowLogin()
@@ -189,7 +189,7 @@ Public Class Objects
                         Return Resultset
                     Case "obook"
                         If tSettings.Type = DataTypes.Booking.Settings.tType.Member Then
-                            If Not Handler.IsLoggedin( _
+                            If Not Handler.IsLogedIn( _
                                 DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
 
                                 Return ShowLogin()
@@ -208,7 +208,7 @@ Public Class Objects
                     AndAlso tSettings.ShowForNotLoggedin = DataTypes.Booking.Settings.eShowForNotLoggedin.None Then
 
                     'Only for members who're logged in
-                    If Not Handler.IsLoggedin( _
+                    If Not Handler.IsLogedIn( _
                         DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
 
                         Return ShowLogin()
@@ -1276,7 +1276,7 @@ Public Class Objects
                     'Booking is set as members only
                     Dim Handler As New LoginHandler
 
-                    If Handler.IsLoggedin(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
+                    If Handler.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking, 0) Then
                         tUser = tUser.Users.Find(Function(n) _
                                                  n.LoginGUID = Handler.GetUserGUID)
 
@@ -2214,7 +2214,7 @@ Public Class Objects
         context.Response.AddHeader("Pragma", "no-cache")
         context.Response.ContentType = "application/xml"
 
-        Dim XmlWriter As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+        Dim XmlWriter As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
         XmlWriter.WriteStartDocument()
 
         Dim xPrice As New DataTypes.Booking.Objects.Booking.PriceCalculate

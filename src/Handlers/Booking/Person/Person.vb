@@ -960,6 +960,11 @@ Namespace Handlers.Booking.Person
                 End Try
             End Get
         End Property
+        Default Protected Friend ReadOnly Property Item(ByVal BookingGUID As String, Optional ByVal OverrideStopError As Boolean = False) As Web.UI.Control
+            Get
+                Return Cancellation(BookingGUID, OverrideStopError)
+            End Get
+        End Property
 
         Public Function CancelBooking(ByVal BookingId As Integer) As Boolean
             Dim MyPoint As Integer = 0

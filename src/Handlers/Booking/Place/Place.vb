@@ -1115,6 +1115,11 @@ Public Class Place
             End Try
         End Get
     End Property
+    Default Protected Friend ReadOnly Property Item(ByVal BookingGUID As String, Optional ByVal OverrideStopError As Boolean = False) As System.Web.UI.Control
+        Get
+            Return Cancellation(BookingGUID, OverrideStopError)
+        End Get
+    End Property
 
     Public Function CancelBooking(ByVal BookingId As Integer) As Boolean
         Dim StepNr As Integer = 0

@@ -81,7 +81,7 @@ Public Class Forum
                 CheckPartStep = 10
                 Dim LoginHandler As New LoginHandler
                 CheckPartStep = 20
-                If LoginHandler.AccessModule(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum, 0) Then
+                If LoginHandler.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum, 0) Then
                     ' A login counts only if this forum is among the user's forums. Otherwise
                     ' every field stays at its default and the visitor is treated as anonymous.
                     If New Forum().GetUserForum(LoginHandler.GetUserGUID).ToList.Exists(Function(n) n = ForumId) Then

@@ -17,7 +17,7 @@ Namespace Handlers.SiteFunctions.Controls
     ''' Wraps the MailSender01 user control and sends the visitor's message by mail.
     ''' </summary>
     <Serializable()> _
-    Public Class MailSender : Inherits Page
+    Public Class MailSender : Inherits System.Web.UI.Page
 
 #Region " Declarations "
 
@@ -44,7 +44,7 @@ Namespace Handlers.SiteFunctions.Controls
         ''' Values are copied by reflection, so the user control must expose all eight properties.
         ''' If one is missing, GetProperty returns Nothing and SetValue throws.
         ''' </summary>
-        Public ReadOnly Property Control As Control
+        Public ReadOnly Property Control As System.Web.UI.Control
             Get
                 Dim tControl As New UserControl
 

@@ -13,7 +13,7 @@ Imports System.Web.UI.UserControl
 
 Namespace Handlers.SiteFunctions.Controls
     Public Class PasswordProtection
-        Inherits Page
+        Inherits System.Web.UI.Page
 
 #Region "Properties"
         Private _LanguageId As Integer
@@ -146,24 +146,24 @@ Namespace Handlers.SiteFunctions.Controls
             End Try
         End Function
 
-        Public ReadOnly Property LoginBoxControl() As Control
+        Public ReadOnly Property LoginBoxControl() As System.Web.UI.Control
             Get
                 Dim iStep As Integer = 0
                 Try
                     iStep = 10
                     If (New LoginHandler)(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, _RegId) = False Then
-                        If _ShowForNotLoggedIn = False Then Return New Control
+                        If _ShowForNotLoggedIn = False Then Return New System.Web.UI.Control
                         Return LoginControl(True)
                     End If
                     iStep = 20
-                    If _ShowForLoggedIn = False Then Return New Control
+                    If _ShowForLoggedIn = False Then Return New System.Web.UI.Control
                     Return MemberNavigationControl()
                 Catch ex As Exception
                     Throw New Exception("Unable to create control (Handlers.SiteFunctions.Controls.PasswordProtection.LoginBoxControl) [" & iStep & "] " & ex.Message, ex)
                 End Try
             End Get
         End Property
-        Public ReadOnly Property LoginSiteControl() As Control
+        Public ReadOnly Property LoginSiteControl() As System.Web.UI.Control
             Get
                 Dim iStep As Integer = 0
                 Try
@@ -174,7 +174,7 @@ Namespace Handlers.SiteFunctions.Controls
                 End Try
             End Get
         End Property
-        Protected Friend Function LoginControl(ByVal CompactControl As Boolean) As Control
+        Protected Friend Function LoginControl(ByVal CompactControl As Boolean) As System.Web.UI.Control
             Dim iStep As Integer = 0
             Try
                 iStep = 10
@@ -296,7 +296,7 @@ Namespace Handlers.SiteFunctions.Controls
                 Throw New Exception("Unable to create control (Handlers.SiteFunctions.Controls.PasswordProtection.LoginControl) [" & iStep & "] " & ex.Message, ex)
             End Try
         End Function
-        Private Function MemberNavigationControl() As Control
+        Private Function MemberNavigationControl() As System.Web.UI.Control
             Dim iStep As Integer = 0
             Try
                 iStep = 10
@@ -342,7 +342,7 @@ Namespace Handlers.SiteFunctions.Controls
                 End Try
             End Get
         End Property
-        Protected Friend ReadOnly Property MyPages() As Control
+        Protected Friend ReadOnly Property MyPages() As System.Web.UI.Control
             Get
                 Dim iStep As Integer = 0
                 Try
@@ -571,7 +571,7 @@ Namespace Handlers.SiteFunctions.Controls
         End Class
 
         Protected Friend Class LoginUsers
-            Inherits Page
+            Inherits System.Web.UI.Page
 
             Private _LanguageId As Integer
             Public Property LanguageId() As Integer
@@ -616,7 +616,7 @@ Namespace Handlers.SiteFunctions.Controls
                 End Set
             End Property
 
-            Protected Friend ReadOnly Property LoginUsersList() As Control
+            Protected Friend ReadOnly Property LoginUsersList() As System.Web.UI.Control
                 Get
                     Dim iStep As Integer = 0
                     Try

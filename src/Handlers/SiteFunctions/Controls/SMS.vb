@@ -36,7 +36,7 @@ Namespace Handlers.SiteFunctions.Controls
       End Set
     End Property
 
-    ReadOnly Property PhonenumberAdd(Categories As String) As Control
+    Default ReadOnly Property PhonenumberAdd(Categories As String) As Control
       Get
         Dim vidx As Integer = 0
         Try

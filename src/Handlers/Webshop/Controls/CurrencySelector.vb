@@ -77,7 +77,7 @@ Namespace Handlers.Webshop.Controls
         ReadOnly Property GetSelected As String
             Get
                 Dim hCookies As New QuasaDex.Functions.Cookies
-                Dim ret As String = hCookies.Item(CookieKey)
+                Dim ret As String = hCookies(CookieKey)
                 If ret.Length < 1 Then
                     Dim MainSetting As New DataTypes.Webshop.Settings(True)
                     If MainSetting.Currency_Types.Length > 0 Then ret = MainSetting.Currency_Standard
@@ -92,7 +92,7 @@ Namespace Handlers.Webshop.Controls
 
         Function SetSelected(ByVal Currency As String) As Boolean
             Dim hCookies As New QuasaDex.Functions.Cookies
-            hCookies.Item(CookieKey) = Currency
+            hCookies(CookieKey) = Currency
             ' Response.Redirect ends the response, so this never returns normally. Reloading the
             ' same URL makes the page render with the new cookie.
             HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullRawURL(True, True))

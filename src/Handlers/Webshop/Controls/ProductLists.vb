@@ -6,7 +6,7 @@ Imports Functions3DG
 
 Namespace Handlers.Webshop.Controls
     Public Class ProductLists
-        Inherits Page
+        Inherits System.Web.UI.Page
         Private _WebshopSettings As New DataTypes.Webshop.Settings(True)
         Private _LanguageId As Integer
         Private _GlobalData As GlobalData = Nothing

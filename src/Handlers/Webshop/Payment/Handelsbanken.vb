@@ -56,9 +56,14 @@ Namespace Handlers.Webshop.Payment
                 If HandelsbankenSettings.MerchantID.Length < 2 Then
                     Return False
                 ElseIf ExpilcitPartpayment Then
-                    If New DataTypes.Webshop.PaymenttypesCustomer().PaymenttypesCustomerList(DataTypes.Webshop.PaymenttypesCustomer.tUseFor.Webshop).Exists(Function(n) n.PaymentId = 12) = False Then Return False
+                    If New DataTypes.Webshop.PaymenttypesCustomer().PaymentList(DataTypes.Webshop.PaymenttypesCustomer.tUseFor.Webshop).Exists(Function(n) n.PaymentId = 12) = False Then Return False
                 End If
                 Return True
+            End Get
+        End Property
+        Default Protected Friend ReadOnly Property Item(ByVal ExpilcitPartpayment As Boolean) As Boolean
+            Get
+                Return IsInUse(ExpilcitPartpayment)
             End Get
         End Property
 
@@ -125,7 +130,7 @@ Namespace Handlers.Webshop.Payment
                             PriceTotal = New DataTypes.Webshop.CurrencyRate().ExchangeCalculation(PriceTotal, SettingsWebshop.Currency_Standard, "SEK")
                         End If
                         Dim textStandard As New DataTypes.TextsStandard With {.LanguageId = _LanguageId}
-                        Dim product As New QuasaDex.ProductHandler
+                        Dim product As New QuasaDex.Handlers.Webshop.ProductHandler
                         Dim cIndex As Integer = 0
                         intCase = 100
                         Dim client As se.handelsbanken.saljfinans.ws.AccountClient
@@ -348,7 +353,7 @@ Namespace Handlers.Webshop.Payment
                 If IsInUse(True) = False Then Throw New Exception("Handelsbanken/Ecster partpayment is not in use for shop!")
 
                 Dim tOrder As New DataTypes.Webshop.Order
-                Dim CartGuid As String = New QuasaDex.ShoppingCartHandler().CartGuid(False)
+                Dim CartGuid As String = New QuasaDex.Handlers.Webshop.ShoppingCartHandler().CartGuid(False)
                 If tOrder.TempOrderList.Exists(Function(n) n.OrderGuid = CartGuid) = False Then Exit Sub
 
                 intCase = 20
@@ -436,11 +441,11 @@ Namespace Handlers.Webshop.Payment
                     End If
                     intCase = 120
                     _LanguageId = New DataTypes.Webshop.Order().TempOrderList.Find(Function(n) n.OrderGuid = ThisOrderGuid).LanguageId
-                    RedirectURL = Functions3DG.URL.GetFullHost(True, True) & New QuasaDex.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile}.URL_Checkout.Replace("~", "") & "?step=finished&og=" & ThisOrderGuid
+                    RedirectURL = Functions3DG.URL.GetFullHost(True, True) & New QuasaDex.Handlers.Webshop.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile}.URL_Checkout.Replace("~", "") & "?step=finished&og=" & ThisOrderGuid
                 Else
                     intCase = 200
                     _LanguageId = New DataTypes.Webshop.Order().TempOrderList.Find(Function(n) n.OrderGuid = ThisOrderGuid).LanguageId
-                    RedirectURL = Functions3DG.URL.GetFullHost(True, True) & New QuasaDex.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile}.URL_Checkout.Replace("~", "")
+                    RedirectURL = Functions3DG.URL.GetFullHost(True, True) & New QuasaDex.Handlers.Webshop.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile}.URL_Checkout.Replace("~", "")
                 End If
                 If RedirectURL.Length = 0 Then Throw New Exception("Missing URL for redirect.")
 

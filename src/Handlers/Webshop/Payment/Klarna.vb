@@ -187,6 +187,11 @@ Public Class Klarna
             End If
         End Get
     End Property
+    Default Protected Friend ReadOnly Property Item(ByVal ExpilcitPartpayment As Boolean) As Boolean
+        Get
+            Return IsInUse(ExpilcitPartpayment)
+        End Get
+    End Property
 
     ''' <summary>
     ''' Get HTTPS link to Klarna's logo

@@ -111,7 +111,7 @@ Namespace Handlers.Webshop.Payment
                     Dim tReturnValue As New Web.UI.Control
                     ' The wrapped balance text is added only when this check passes. Otherwise an
                     ' empty control is returned, never Nothing.
-                    If tSecurityToken._SecurityToken(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) = True Then
+                    If tSecurityToken.IsLogedIn(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) = True Then
 
                         tLineNumber = 20
                         tReturnValue.Controls.Add(New Web.UI.WebControls.Literal With {.Text = "<div class=""member-credit-info"">"})

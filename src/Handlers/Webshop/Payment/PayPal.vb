@@ -60,7 +60,7 @@ Namespace Handlers.Webshop.Payment
         ''' Returns the PayPal page URL to send the buyer to. Any failure is rethrown with the last
         ''' progress step in brackets.
         ''' </summary>
-        Protected Friend ReadOnly Property SetExpressCheckout(tOrder As Order) As String
+        Default Protected Friend ReadOnly Property SetExpressCheckout(tOrder As Order) As String
             Get
                 Dim intProg As Integer = 0
                 Try

@@ -43,7 +43,7 @@ Namespace Handlers.Webshop.Payment
             Try
                 iStep = 10
                 Dim oOrder As New QuasaDex.DataTypes.Webshop.Order
-                Dim sCartGuid As String = (New QuasaDex.Handlers.Webshop.ShoppingCartHandler).get_CartGuid(False)
+                Dim sCartGuid As String = (New QuasaDex.Handlers.Webshop.ShoppingCartHandler).CartGuid(False)
 
                 'Control so order is saved for user
                 If Not oOrder.TempOrderList.Exists(Function(n) n.OrderGuid = sCartGuid) Then Exit Sub

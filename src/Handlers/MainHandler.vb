@@ -230,7 +230,7 @@ Public Class MainHandler
                     ' Any failure, such as no matching category or no text in this language, falls
                     ' back to the page's own URL.
                     Try
-                        Return (New Category).Categories.Find(Function(n) n.CategoryId = CategoryId).CategoryTexts.Find(Function(n) n.Language = LanguageId).Section(False, False) & "." & AppInfo.TopLevelExtensionPrimary
+                        Return (New Category).Categories.Find(Function(n) n.CategoryId = CategoryId).CategoryTexts.Find(Function(n) n.Language = LanguageId).URL(False, False) & "." & AppInfo.TopLevelExtensionPrimary
                     Catch ex As Exception
                         Return ThisText().URL & "." & AppInfo.TopLevelExtensionPrimary
                     End Try
@@ -240,7 +240,7 @@ Public Class MainHandler
                     Try
                         Dim hProduct As New ProductText
                         hProduct.Product = ProductId
-                        Return hProduct.ProductTexts.Find(Function(n) n.Language = LanguageId).Text(False).Replace("~", "") & "." & AppInfo.TopLevelExtensionPrimary
+                        Return hProduct.ProductTexts.Find(Function(n) n.Language = LanguageId).URL(False).Replace("~", "") & "." & AppInfo.TopLevelExtensionPrimary
                     Catch ex As Exception
                         Return ThisText().URL & "." & AppInfo.TopLevelExtensionPrimary
                     End Try
@@ -416,9 +416,9 @@ Public Class MainHandler
     Public ReadOnly Property ContainerHeader() As Control
         Get
             If IsMobile Then
-                Return hTextHandler.GetContent(tMobileSettings.Contents_Top, False)
+                Return hTextHandler.Text(tMobileSettings.Contents_Top, False)
             Else
-                Return hTextHandler.GetContent(tSettings.Contents_Top, False)
+                Return hTextHandler.Text(tSettings.Contents_Top, False)
             End If
         End Get
     End Property
@@ -426,9 +426,9 @@ Public Class MainHandler
     Public ReadOnly Property ContainerExtra() As Control
         Get
             If IsMobile Then
-                Return hTextHandler.GetContent(tMobileSettings.Contents_Body, False)
+                Return hTextHandler.Text(tMobileSettings.Contents_Body, False)
             Else
-                Return hTextHandler.GetContent(tSettings.Contents_Body, False)
+                Return hTextHandler.Text(tSettings.Contents_Body, False)
             End If
         End Get
     End Property
@@ -487,7 +487,7 @@ Public Class MainHandler
 
             Select Case Type
                 Case PageType.Standard
-                    DivContent.Controls.Add(hTextHandler.GetContent(ThisText.Description, False))
+                    DivContent.Controls.Add(hTextHandler.Text(ThisText.Description, False))
                     Return DivContent
                 Case PageType.WebshopCategory
                     Dim WS As New Webshop.CategoryHandler
@@ -555,12 +555,12 @@ Public Class MainHandler
                     Return DivContent
                 Case PageType.NewsBlog
                     ' The page's own description text comes before the news content.
-                    DivContent.Controls.Add(hTextHandler.GetContent(ThisText.Description, False))
+                    DivContent.Controls.Add(hTextHandler.Text(ThisText.Description, False))
                     Dim cControl As New Controls.NewsBlog
                     cControl.LanguageId = LanguageId
                     cControl.GlobalData = _GlobalData
                     cControl.IsMobile = IsMobile
-                    DivContent.Controls.Add(cControl.ShowPage(Me))
+                    DivContent.Controls.Add(cControl.PageControl(Me))
                     Return DivContent
                 Case PageType.Activity
                     Dim cControl As New Controls.Activity
@@ -592,9 +592,9 @@ Public Class MainHandler
     Public ReadOnly Property ContainerFooter() As Control
         Get
             If IsMobile Then
-                Return hTextHandler.GetContent(tMobileSettings.Contents_Footer, False)
+                Return hTextHandler.Text(tMobileSettings.Contents_Footer, False)
             Else
-                Return hTextHandler.GetContent(tSettings.Contents_Footer, False)
+                Return hTextHandler.Text(tSettings.Contents_Footer, False)
             End If
         End Get
     End Property
@@ -621,12 +621,12 @@ Public Class MainHandler
     End Property
     Public ReadOnly Property NavigateShopCart1() As Control
         Get
-            Return hMenuHandler.ShopCartNav(MenuHandler.eShopCartPos.Up)
+            Return hMenuHandler.ShopCart(MenuHandler.eShopCartPos.Up)
         End Get
     End Property
     Public ReadOnly Property NavigateShopCart2() As Control
         Get
-            Return hMenuHandler.ShopCartNav(MenuHandler.eShopCartPos.Down)
+            Return hMenuHandler.ShopCart(MenuHandler.eShopCartPos.Down)
         End Get
     End Property
 
@@ -649,10 +649,10 @@ Public Class MainHandler
                 ' on _GlobalData by then count.
                 If ExtradivId = 4 AndAlso _GlobalData.KlarnaScript Then
                     ret = New Control
-                    ret.Controls.Add(hTextHandler.GetContent(cExtradiv.ExtradivList.Find(Function(n) n.ExtradivId = ExtradivId).DivContent, False))
+                    ret.Controls.Add(hTextHandler.Text(cExtradiv.ExtradivList.Find(Function(n) n.ExtradivId = ExtradivId).DivContent, False))
                     ret.Controls.Add(New Literal() With {.Text = vbNewLine & QuasaDex.Handlers.Webshop.Payment.KlarnaCheckout.ScriptTag})
                 Else
-                    ret = hTextHandler.GetContent(cExtradiv.ExtradivList.Find(Function(n) n.ExtradivId = ExtradivId).DivContent, False)
+                    ret = hTextHandler.Text(cExtradiv.ExtradivList.Find(Function(n) n.ExtradivId = ExtradivId).DivContent, False)
                 End If
             Else
                 ret = New Control
@@ -900,7 +900,7 @@ Public Class MainHandler
                 TotalScript &= "<link rel=""stylesheet"" href=""" & AppInfo.External & "font-awesome/css/font-awesome.min.css"">" & vbNewLine
             End If
 
-            If _GlobalData.instagram_3dg Then
+            If _GlobalData.instagram_zenvelio Then
                 TotalScript &= "<script type=""text/javascript"" src=""" & AppInfo.External & "jquery.instagram/insta-3dg.js""></script>" & vbNewLine
             End If
 

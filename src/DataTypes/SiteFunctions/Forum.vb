@@ -498,7 +498,7 @@ Namespace DataTypes.SiteFunctions
 
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 
@@ -531,7 +531,7 @@ Namespace DataTypes.SiteFunctions
 
             Public ReadOnly Property AddPostUrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(AddPostUrl(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(AddPostUrl(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 
@@ -908,7 +908,7 @@ Namespace DataTypes.SiteFunctions
             End Property
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 

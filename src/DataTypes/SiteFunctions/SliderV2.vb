@@ -916,6 +916,7 @@ Namespace DataTypes.SiteFunctions
 		Protected Friend Enum TransitionsType
 			SLIDE = 0
 			FADE = 1
+			NONE = 2
 		End Enum
 		''' <summary>
 		''' An instance property, but the result is the shared list of all active sliders and does

@@ -204,7 +204,7 @@ Public Class CategoryHandler
                 End If
 
                 myControl.Controls.Add(New WebControls.Literal With {.Text = "<div class=""category-ingress"">"})
-                myControl.Controls.Add((New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile}).TextReplace(ThisCategory.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Description, False))
+                myControl.Controls.Add((New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile}).Text(ThisCategory.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Description, False))
                 myControl.Controls.Add(New WebControls.Literal With {.Text = "</div>"})
 
                 myControl.Controls.Add(New WebControls.Literal With {.Text = "<div id=""product_list"">"})

@@ -294,9 +294,9 @@ Namespace Handlers.Webshop
                                 ' An unknown country code leaves tOrder.Country unchanged. The
                                 ' order is still saved, and delivery types are fetched for the old
                                 ' country.
-                                If c.Countries.Exists(Function(n As DataTypes.Country) n.CountryCodeSE = ekoOrderData.BillingAddress.Country.ToUpper) Then
+                                If c.Countries.Exists(Function(n As DataTypes.Country) n.CountryCode = ekoOrderData.BillingAddress.Country.ToUpper) Then
                                     ErrPos = 220
-                                    s.tOrder.Country = c.Countries.Find(Function(n As DataTypes.Country) n.CountryCodeSE = ekoOrderData.BillingAddress.Country.ToUpper).CountryId
+                                    s.tOrder.Country = c.Countries.Find(Function(n As DataTypes.Country) n.CountryCode = ekoOrderData.BillingAddress.Country.ToUpper).CountryId
                                 End If
                                 c = Nothing
                             Else

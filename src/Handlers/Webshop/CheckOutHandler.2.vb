@@ -84,18 +84,18 @@ Namespace Handlers.Webshop
                         If ti <> "finished" Then
                             ' Payment ids 16 and 17 ignore the step parameter and render the
                             ' provider's own checkout instead of the step flow.
-                            If tOrder.PaymentId = 16 OrElse tOrder.PaymentId = 17 Then
+                            If tOrder.Payment = 16 OrElse tOrder.Payment = 17 Then
                                 icnt = 30
 
                                 ' Id 16 embeds PaysonCheckout2, which is given this page and the
                                 ' shared GlobalData.
-                                If tOrder.PaymentId = 16 Then
+                                If tOrder.Payment = 16 Then
                                     Dim ph As New PaysonCheckout2(Me) With {
                                         .GlobalData = _GlobalData
                                     }
                                     oControl.Controls.Add(ph.CheckoutControl)
 
-                                ElseIf tOrder.PaymentId = 17 Then
+                                ElseIf tOrder.Payment = 17 Then
 
                                     'Klarna - under construction
 
@@ -211,7 +211,7 @@ Namespace Handlers.Webshop
 
                                             Dim sOrderGuid As String = Web.HttpContext.Current.Request.QueryString("og")
 
-                                            Dim iPaymentId As Integer = tOrder.PaymentId
+                                            Dim iPaymentId As Integer = tOrder.Payment
                                             tOrder.ClearOrderListVariables()
 
                                             If tOrder.OrderList.Exists(Function(n As DataTypes.Webshop.Order)

@@ -409,8 +409,8 @@ Partial Public Class CheckOutHandler
 
     ''' <summary>
     ''' With OnlyDisplay False every read calls CreateOrder and replaces tOrder with its result, so
-    ''' it should be read that way once per order. OnlyDisplay True renders the report as Display
-    ''' instead of Mail.
+    ''' it should be read that way once per order. OnlyDisplay True renders the report as Confirmation
+    ''' instead of ConfirmationSend.
     ''' </summary>
     Private ReadOnly Property Finish(Optional OnlyDisplay As Boolean = False) As Control
         Get
@@ -434,7 +434,7 @@ Partial Public Class CheckOutHandler
 
                 tReturn = 500
                 tContainer.Controls.Add(New Literal With {.Text = "<div id=""OrderconfirmMail"">"})
-                tContainer.Controls.Add(New Literal With {.Text = (New Reports.Webshop.Order With {.OrderId = CInt(tOrder.OrderId), .LanguageId = _LanguageId, .ReportType = If(OnlyDisplay, QuasaDex.Reports.Webshop.Order.tReportType.Display, QuasaDex.Reports.Webshop.Order.tReportType.Mail), .SendToShop = True}).CreateReport(False)})
+                tContainer.Controls.Add(New Literal With {.Text = (New Reports.Webshop.Order With {.OrderId = CInt(tOrder.OrderId), .LanguageId = _LanguageId, .ReportType = If(OnlyDisplay, QuasaDex.Reports.Webshop.Order.tReportType.Confirmation, QuasaDex.Reports.Webshop.Order.tReportType.ConfirmationSend), .SendToShop = True}).CreateReport(False)})
                 tContainer.Controls.Add(New Literal With {.Text = "</div>"})
 
                 tReturn = 550

@@ -310,7 +310,7 @@ function InvoiceTextfieldValidate(source, clientside_arguments) { clientside_arg
             Dim tLogin As New LoginHandler
             If tLogin(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember, 0) Or tLogin(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
                 iCurrent = 110
-                Dim tUser As SiteFunctions.PasswordProtection = (New SiteFunctions.PasswordProtection).Users.Find(Function(n) n.LoginGUID = tLogin.LoginGUID)
+                Dim tUser As DataTypes.SiteFunctions.PasswordProtection = (New DataTypes.SiteFunctions.PasswordProtection).Users.Find(Function(n) n.LoginGUID = tLogin.GetUserGUID)
                 ' When the order belongs to another login, or to none yet, every field is
                 ' overwritten from the profile, including empty values. For the same login, only
                 ' empty order fields are filled, and only from non-empty profile values.

@@ -446,9 +446,9 @@ Partial Public Class CheckOutHandler
                 ' The temp order is tied to the cart by its Reference, which holds the cart GUID.
                 ' Without a temp order for this cart there is nothing to fill in, so the request
                 ' fails.
-                If tOrder.TempOrderList.Exists(Function(n) n.Reference = iCartGuid) Then
+                If tOrder.TempOrderList.Exists(Function(n) n.OrderGuid = iCartGuid) Then
                     iStep = 120
-                    tOrder = tOrder.TempOrderList.Find(Function(n) n.Reference = iCartGuid)
+                    tOrder = tOrder.TempOrderList.Find(Function(n) n.OrderGuid = iCartGuid)
                 Else
                     Throw New Exception("Can't find temp order!")
                 End If
@@ -583,9 +583,9 @@ Partial Public Class CheckOutHandler
                 iCartGuid = New ShoppingCartHandler().CartGuid
 
                 iStep = 110
-                If tOrder.TempOrderList.Exists(Function(n) n.Reference = iCartGuid) Then
+                If tOrder.TempOrderList.Exists(Function(n) n.OrderGuid = iCartGuid) Then
                     iStep = 120
-                    tOrder = tOrder.TempOrderList.Find(Function(n) n.Reference = iCartGuid)
+                    tOrder = tOrder.TempOrderList.Find(Function(n) n.OrderGuid = iCartGuid)
                 Else
                     Throw New Exception("Can't find temp order!")
                 End If

@@ -180,7 +180,7 @@ Namespace Handlers.Webshop
                                                     Case Else
                                                         kpClass.LanguageId = 0
                                                 End Select
-                                                nepPaymenttypes.Image = kpClass.GetLogoLink(If(iPaymentId = 5, Payment.Klarna.tLogo.Invoice, Payment.Klarna.tLogo.Account))
+                                                nepPaymenttypes.Image = kpClass.GetLogoLink(If(iPaymentId = 5, Payment.Klarna.tLogo.CheckoutInvoiceBlue, Payment.Klarna.tLogo.CheckoutAccountBlue))
                                                 Dim readMore As String = "<div id=""PaymentType" & (If(iPaymentId = 5, "KlarnaInvoice", "KlarnaAccount")) & """>"
                                                 readMore = readMore & "<span id=""KlarnaTextReadmore""><a id=""link" _
                                                     & (If(iPaymentId = 5, "KlarnaTermsInvoice", "KlarnaTermsAccount")) _

@@ -77,7 +77,7 @@ Namespace Handlers.Webshop
 				Dim tCampain As New DataTypes.Webshop.Campain
 
 				'Kolla om kamapgnkoden finns i listan...
-				If tCampain.CampainList.Exists(Function(n) n.CampainCode = CampainCode) = False Then
+				If tCampain.CampainList.Exists(Function(n) n.Code = CampainCode) = False Then
 					'Kampangnkoden fanns inte...
 					If tOrder.Campain > 0 Then
 						'Men verkar ha varit satt, nolla nu...
@@ -87,7 +87,7 @@ Namespace Handlers.Webshop
 					Return False
 				End If
 
-				tOrder.Campain = tCampain.CampainList.Find(Function(n) n.CampainCode = CampainCode).CampainId
+				tOrder.Campain = tCampain.CampainList.Find(Function(n) n.Code = CampainCode).CampainId
 				tOrder.TempSave()
 				Return True
 

@@ -91,7 +91,7 @@ Partial Public Class ProductHandler
 
         ' CurrencyIn must appear in CurrencyList, or CurrencyObj is Nothing and the next line
         ' throws.
-        Dim CurrencyObj As DataTypes.Webshop.Currency = CurrencyList.CurrencyList.Find(Function(n) n.CurrencyName = CurrencyIn)
+        Dim CurrencyObj As DataTypes.Webshop.Currency = CurrencyList.CurrencyList.Find(Function(n) n.CurrencyShort = CurrencyIn)
         If CurrencyObj.SignIsPrefix = False Then
             PriceText &= " " & CurrencyObj.CurrencySign
         Else

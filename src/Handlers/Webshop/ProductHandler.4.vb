@@ -123,7 +123,7 @@ Namespace Handlers.Webshop
     Public ReadOnly Property Availability As Literal
       Get
         ' Returns an empty literal when availability is turned off in the settings.
-        If _WebshopSettings.AvailabilityShow > tAvailabilityShow.No Then
+        If _WebshopSettings.AvailabilityShow > DataTypes.Webshop.Settings.tAvailabilityShow.DoNotShow Then
           Return AvailabilityOverride(_WebshopSettings.AvailabilityType)
         Else : Return New Literal With {.Text = ""}
         End If
@@ -141,7 +141,7 @@ Namespace Handlers.Webshop
 
         ' OverrideAvailabilityShow lets callers show the status even when the settings turn it
         ' off.
-        If OverrideAvailabilityShow OrElse _WebshopSettings.AvailabilityShow > tAvailabilityShow.No Then
+        If OverrideAvailabilityShow OrElse _WebshopSettings.AvailabilityShow > DataTypes.Webshop.Settings.tAvailabilityShow.DoNotShow Then
 
           ' This writes into ThisProduct.StockStatus, so every later read on this product sees
           ' None. A product marked out of stock or expired that still has stock then shows its
@@ -231,7 +231,7 @@ Namespace Handlers.Webshop
     ''' <summary> Controls whether the Availability (stock status) should be shown for product</summary>
     Public ReadOnly Property AvailabilityShow As Boolean
       Get
-        If _WebshopSettings.AvailabilityShow > tAvailabilityShow.No Then Return True Else Return False
+        If _WebshopSettings.AvailabilityShow > DataTypes.Webshop.Settings.tAvailabilityShow.DoNotShow Then Return True Else Return False
       End Get
     End Property
 
@@ -267,7 +267,7 @@ Namespace Handlers.Webshop
         If SizeRetailPackage < 2 Then Return True
         ' When stock is shown as Yes, ordering exactly the whole stock is accepted even if it is
         ' not a multiple. With a stock of 7 and a package of 6, 7 passes.
-        If _WebshopSettings.AvailabilityShow = tAvailabilityShow.Yes AndAlso Amount = ThisProduct.Stock Then Return True
+        If _WebshopSettings.AvailabilityShow = DataTypes.Webshop.Settings.tAvailabilityShow.Show AndAlso Amount = ThisProduct.Stock Then Return True
         ' Uses floating division, so the amount must be a whole multiple of the package size. With
         ' a package of 6, an amount of 12 gives 2.0 = 2 and passes, while 8 gives 1.333 against 1
         ' and fails.
@@ -309,7 +309,7 @@ Namespace Handlers.Webshop
             OrElse Not ShowPrice OrElse Price(True, tVAT.Standard) = 0 _
             OrElse (HasAlternativeProducts AndAlso Not AlternativeData.AllowPurchaseMain) _
             OrElse _WebshopSettings.OnlyShowProducts = DataTypes.Webshop.Settings.tOnlyShowProducts.YesShowPrice _
-            OrElse (_WebshopSettings.AvailabilityShow = tAvailabilityShow.Yes And ThisProduct.Stock < Amount And Not ThisProduct.StockStatus = eStockStatus.AdvanceBooking And Not ThisProduct.StockStatus = eStockStatus.OrderProduct) _
+            OrElse (_WebshopSettings.AvailabilityShow = DataTypes.Webshop.Settings.tAvailabilityShow.Show And ThisProduct.Stock < Amount And Not ThisProduct.StockStatus = eStockStatus.AdvanceBooking And Not ThisProduct.StockStatus = eStockStatus.OrderProduct) _
             OrElse ThisCategory.TypeID = Category.tTypeID.OnlyShow _
             OrElse (ThisCategory.TypeID = Category.tTypeID.OnlyShowForNonResellers AndAlso Not (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller)) Then
           Return False

@@ -208,7 +208,7 @@ Partial Public Class ProductHandler
     Private ReadOnly Property IsAttributeInAlternativeProducts(AttributeId As Integer, Optional AttributeText As String = "") As Boolean
         Get
             If HasAlternativeProducts Then
-                If ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.Id = AttributeId)) Then
+                If ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.AttributeId = AttributeId)) Then
                     ' Without a text, the check is whether any alternative uses the attribute at
                     ' all.
                     If AttributeText.Length = 0 Then
@@ -216,7 +216,7 @@ Partial Public Class ProductHandler
                     Else
                         ' Stored alternative attribute values are compared in HTML-encoded form,
                         ' so the option text "A&B" matches a stored "A&amp;B".
-                        Return ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.Id = AttributeId And CBool(x.Attribute = HttpUtility.HtmlEncode(AttributeText))))
+                        Return ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.AttributeId = AttributeId And CBool(x.AttributeText = HttpUtility.HtmlEncode(AttributeText))))
                     End If
                 End If
             End If

@@ -275,12 +275,12 @@ Partial Public Class ProductHandler
 
                     If c.ProductsList.Count > 0 Then
                         iStep = 310
-                        ' Only entries with ProductId 0 are considered here. When there are
+                        ' Only entries with FromCount 0 are considered here. When there are
                         ' several, the last one wins.
-                        If _WebshopSettings.DisplaySettings_WeRecommend.Length > 0 AndAlso _WebshopSettings.DisplaySettings_WeRecommendList.Exists(Function(n) n.ProductId = 0) Then
+                        If _WebshopSettings.DisplaySettings_WeRecommend.Length > 0 AndAlso _WebshopSettings.DisplaySettings_WeRecommendList.Exists(Function(n) n.FromCount = 0) Then
                             iStep = 320
 
-                            Dim typeId As String = _WebshopSettings.DisplaySettings_WeRecommendList.FindAll(Function(n) n.ProductId = 0).Last.TypeId 'WebshopSettings.tDisplaySettings_WeRecommend
+                            Dim typeId As String = _WebshopSettings.DisplaySettings_WeRecommendList.FindAll(Function(n) n.FromCount = 0).Last.TypeId 'WebshopSettings.tDisplaySettings_WeRecommend
                             ' An empty or non-numeric TypeId leaves the category's layout in
                             ' place.
                             If typeId.Length > 0 AndAlso IsNumeric(typeId) Then

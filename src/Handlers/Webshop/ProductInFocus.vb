@@ -12,8 +12,8 @@ Namespace Handlers.Webshop
         Property LanguageId As Integer
         Property IsMobile As Boolean = False
         Property ShowCount As Integer = 0
-        Property ListType As ProductLists.tListType = ProductLists.tListType.Type1
-        Property ButtonType As Integer = Category.tButtonType.GoToProduct
+        Property ListType As ProductLists.tListType = ProductLists.tListType.Box1
+        Property ButtonType As Integer = Category.tButtonType.MoreInfo
         Property ShowNews As Boolean = True
         Property ShowOffer As Boolean = True
         Property ShowRecommend As Boolean = True

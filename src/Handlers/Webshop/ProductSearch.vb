@@ -146,7 +146,7 @@ Public Class ProductSearch
 
                 ' Only fields with a search type and a non-empty label in the current language are
                 ' offered.
-                Dim lisESearch = (New DataTypes.Webshop.Category.Extrafields()).ExtrafieldsList.FindAll(Function(n) n.SearchType <> DataTypes.Webshop.Category.Extrafields.tSearch.NotUsed _
+                Dim lisESearch = (New DataTypes.Webshop.Category.Extrafields()).ExtrafieldsList.FindAll(Function(n) n.SearchType <> DataTypes.Webshop.Category.Extrafields.tSearchType.None _
                                                                                                       AndAlso n.ExtrafieldsTextList.Exists(Function(F) F.LanguageId = _LanguageId And F.Text.Length > 0))
                 ' Product values are limited to the current language, to non-empty texts, and to
                 ' the fields offered above.

@@ -715,7 +715,7 @@ Public Class Order
                     Return Trim(tTextsStandard.Text(TextsStandardEnum.Standard.Standard, tDeliverytypes.TextId) & " " & tDeliverytypes.Company)
                 ElseIf DeliveryId > 1000 AndAlso tDeliverytypesOwnDefinition.OwnDefinitionList.Exists(Function(n As DataTypes.Webshop.DeliverytypesCustomer.OwnDefinition) n.DefinitionId = DeliveryId - 1000) Then
                     tDeliverytypesOwnDefinition = tDeliverytypesOwnDefinition.OwnDefinitionList.Find(Function(n As DataTypes.Webshop.DeliverytypesCustomer.OwnDefinition) n.DefinitionId = DeliveryId - 1000)
-                    Return Trim(tDeliverytypesOwnDefinition.Definition(_LanguageId))
+                    Return Trim(tDeliverytypesOwnDefinition.NameByLanguage(_LanguageId))
                 Else
                     Return ""
                 End If
@@ -745,7 +745,7 @@ Public Class Order
                     Return Trim(tTextsStandard.Text(TextsStandardEnum.Standard.Standard, tPaymenttypes.TextId) & " " & tPaymenttypes.Company)
                 ElseIf PaymentId > 1000 AndAlso tPaymenttypesOwnDefinition.OwnDefinitionList.Exists(Function(n As DataTypes.Webshop.PaymenttypesCustomer.OwnDefinition) n.DefinitionId = PaymentId - 1000) Then
                     tPaymenttypesOwnDefinition = tPaymenttypesOwnDefinition.OwnDefinitionList.Find(Function(n As DataTypes.Webshop.PaymenttypesCustomer.OwnDefinition) n.DefinitionId = PaymentId - 1000)
-                    Return Trim(tPaymenttypesOwnDefinition.Definition(_LanguageId))
+                    Return Trim(tPaymenttypesOwnDefinition.NameByLanguage(_LanguageId))
                 Else
                     Return ""
                 End If

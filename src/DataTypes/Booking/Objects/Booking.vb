@@ -291,11 +291,11 @@ Namespace DataTypes.Booking.Objects
                     Return ePaymentstatus.None
                 ' Cases are tested in order. A captured online payment must be matched before the
                 ' plain captured case, or it would report Payed.
-                Case CurrentPayment.PaymentStatus = Payment.ePaymentstatus.Captured AndAlso Payment.OnlinePayments.Exists(Function(n) n = CurrentPayment.TransactionType)
+                Case CurrentPayment.PaymentStatus = DataTypes.Webshop.Order.tPaymentStatus.Payed AndAlso Payment.OnlinePayments.Exists(Function(n) n = CurrentPayment.PaymentType)
                     Return ePaymentstatus.PayedOnline
-                Case CurrentPayment.PaymentStatus = Payment.ePaymentstatus.Captured
+                Case CurrentPayment.PaymentStatus = DataTypes.Webshop.Order.tPaymentStatus.Payed
                     Return ePaymentstatus.Payed
-                Case Payment.OnlinePayments.Exists(Function(n) n = CurrentPayment.TransactionType)
+                Case Payment.OnlinePayments.Exists(Function(n) n = CurrentPayment.PaymentType)
                     Return ePaymentstatus.UnpayedOnline
                 Case Else
                     Return ePaymentstatus.Unpayed
@@ -644,7 +644,7 @@ Namespace DataTypes.Booking.Objects
             'MONTHS
             If Months > 0 AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Months) Then
                 Dim tmpTotalMonths As Integer = Months
-                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Months AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeTo))
+                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Months AndAlso Not n.IsLimited(_TimeFrom, _TimeTo))
                     ' With 10 months and tiers from 6 and from 1, the tier from 6 takes 10 - 6 + 1
                     ' = 5 months and the tier from 1 takes the remaining 5. A tier with CountFrom
                     ' below 2 takes everything left.
@@ -672,7 +672,7 @@ Namespace DataTypes.Booking.Objects
                 ' Whole weeks only. For example, 200 hours gives 1 week and leaves 32 hours for
                 ' the day step.
                 Dim TotalWeeks As Integer = System.Math.Floor(Hours.TotalHours / (7 * 24))
-                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Weeks AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeTo))
+                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Weeks AndAlso Not n.IsLimited(_TimeFrom, _TimeTo))
                     If tempPriceGroup.CountFrom <= TotalWeeks Then
                         Dim PricePerCount As Integer = 0
                         If tempPriceGroup.CountFrom < 2 Then
@@ -703,16 +703,16 @@ Namespace DataTypes.Booking.Objects
                 ' missing falls back to the plain daily rate. A day with no usable rate is not
                 ' counted, so its 24 hours stay in Hours and are priced by the hour.
                 For tempDays = 1 To TotalDays
-                    If (_TimeFrom.DayOfWeek = DayOfWeek.Monday Or _TimeFrom.DayOfWeek = DayOfWeek.Tuesday Or _TimeFrom.DayOfWeek = DayOfWeek.Wednesday Or _TimeFrom.DayOfWeek = DayOfWeek.Thursday) AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_MonToThurs AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom.AddHours(24))) Then
+                    If (_TimeFrom.DayOfWeek = DayOfWeek.Monday Or _TimeFrom.DayOfWeek = DayOfWeek.Tuesday Or _TimeFrom.DayOfWeek = DayOfWeek.Wednesday Or _TimeFrom.DayOfWeek = DayOfWeek.Thursday) AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_MonToThurs AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom.AddHours(24))) Then
                         TotalACountDays += 1
                         DaysFilterSearch.Add(New DatePriceList With {.PriceDate = _TimeFrom, .PriceType = Objects.Prices.tType.Days_MonToThurs})
-                    ElseIf _TimeFrom.DayOfWeek = DayOfWeek.Friday AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_Friday AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom.AddHours(24))) Then
+                    ElseIf _TimeFrom.DayOfWeek = DayOfWeek.Friday AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_Friday AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom.AddHours(24))) Then
                         TotalBCountDays += 1
                         DaysFilterSearch.Add(New DatePriceList With {.PriceDate = _TimeFrom, .PriceType = Objects.Prices.tType.Days_Friday})
-                    ElseIf (_TimeFrom.DayOfWeek = DayOfWeek.Saturday Or _TimeFrom.DayOfWeek = DayOfWeek.Sunday) AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_SatToSun AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom.AddHours(24))) Then
+                    ElseIf (_TimeFrom.DayOfWeek = DayOfWeek.Saturday Or _TimeFrom.DayOfWeek = DayOfWeek.Sunday) AndAlso Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days_SatToSun AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom.AddHours(24))) Then
                         TotalCCountDays += 1
                         DaysFilterSearch.Add(New DatePriceList With {.PriceDate = _TimeFrom, .PriceType = Objects.Prices.tType.Days_SatToSun})
-                    ElseIf Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom.AddHours(24))) Then
+                    ElseIf Prices.PricesList.Exists(Function(n) n.ObjectId = _ObjectId AndAlso n.TypeId = Objects.Prices.tType.Days AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom.AddHours(24))) Then
                         TotalAdays += 1
                         DaysFilterSearch.Add(New DatePriceList With {.PriceDate = _TimeFrom, .PriceType = Objects.Prices.tType.Days})
                     End If
@@ -731,7 +731,7 @@ Namespace DataTypes.Booking.Objects
                             For Each tmp As DatePriceList In ps
                                 ' Each day is charged once. Removing it from DaysFilterSearch
                                 ' keeps a later, lower tier from charging it again.
-                                If Not tempPriceGroup.DateTimeInPeriod(tmp.PriceDate, tmp.PriceDate) Then
+                                If Not tempPriceGroup.IsLimited(tmp.PriceDate, tmp.PriceDate) Then
                                     Price += tempPriceGroup.Price
                                     DaysFilterSearch.RemoveAll(Function(n) n.PriceDate = tmp.PriceDate And n.PriceType = tmp.PriceType)
                                 End If
@@ -746,7 +746,7 @@ Namespace DataTypes.Booking.Objects
                         If tempPriceGroup.CountFrom <= TotalDays Then
                             ps.AddRange(DaysFilterSearch.FindAll(Function(n) n.PriceType = Objects.Prices.tType.Days_Friday))
                             For Each tmp As DatePriceList In ps
-                                If Not tempPriceGroup.DateTimeInPeriod(tmp.PriceDate, tmp.PriceDate) Then
+                                If Not tempPriceGroup.IsLimited(tmp.PriceDate, tmp.PriceDate) Then
                                     Price += tempPriceGroup.Price
                                     DaysFilterSearch.RemoveAll(Function(n) n.PriceDate = tmp.PriceDate And n.PriceType = tmp.PriceType)
                                 End If
@@ -761,7 +761,7 @@ Namespace DataTypes.Booking.Objects
                         If tempPriceGroup.CountFrom <= TotalDays Then
                             ps.AddRange(DaysFilterSearch.FindAll(Function(n) n.PriceType = Objects.Prices.tType.Days_SatToSun))
                             For Each tmp As DatePriceList In ps
-                                If Not tempPriceGroup.DateTimeInPeriod(tmp.PriceDate, tmp.PriceDate) Then
+                                If Not tempPriceGroup.IsLimited(tmp.PriceDate, tmp.PriceDate) Then
                                     Price += tempPriceGroup.Price
                                     DaysFilterSearch.RemoveAll(Function(n) n.PriceDate = tmp.PriceDate And n.PriceType = tmp.PriceType)
                                 End If
@@ -778,7 +778,7 @@ Namespace DataTypes.Booking.Objects
                         If tempPriceGroup.CountFrom <= DaysFilterSearch.FindAll(Function(n) n.PriceType = Objects.Prices.tType.Days).Count Then
                             ps.AddRange(DaysFilterSearch.FindAll(Function(n) n.PriceType = Objects.Prices.tType.Days))
                             For Each tmp As DatePriceList In ps
-                                If Not tempPriceGroup.DateTimeInPeriod(tmp.PriceDate, tmp.PriceDate) Then
+                                If Not tempPriceGroup.IsLimited(tmp.PriceDate, tmp.PriceDate) Then
                                     Price += tempPriceGroup.Price
                                     DaysFilterSearch.RemoveAll(Function(n) n.PriceDate = tmp.PriceDate And n.PriceType = tmp.PriceType)
                                 End If
@@ -805,7 +805,7 @@ Namespace DataTypes.Booking.Objects
                 Hours = Hours.Subtract(New TimeSpan(TotalHours * 1, 0, 0))
                 ' Hour and minute tiers test DateTimeInPeriod only at the current _TimeFrom, not
                 ' across the remaining span.
-                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Hours AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom))
+                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Hours AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom))
                     If tempPriceGroup.CountFrom <= TotalHours Then
                         Dim PricePerCount As Integer = 0
                         If tempPriceGroup.CountFrom < 2 Then
@@ -824,7 +824,7 @@ Namespace DataTypes.Booking.Objects
                 ' Whole minutes only; what is left under a minute is not priced.
                 Dim TotalMinutes As Integer = System.Math.Floor(Hours.TotalMinutes / 1)
                 Hours = Hours.Subtract(New TimeSpan(0, TotalMinutes, 0))
-                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Minutes AndAlso Not n.DateTimeInPeriod(_TimeFrom, _TimeFrom))
+                For Each tempPriceGroup In Prices.PricesList.FindAll(Function(n) n.ObjectId = _ObjectId And n.TypeId = Objects.Prices.tType.Minutes AndAlso Not n.IsLimited(_TimeFrom, _TimeFrom))
                     If tempPriceGroup.CountFrom <= TotalMinutes Then
                         Dim PricePerCount As Integer = 0
                         If tempPriceGroup.CountFrom < 2 Then

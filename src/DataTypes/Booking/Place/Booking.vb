@@ -318,11 +318,11 @@ Namespace DataTypes.Booking.Place
                 Dim tPayment As Payment = PaymentData
                 If tPayment Is Nothing Then
                     Return ePaymentstatus.None
-                ElseIf tPayment.PaymentStatus = 1 AndAlso Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentMethodId) Then
+                ElseIf tPayment.PaymentStatus = 1 AndAlso Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentType) Then
                     Return ePaymentstatus.PayedOnline
                 ElseIf tPayment.PaymentStatus = 1 Then
                     Return ePaymentstatus.Payed
-                ElseIf Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentMethodId) Then
+                ElseIf Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentType) Then
                     Return ePaymentstatus.UnpayedOnline
                 Else
                     Return ePaymentstatus.Unpayed

@@ -1515,11 +1515,11 @@ Public Class Objects
 
                     Dim _newPayment As New DataTypes.Booking.Payment
                     _newPayment.BookingGUID = _Booking.BookingGUID
-                    _newPayment.PaymentTypeId = PaymentId
+                    _newPayment.PaymentType = PaymentId
                     _newPayment.PaymentAmount = _Booking.Price
                     _newPayment.Save()
 
-                    Select Case _newPayment.PaymentTypeId
+                    Select Case _newPayment.PaymentType
                         Case PaymentTypesHandler.ePaymentType.Dibs
                             System.Web.HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) _
                                                                              & "/obstartdibs.system.htm?" _
@@ -1552,7 +1552,7 @@ Public Class Objects
         Try
             Dim tBooking As New DataTypes.Booking.Objects.Booking
 
-            tBooking = tBooking.Booking(False).Find(Function(n) _
+            tBooking = tBooking.BookingList(False).Find(Function(n) _
                                                     n.BookingGUID = BookingGUID)
 
             Dim tObject As New DataTypes.Booking.Objects.Objects
@@ -1633,7 +1633,7 @@ Public Class Objects
                    & "<th align=""left"">" & txt.Text(0, 10) & "</th><td>" _
                    & PriceString(tBooking.Price)
             Select Case tBooking.PaymentStatus
-                Case DataTypes.Booking.Objects.Booking.ePaymentstatus.PayedOnline, DataTypes.Booking.Objects.Booking.ePaymentstatus.PayedManuell
+                Case DataTypes.Booking.Objects.Booking.ePaymentstatus.PayedOnline, DataTypes.Booking.Objects.Booking.ePaymentstatus.Payed
                     myMail &= " (" & txt.Text(0, 129) & ")"
             End Select
             myMail &= "</td></tr>" & vbNewLine
@@ -1869,11 +1869,11 @@ Public Class Objects
                 iError = 20
 
                 Dim tBooking As New DataTypes.Booking.Objects.Booking
-                If Not tBooking.Booking(False).Exists(Function(n) n.BookingGUID = BookingGUID) Then
+                If Not tBooking.BookingList(False).Exists(Function(n) n.BookingGUID = BookingGUID) Then
                     'Show searchform
                     Return SearchForm
                 End If
-                tBooking = tBooking.Booking(False).Find(Function(n) n.BookingGUID = BookingGUID)
+                tBooking = tBooking.BookingList(False).Find(Function(n) n.BookingGUID = BookingGUID)
 
                 iError = 30
 

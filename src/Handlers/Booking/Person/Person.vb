@@ -520,7 +520,7 @@ Namespace Handlers.Booking.Person
                             If Not tPerson.ServiceList.Exists(Function(y) CInt(y) = tServiceId) Then Return ShowService
                             If tService.ServiceList.Exists(Function(n) n.Active And n.ServiceId = tServiceId) Then
                                 With tService.ServiceList.Find(Function(n) n.Active And n.ServiceId = tServiceId)
-                                    tServiceList.Add(.Self)
+                                    tServiceList.Add(tService.ServiceList.Find(Function(n) n.Active And n.ServiceId = tServiceId))
                                     tServiceTime += .Time
                                     tReservationBefore += .ReservationBefore
                                     tReservationAfter += .ReservationAfter

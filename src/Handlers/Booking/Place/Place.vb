@@ -354,7 +354,7 @@ Public Class Place
                                                                    .EndTime = DateStart.ToShortDateString & " " & mydetail.TimeTo.ToShortTimeString,
                                                                    .ServiceId = mydetail.ServiceId,
                                                                    .Places = mydetail.Places,
-                                                                   .Bookings = tBooking.Booking(False).FindAll(Function(n) n.SchemaId = mydetail.SchemaId And n.TimeFrom = DateStart.ToShortDateString & " " & mydetail.TimeFrom.ToShortTimeString).Select(Function(myBooking) myBooking.PlaceCount).Sum})
+                                                                   .Bookings = tBooking.BookingList(False).FindAll(Function(n) n.SchemaId = mydetail.SchemaId And n.TimeFrom = DateStart.ToShortDateString & " " & mydetail.TimeFrom.ToShortTimeString).Select(Function(myBooking) myBooking.PlaceCount).Sum})
                         End If
                     Next
                 End If
@@ -373,7 +373,7 @@ Public Class Place
                                                                .EndTime = mydetail.TimeTo,
                                                                .ServiceId = mydetail.ServiceId,
                                                                .Places = mydetail.Places,
-                                                               .Bookings = tBooking.Booking(False).FindAll(Function(n) n.SchemaId = mydetail.SchemaId And n.TimeFrom = mydetail.TimeFrom.ToShortDateString & " " & mydetail.TimeFrom.ToShortTimeString).Select(Function(myBooking) myBooking.PlaceCount).Sum})
+                                                               .Bookings = tBooking.BookingList(False).FindAll(Function(n) n.SchemaId = mydetail.SchemaId And n.TimeFrom = mydetail.TimeFrom.ToShortDateString & " " & mydetail.TimeFrom.ToShortTimeString).Select(Function(myBooking) myBooking.PlaceCount).Sum})
                     End If
                 Next
             End If
@@ -693,7 +693,7 @@ Public Class Place
 
                 StepNr = 200
                 'Check available
-                Dim MyPlaceCount As Integer = (New QuasaDex.DataTypes.Booking.Place.Booking).Booking(False).FindAll(Function(n) n.SchemaId = MyScedule And n.TimeFrom = MyTime).Select(Function(myBooking) myBooking.PlaceCount).Sum
+                Dim MyPlaceCount As Integer = (New QuasaDex.DataTypes.Booking.Place.Booking).BookingList(False).FindAll(Function(n) n.SchemaId = MyScedule And n.TimeFrom = MyTime).Select(Function(myBooking) myBooking.PlaceCount).Sum
                 Dim MyWarning As QuasaDex.Handlers.Booking.Person.Person.WarningMessage = QuasaDex.Handlers.Booking.Person.Person.WarningMessage.None
                 If Date.Now.AddMinutes(mySchema.ServiceData.BookMin) > MyTime OrElse (mySchema.ServiceData.BookMax > 0 AndAlso Date.Now.AddMinutes(mySchema.ServiceData.BookMax) < MyTime) Then
                     StepNr = 250
@@ -865,9 +865,9 @@ Public Class Place
                     Dim myPayemntTmp As PaymentTypesHandler = myPayments.Find(Function(n) n.PaymentId = PaymentId)
                     If myPayemntTmp.Price > 0 Then MyBooking.Price += myPayemntTmp.Price : MyBooking.Save(False)
 
-                    Dim MyBookingPayment As New DataTypes.Booking.Payment With {.BookingGUID = MyBooking.BookingGUID, .PaymentId = PaymentId, .PaymentAmount = MyBooking.Price}
+                    Dim MyBookingPayment As New DataTypes.Booking.Payment With {.BookingGUID = MyBooking.BookingGUID, .PaymentType = PaymentId, .PaymentAmount = MyBooking.Price}
                     MyBookingPayment.Save()
-                    Select Case MyBookingPayment.PaymentId
+                    Select Case MyBookingPayment.PaymentType
                         Case DataTypes.Booking.Payment.tPayment.Dibs : System.Web.HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/plstartdibs.system.htm?lang=" & _LanguageId & "&ismobile=" & _IsMobile.ToString.ToLower & "&bg=" & MyBooking.BookingGUID)
                     End Select
                 End If
@@ -889,7 +889,7 @@ Public Class Place
         Try
             StepNr = 10
             Dim MyBooking As New DataTypes.Booking.Place.Booking
-            MyBooking = MyBooking.Booking(False).Find(Function(n) n.BookingGUID = BookingGUID)
+            MyBooking = MyBooking.BookingList(False).Find(Function(n) n.BookingGUID = BookingGUID)
             Dim mySchema As New DataTypes.Booking.Place.Service
             mySchema = mySchema.ServiceList.Find(Function(n) n.ServiceId = MyBooking.SchemaData.ServiceId)
             Dim tText As New DataTypes.TextsStandard With {.LanguageId = _LanguageId}
@@ -928,7 +928,7 @@ Public Class Place
                 If MyBooking.Price > 0 Then
                     MyMailText &= "<tr><th align=""left"">" & tText.Text(0, 10) & "</th><td>" & PriceString(MyBooking.Price)
                     Select Case MyBooking.PaymentStatus
-                        Case DataTypes.Booking.Place.Booking.ePaymentstatus.PayedOnline, DataTypes.Booking.Place.Booking.ePaymentstatus.PayedOnSite
+                        Case DataTypes.Booking.Place.Booking.ePaymentstatus.PayedOnline, DataTypes.Booking.Place.Booking.ePaymentstatus.Payed
                             MyMailText &= " (" & tText.Text(0, 129) & ")"
                         Case Else
                     End Select
@@ -1057,8 +1057,8 @@ Public Class Place
 
                 StepNr = 20
                 Dim MyBooking As New DataTypes.Booking.Place.Booking
-                If MyBooking.Booking(False).Exists(Function(n) n.BookingGUID = BookingGUID) = False Then Return ShowService
-                MyBooking = MyBooking.Booking(False).Find(Function(n) n.BookingGUID = BookingGUID)
+                If MyBooking.BookingList(False).Exists(Function(n) n.BookingGUID = BookingGUID) = False Then Return ShowService
+                MyBooking = MyBooking.BookingList(False).Find(Function(n) n.BookingGUID = BookingGUID)
 
                 StepNr = 40
                 Dim mySchema As New DataTypes.Booking.Place.Schema
@@ -1126,8 +1126,8 @@ Public Class Place
         Try
             StepNr = 10
             Dim MyBooking As New DataTypes.Booking.Place.Booking
-            If MyBooking.Booking(False).Exists(Function(n) n.BookingId = BookingId) = False Then Return False
-            MyBooking = MyBooking.Booking(False).Find(Function(n) n.BookingId = BookingId)
+            If MyBooking.BookingList(False).Exists(Function(n) n.BookingId = BookingId) = False Then Return False
+            MyBooking = MyBooking.BookingList(False).Find(Function(n) n.BookingId = BookingId)
 
             StepNr = 20
             MyBooking.Delete()

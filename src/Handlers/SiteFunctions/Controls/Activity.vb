@@ -327,7 +327,7 @@ Public Class Activity
                 R.GetType.GetProperty("LanguageId").SetValue(R, _LanguageId, Nothing)
                 R.GetType.GetProperty("Category").SetValue(R, A.Categories, Nothing)
                 R.GetType.GetProperty("Activity").SetValue(R, Post, Nothing)
-                R.GetType.GetProperty("TextControl").SetValue(R, (New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile})(Post.TextId, False), Nothing)
+                R.GetType.GetProperty("TextControl").SetValue(R, (New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile})(Post.Post, False), Nothing)
                 R.GetType.GetProperty("DateDisplay").SetValue(R, A.DateDisplay, Nothing)
                 ReturnValue.Controls.Add(R)
 

@@ -656,7 +656,7 @@ Public Class Forum
                     PostList.AddRange(Row.Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And n.ParentId = Row.PostId))
                     ' Any other sort setting keeps the order of the source list.
                     Select Case ForumAdmin.ReplysSortBy
-                        Case QuasaDex.DataTypes.SiteFunctions.Forum.tReplysSortBy.Latest
+                        Case QuasaDex.DataTypes.SiteFunctions.Forum.tReplysSortBy.Descending
                             PostList.Sort(Function(a, b)
                                               Return b.DatePost.CompareTo(a.DatePost)
                                           End Function)
@@ -806,7 +806,7 @@ Public Class Forum
             ' Required lengths: an anonymous name needs at least 2 characters, the title at least
             ' 1 and the text at least 5. For example, a text of "Hi!" (3 characters) is rejected.
             ' Or is used, so every Length is read and Title and Text must not be Nothing.
-            If (tPost.LoginGUID.Length = 0 And tPost.Name.Length < 2) Or tPost.Title.Length < 1 Or tPost.Text.Length < 5 Then
+            If (tPost.LoginGUID.Length = 0 And tPost.Name.Length < 2) Or tPost.Title.Length < 1 Or tPost.Post.Length < 5 Then
                 Throw New Exception(New ErrorHandler().FieldDataMissing)
             End If
 

@@ -200,7 +200,7 @@ Public Class Gallery
                 Dim uscControl As New System.Web.UI.UserControl
 
                 Select Case ctSettings.TypeId
-                    Case QuasaDex.DataTypes.SiteFunctions.Gallery.Settings.tTypeId.FancyBox01
+                    Case QuasaDex.DataTypes.SiteFunctions.Gallery.Settings.tTypeId.FancyBox
 
                         intLocation = 510
 

@@ -66,7 +66,7 @@ Namespace Handlers.SiteFunctions.Controls
                     If Me.Username.Length > 0 Then
                         tPos = 100
                         _GlobalData.jQuery = True
-                        _GlobalData.instagram_3dg = True
+                        _GlobalData.instagram_zenvelio = True
 
                         tPos = 110
                         ' Example: Resolution 320 gives "resolution: 2"; 0 omits it.

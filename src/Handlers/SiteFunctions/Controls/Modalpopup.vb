@@ -56,7 +56,7 @@ Namespace Handlers.SiteFunctions.Controls
 
                     Dim Contents As New TextHandler()
                     Contents.GlobalData = _GlobalData
-                    ContentDiv.Controls.Add(Contents.Placeholder(Popup.Contents))
+                    ContentDiv.Controls.Add(Contents.Text(Popup.Contents))
 
                     Dim EndDiv As New Literal()
                     EndDiv.Text = "</div>"

@@ -241,9 +241,9 @@ Namespace Handlers.SiteFunctions.Controls
                     ' other combination renders a plain-text teaser.
                     If _ShowAll AndAlso Not _RemoveHTML Then
                         If _RemoveLineBrake Then
-                            Post._Post = TextHandler.PageControl(Functions3DG.Conversion.RemoveLineBrakes(BrakeText(NewsBlogItem.Post)), False)
+                            Post._Post = TextHandler.Text(Functions3DG.Conversion.RemoveLineBrakes(BrakeText(NewsBlogItem.Post)), False)
                         Else
-                            Post._Post = TextHandler.PageControl(BrakeText(NewsBlogItem.Post), False)
+                            Post._Post = TextHandler.Text(BrakeText(NewsBlogItem.Post), False)
                         End If
                     Else
                         ' This overwrites the instance field, not a local, so CharsNumber reads 0
@@ -402,9 +402,9 @@ Namespace Handlers.SiteFunctions.Controls
                         ' A single post shows the whole text with break markers removed. The list
                         ' view cuts at the first marker and links to the post.
                         If _PostId > 0 Then
-                            Post._Post = TextHandler.PageControl(BrakeText(NewsBlogItem.Post, , True), False)
+                            Post._Post = TextHandler.Text(BrakeText(NewsBlogItem.Post, , True), False)
                         Else
-                            Post._Post = TextHandler.PageControl(BrakeText(NewsBlogItem.Post, NewsBlogItem.URLlink(_IsMobile)), False)
+                            Post._Post = TextHandler.Text(BrakeText(NewsBlogItem.Post, NewsBlogItem.URLlink(_IsMobile)), False)
                         End If
 
                         If NewsBlogItem.Share Then

@@ -178,7 +178,7 @@ Namespace Handlers.SiteFunctions.Controls
             Dim iStep As Integer = 0
             Try
                 iStep = 10
-                Dim oControl As New Control
+                Dim oControl As New System.Web.UI.Control
                 Dim LoginRegOnSite As Boolean = False
                 Dim InfoText As String = ""
                 Dim TextHandler As New TextsStandard : TextHandler.LanguageId = _LanguageId
@@ -239,7 +239,7 @@ Namespace Handlers.SiteFunctions.Controls
                         iStep = 210
                         Dim WebshopSettings As New DataTypes.Webshop.Settings(True)
                         iStep = 220
-                        If WebshopSettings.Type = DataTypes.Webshop.Settings.tType.Normal Or WebshopSettings.Type = DataTypes.Webshop.Settings.tType.AllowLogin Or WebshopSettings.Type = DataTypes.Webshop.Settings.tType.Reseller Then
+                        If WebshopSettings.Type = DataTypes.Webshop.Settings.tType.Normal Or WebshopSettings.Type = DataTypes.Webshop.Settings.tType.MixShop Or WebshopSettings.Type = DataTypes.Webshop.Settings.tType.Reseller Then
                             InfoText = TextHandler.Text(0, 55)
                             _FromFunction = DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller
                         End If
@@ -359,7 +359,7 @@ Namespace Handlers.SiteFunctions.Controls
                             _GlobalData.jQuery = True
                             If MemType = PasswordProtection.tMemType.Register AndAlso LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, 0) = True Then MemType = PasswordProtection.tMemType.Settings
 
-                            Dim SettingsBox As New Control
+                            Dim SettingsBox As New System.Web.UI.Control
 
                             Dim SettingsControl As New UserControl
                             SettingsControl = Me.LoadControl("~/UserControls/Login/User/Settings/Settings1/Settings1.ascx")

@@ -122,7 +122,7 @@ Public Class Slider
           panelHtml.Style.Add("width", "100%")
           panelHtml.Style.Add("height", "100%")
 
-          panelHtml.Controls.Add(eTextHandling.SimpleText(rowPanel.InnerHTML))
+          panelHtml.Controls.Add(eTextHandling.Text(rowPanel.InnerHTML))
           ' The wrapper is placed by absolute px offsets set per panel. With TextFloatRows 0 no
           ' float text is rendered, even if TextFloat has data.
           If liSlider.TextFloatRows > 0 Then

@@ -112,7 +112,7 @@ Namespace Handlers.SiteFunctions.Controls
           vidx = 520
           sctextinsert = sctextinsert.TextInsertList.Find(Function(n) n.TextInsertId = _TextInsertId)
           vidx = 530
-          Return New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile}.GetText(sctextinsert.Text, False)
+          Return New TextHandler With {.GlobalData = _GlobalData, .IsMobile = _IsMobile}.Text(sctextinsert.Text, False)
 
         Catch ex As Exception
           Throw New Exception("Unable to display control (Handlers.SiteFunctions.Controls.TextInsert.InsertControl) [" & vidx & "] " & ex.Message, ex)

@@ -367,7 +367,7 @@ Namespace Handlers.Webshop.Controls
                 errLoc = 10
                 ' Resellers keep products that ordinary visitors would lose, when their own
                 ' category or product access list grants them.
-                If (New LoginHandler())(SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
+                If (New LoginHandler())(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller, 0) Then
                     'Check by reseller settings
                     errLoc = 100
                     Dim current = New DataTypes.Webshop.Reseller().Resellers.Find(Function(n) n.LoginGUID = New LoginHandler().GetUserGUID)

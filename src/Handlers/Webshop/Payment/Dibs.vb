@@ -752,10 +752,10 @@ Namespace Handlers.Webshop.Payment
 
                     Step_ = 200
                     Dim MyPayment As DataTypes.Booking.Payment = New DataTypes.Booking.Payment().PaymentList.Find(Function(n) n.BookingGUID = MyBookingGUID)
-                    MyPayment.PaymentStatus = DataTypes.Booking.Payment.tPaymentStatus.Payed
+                    MyPayment.PaymentStatus = DataTypes.Webshop.Order.tPaymentStatus.Payed
 
                     MyPayment.Transact = Transaction
-                    MyPayment.TransactStatus = DataTypes.Booking.Payment.tTransactStatus.Payed
+                    MyPayment.TransactStatus = DataTypes.Webshop.Order.tTransactStatus.Payed
                     MyPayment.TransactCardtype = If(Test = True, "TEST - ", "") & cardTypeName
                     MyPayment.Save()
 

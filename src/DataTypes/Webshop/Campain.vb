@@ -57,6 +57,12 @@ Public Class Campain
 
 #Region "Functions"
 
+    ''' <summary>
+    ''' True while today lies between the campaign's DateStart and DateEnd (both inclusive).
+    ''' </summary>
+    Public Function CampainIsValid(ByVal c As Campain) As Boolean
+        Return c.DateStart <= Date.Now AndAlso Date.Today <= c.DateEnd
+    End Function
 #End Region
 
 #Region "Shared Functions"

@@ -63,6 +63,17 @@ Namespace DataTypes.Webshop
 		Sub New()
 			Call (New Functions.Control).CheckCache()
 		End Sub
+		''' <summary>
+		''' Carrier delivery types: the system DeliveryId (below 1000) that Delivery holds.
+		''' </summary>
+		Public Enum tDeliveryType
+			Postnord = 1
+			Bring = 2
+			Instabox = 3
+			Schenker = 4
+			FedEx = 5
+			HTDThreeSix = 6
+		End Enum
 		Public Enum tPaymentStatus
 			UnPayed = 0
 			Payed = 1

@@ -136,7 +136,7 @@ Partial Public Class CheckOutHandler
                         tReturn = 270
                         Dim tCampainData As New QuasaDex.DataTypes.Webshop.Campain()
                         tReturn = 280
-                        If tCampainData.CampainList.Exists(AddressOf tCampainData.CampainIsValid) Then
+                        If tCampainData.CampainList.Exists(Function(n) n.CampainId = tOrder.Campain AndAlso tCampainData.CampainIsValid(n)) Then
                             tReturn = 290
                             tCampainData = tCampainData.CampainList.Find(Function(n) n.CampainId = tOrder.Campain)
                             tReturn = 300

@@ -116,12 +116,12 @@ Namespace Handlers.Webshop
 				If tCampainLimit.CampainLimitsList.Exists(Function(n) n.CampainId = tOrder.Campain) Then
 					'Villkor för antal...
 					err_position = 100
-					For Each tRow As ShoppingCartHandler.cartdata In cartRows.FindAll(Function(n) n.CampainAllows = True)
+					For Each tRow As ShoppingCartHandler.cartdata In cartRows.FindAll(Function(n) tCampainLimit.CampainLimitsList.Exists(Function(l) l.CampainId = tOrder.Campain AndAlso ((l.ProductId > 0 AndAlso (l.ProductId = n.ProductId OrElse l.ProductId = n.MainId)) OrElse (l.CategoryId > 0 AndAlso l.CategoryId = n.CategoryId))))
 						err_position = 110
 						Select Case tCampain.Type
 							Case DataTypes.Webshop.Campain.CampainType.Procent
 								err_position = 150
-								' Only rows with CampainAllows count. Example: 10 percent on a row
+								' Only rows the campaign's limits name count. Example: 10 percent on a row
 								' priced 200 adds 20.
 								fCampainDiscount += tRow.PriceActual * (tCampain.Discount / 100)
 							Case DataTypes.Webshop.Campain.CampainType.Kronor

@@ -709,32 +709,32 @@ Public Class Place
                 StepNr = 300
                 Dim MyCountries As New List(Of DataTypes.Country)
                 Dim MyCountriesTmp As New DataTypes.Country
-                If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.Sweden) Then
+                If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.Sweden) Then
                     StepNr = 310
                     MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.CountryId = 43))
                 Else
                     StepNr = 320
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.Europe) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.Europe) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.Europe))
                     End If
 
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.Africa) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.Africa) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.Africa))
                     End If
 
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.Asia) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.Asia) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.Asia))
                     End If
 
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.NorthAmerica) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.NorthAmerica) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.NorthAmerica))
                     End If
 
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.SouthAmerica) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.SouthAmerica) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.SouthAmerica))
                     End If
 
-                    If tSettings.IsContinentActive(DataTypes.Booking.Settings.tContinent.Oceania) Then
+                    If tSettings.IsSellToContinent(DataTypes.Booking.Settings.tContinent.Oceania) Then
                         MyCountries.AddRange(MyCountriesTmp.Countries.FindAll(Function(n) n.Active And n.ContinentId = DataTypes.Country.tContinent.Oceania))
                     End If
                 End If

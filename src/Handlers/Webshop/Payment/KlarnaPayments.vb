@@ -216,6 +216,27 @@ Public Class KlarnaPayments
         End Try
     End Function
 
+    ''' <summary>
+    ''' Opens a Klarna Payments credit session for the temp order, with the amounts and lines of
+    ''' GetKlarnaCreateOrderRequest, and keeps its id and client token. Returns False when no request
+    ''' can be built or Klarna refuses; the reason is then in KlarnaError.
+    ''' </summary>
+    Protected Friend Function CreatePaymentSession(tOrder As DataTypes.Webshop.Order) As Boolean
+        Try
+            Dim data As PaymentOrder = GetKlarnaCreateOrderRequest(tOrder)
+            If data Is Nothing Then Return False
+            Dim klarna As New Global.Klarna.Rest.Core.Klarna(tKlarnaPayments.Eid, tKlarnaPayments.Key, KlarnaEnvironment, "")
+            Dim session As New PaymentCreditSession With {.PurchaseCountry = data.PurchaseCountry, .PurchaseCurrency = data.PurchaseCurrency, .Locale = data.Locale, .OrderAmount = data.OrderAmount, .OrderTaxAmount = data.OrderTaxAmount, .OrderLines = data.OrderLines}
+            Dim response = Task.Run(Function() klarna.Payment.CreateCreditSession(session)).Result
+            _KlarnaSessionID = response.SessionId
+            _KlarnaClientToken = response.ClientToken
+            Return Not String.IsNullOrEmpty(_KlarnaSessionID)
+        Catch ex As Exception
+            _KlarnaError = ex.Message
+            Return False
+        End Try
+    End Function
+
 #End Region
 
 #Region "Start Payment"

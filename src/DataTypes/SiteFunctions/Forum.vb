@@ -70,7 +70,7 @@ Namespace DataTypes.SiteFunctions
             End Set
         End Property
 
-        Protected Friend ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
+        Protected Friend Default ReadOnly Property PageFind(ByVal IsMobile As Boolean) As Integer
             Get
                 ' A mobile request falls back to the desktop page when no mobile page is set
                 ' (ShowOnPageMobile 0).
@@ -490,10 +490,15 @@ Namespace DataTypes.SiteFunctions
                     End If
                 End Get
             End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
+                End Get
+            End Property
 
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 
@@ -526,7 +531,7 @@ Namespace DataTypes.SiteFunctions
 
             Public ReadOnly Property AddPostUrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(AddPostUrl(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(AddPostUrl(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 
@@ -896,9 +901,14 @@ Namespace DataTypes.SiteFunctions
                     End If
                 End Get
             End Property
+            Default Public ReadOnly Property Item(ByVal IsMobile As Boolean) As String
+                Get
+                    Return Url(IsMobile)
+                End Get
+            End Property
             Public ReadOnly Property UrlLink(Optional ByVal IsMobile As Boolean = False) As String
                 Get
-                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), General.TopLevelExtensions)
+                    Return Functions3DG.Conversion.UrlLinkFix(Url(IsMobile), AppInfo.TopLevelExtensions)
                 End Get
             End Property
 

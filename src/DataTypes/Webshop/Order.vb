@@ -63,6 +63,17 @@ Namespace DataTypes.Webshop
 		Sub New()
 			Call (New Functions.Control).CheckCache()
 		End Sub
+		''' <summary>
+		''' Carrier delivery types: the system DeliveryId (below 1000) that Delivery holds.
+		''' </summary>
+		Public Enum tDeliveryType
+			Postnord = 1
+			Bring = 2
+			Instabox = 3
+			Schenker = 4
+			FedEx = 5
+			HTDThreeSix = 6
+		End Enum
 		Public Enum tPaymentStatus
 			UnPayed = 0
 			Payed = 1
@@ -782,6 +793,11 @@ Namespace DataTypes.Webshop
 					ReturnList = (New OrderDetail With {.OrderId = _OrderId, .LanguageId = OverrideLanguageId}).OrderDetailList
 				End If
 				Return ReturnList
+			End Get
+		End Property
+		Default Public ReadOnly Property Item(LanguageId As Integer) As List(Of OrderDetail)
+			Get
+				Return OrderDetailList(LanguageId)
 			End Get
 		End Property
 		''' <summary>

@@ -84,18 +84,18 @@ Namespace Handlers.Webshop
                         If ti <> "finished" Then
                             ' Payment ids 16 and 17 ignore the step parameter and render the
                             ' provider's own checkout instead of the step flow.
-                            If tOrder.PaymentId = 16 OrElse tOrder.PaymentId = 17 Then
+                            If tOrder.Payment = 16 OrElse tOrder.Payment = 17 Then
                                 icnt = 30
 
                                 ' Id 16 embeds PaysonCheckout2, which is given this page and the
                                 ' shared GlobalData.
-                                If tOrder.PaymentId = 16 Then
+                                If tOrder.Payment = 16 Then
                                     Dim ph As New PaysonCheckout2(Me) With {
                                         .GlobalData = _GlobalData
                                     }
                                     oControl.Controls.Add(ph.CheckoutControl)
 
-                                ElseIf tOrder.PaymentId = 17 Then
+                                ElseIf tOrder.Payment = 17 Then
 
                                     'Klarna - under construction
 
@@ -202,8 +202,8 @@ Namespace Handlers.Webshop
                                                 'Bank/Faktura
                                                 icnt = 290
                                                 ' Any type not listed goes straight to
-                                                ' Confirmation(False), with no inline payment step.
-                                                oControl.Controls.Add(Confirmation(False))
+                                                ' Finish(False), with no inline payment step.
+                                                oControl.Controls.Add(Finish(False))
                                         End Select
 
                                     Case "finished"
@@ -211,7 +211,7 @@ Namespace Handlers.Webshop
 
                                             Dim sOrderGuid As String = Web.HttpContext.Current.Request.QueryString("og")
 
-                                            Dim iPaymentId As Integer = tOrder.PaymentId
+                                            Dim iPaymentId As Integer = tOrder.Payment
                                             tOrder.ClearOrderListVariables()
 
                                             If tOrder.OrderList.Exists(Function(n As DataTypes.Webshop.Order)
@@ -221,7 +221,7 @@ Namespace Handlers.Webshop
                                                 tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                    Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                End Function)
-                                                oControl.Controls.Add(Confirmation(True))
+                                                oControl.Controls.Add(Finish(True))
 
                                             ElseIf iPaymentId = 16 Then
                                                 If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)
@@ -246,7 +246,7 @@ Namespace Handlers.Webshop
                                                     tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                        Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                    End Function)
-                                                    oControl.Controls.Add(Confirmation(True))
+                                                    oControl.Controls.Add(Finish(True))
                                                 Else
 
                                                     If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)
@@ -295,7 +295,7 @@ Namespace Handlers.Webshop
                                                     tOrder = tOrder.OrderList.Find(Function(n As DataTypes.Webshop.Order)
                                                                                        Return n.OrderGuid.ToLower = sOrderGuid.ToLower
                                                                                    End Function)
-                                                    oControl.Controls.Add(Confirmation(True))
+                                                    oControl.Controls.Add(Finish(True))
                                                 Else
 
                                                     If tOrder.TempOrderList.Exists(Function(n As DataTypes.Webshop.Order)

@@ -288,7 +288,7 @@ Partial Public Class CheckOutHandler
 
                 ' The writer writes straight to the output stream as UTF-8. It must be closed at
                 ' the end, or the last part of the document may not be sent.
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 iStep = 50
 
@@ -446,9 +446,9 @@ Partial Public Class CheckOutHandler
                 ' The temp order is tied to the cart by its Reference, which holds the cart GUID.
                 ' Without a temp order for this cart there is nothing to fill in, so the request
                 ' fails.
-                If tOrder.TempOrderList.Exists(Function(n) n.Reference = iCartGuid) Then
+                If tOrder.TempOrderList.Exists(Function(n) n.OrderGuid = iCartGuid) Then
                     iStep = 120
-                    tOrder = tOrder.TempOrderList.Find(Function(n) n.Reference = iCartGuid)
+                    tOrder = tOrder.TempOrderList.Find(Function(n) n.OrderGuid = iCartGuid)
                 Else
                     Throw New Exception("Can't find temp order!")
                 End If
@@ -480,7 +480,7 @@ Partial Public Class CheckOutHandler
 
                 context.Response.ContentType = "application/xml"
 
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 xmlWrt.WriteStartElement("getaddress_klarna")
 
@@ -583,9 +583,9 @@ Partial Public Class CheckOutHandler
                 iCartGuid = New ShoppingCartHandler().CartGuid
 
                 iStep = 110
-                If tOrder.TempOrderList.Exists(Function(n) n.Reference = iCartGuid) Then
+                If tOrder.TempOrderList.Exists(Function(n) n.OrderGuid = iCartGuid) Then
                     iStep = 120
-                    tOrder = tOrder.TempOrderList.Find(Function(n) n.Reference = iCartGuid)
+                    tOrder = tOrder.TempOrderList.Find(Function(n) n.OrderGuid = iCartGuid)
                 Else
                     Throw New Exception("Can't find temp order!")
                 End If
@@ -607,7 +607,7 @@ Partial Public Class CheckOutHandler
 
                 context.Response.ContentType = "application/xml"
 
-                Dim xmlWrt As New Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
+                Dim xmlWrt As New System.Xml.XmlTextWriter(context.Response.OutputStream, System.Text.Encoding.UTF8)
                 xmlWrt.WriteStartDocument()
                 ' The root element is always written empty, whatever the number looked up.
                 xmlWrt.WriteStartElement("getaddress_handelsbanken")

@@ -77,7 +77,7 @@ Namespace Handlers.Webshop
 				Dim tCampain As New DataTypes.Webshop.Campain
 
 				'Kolla om kamapgnkoden finns i listan...
-				If tCampain.CampainList.Exists(Function(n) n.CampainCode = CampainCode) = False Then
+				If tCampain.CampainList.Exists(Function(n) n.Code = CampainCode) = False Then
 					'Kampangnkoden fanns inte...
 					If tOrder.Campain > 0 Then
 						'Men verkar ha varit satt, nolla nu...
@@ -87,7 +87,7 @@ Namespace Handlers.Webshop
 					Return False
 				End If
 
-				tOrder.Campain = tCampain.CampainList.Find(Function(n) n.CampainCode = CampainCode).CampainId
+				tOrder.Campain = tCampain.CampainList.Find(Function(n) n.Code = CampainCode).CampainId
 				tOrder.TempSave()
 				Return True
 
@@ -116,12 +116,12 @@ Namespace Handlers.Webshop
 				If tCampainLimit.CampainLimitsList.Exists(Function(n) n.CampainId = tOrder.Campain) Then
 					'Villkor för antal...
 					err_position = 100
-					For Each tRow As ShoppingCartHandler.cartdata In cartRows.FindAll(Function(n) n.CampainAllows = True)
+					For Each tRow As ShoppingCartHandler.cartdata In cartRows.FindAll(Function(n) tCampainLimit.CampainLimitsList.Exists(Function(l) l.CampainId = tOrder.Campain AndAlso ((l.ProductId > 0 AndAlso (l.ProductId = n.ProductId OrElse l.ProductId = n.MainId)) OrElse (l.CategoryId > 0 AndAlso l.CategoryId = n.CategoryId))))
 						err_position = 110
 						Select Case tCampain.Type
 							Case DataTypes.Webshop.Campain.CampainType.Procent
 								err_position = 150
-								' Only rows with CampainAllows count. Example: 10 percent on a row
+								' Only rows the campaign's limits name count. Example: 10 percent on a row
 								' priced 200 adds 20.
 								fCampainDiscount += tRow.PriceActual * (tCampain.Discount / 100)
 							Case DataTypes.Webshop.Campain.CampainType.Kronor
@@ -199,7 +199,7 @@ Namespace Handlers.Webshop
 						' appended last.
 						If tOrder.AdditionalFieldsData.Length > 0 Then
 							Dim strAddition As String = ""
-							For Each tF As AdditionalFields.AddtionalFieldsWithValues In tOrder.AdditionalFieldsDataList
+							For Each tF As DataTypes.Webshop.AdditionalFields.AddtionalFieldsWithValues In tOrder.AdditionalFieldsDataList
 								If tF.FieldsId <> CInt(Field) Then
 									' Each kept pair ends with "|", so the appended pair needs no
 									' leading separator. Example: "3¤a|5¤b" with field 5 set to

@@ -208,7 +208,7 @@ Partial Public Class ProductHandler
     Private ReadOnly Property IsAttributeInAlternativeProducts(AttributeId As Integer, Optional AttributeText As String = "") As Boolean
         Get
             If HasAlternativeProducts Then
-                If ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.Id = AttributeId)) Then
+                If ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.AttributeId = AttributeId)) Then
                     ' Without a text, the check is whether any alternative uses the attribute at
                     ' all.
                     If AttributeText.Length = 0 Then
@@ -216,7 +216,7 @@ Partial Public Class ProductHandler
                     Else
                         ' Stored alternative attribute values are compared in HTML-encoded form,
                         ' so the option text "A&B" matches a stored "A&amp;B".
-                        Return ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.Id = AttributeId And CBool(x.Attribute = HttpUtility.HtmlEncode(AttributeText))))
+                        Return ThisProduct.AlternativeProductsList.Exists(Function(n) n.AttributeList.Exists(Function(x) x.AttributeId = AttributeId And CBool(x.AttributeText = HttpUtility.HtmlEncode(AttributeText))))
                     End If
                 End If
             End If
@@ -371,7 +371,7 @@ Partial Public Class ProductHandler
                     ' Only this product's own images are listed, so a variant image id not among
                     ' them is skipped by the grep below.
                     For Each oProductImage As DataTypes.Webshop.ProductImage In ThisProduct.ProductImages
-                        sJS &= "ProductImageList.push({id: " & oProductImage.Id & ", text: '" & If(oProductImage.ProductImageTexts.Exists(Function(n) n.Language = _LanguageId), oProductImage.ProductImageTexts.Find(Function(n) n.Language = _LanguageId).Text, "") & "', master: '" & get_imageByType(oProductImage, tImageType.Full) & "', main: '" & get_imageByType(oProductImage, tImageType.Base) & "', tiny: '" & get_imageByType(oProductImage, tImageType.Tiny) & "'});" & vbNewLine
+                        sJS &= "ProductImageList.push({id: " & oProductImage.Id & ", text: '" & If(oProductImage.ProductImageTexts.Exists(Function(n) n.Language = _LanguageId), oProductImage.ProductImageTexts.Find(Function(n) n.Language = _LanguageId).Text, "") & "', master: '" & imageByType(oProductImage, tImageType.Full) & "', main: '" & imageByType(oProductImage, tImageType.Base) & "', tiny: '" & imageByType(oProductImage, tImageType.Tiny) & "'});" & vbNewLine
                     Next
 
                     ' The container ids cleared here and filled in AddImageToList must match the

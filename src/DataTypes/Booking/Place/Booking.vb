@@ -318,11 +318,11 @@ Namespace DataTypes.Booking.Place
                 Dim tPayment As Payment = PaymentData
                 If tPayment Is Nothing Then
                     Return ePaymentstatus.None
-                ElseIf tPayment.PaymentStatus = 1 AndAlso Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentMethodId) Then
+                ElseIf tPayment.PaymentStatus = 1 AndAlso Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentType) Then
                     Return ePaymentstatus.PayedOnline
                 ElseIf tPayment.PaymentStatus = 1 Then
                     Return ePaymentstatus.Payed
-                ElseIf Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentMethodId) Then
+                ElseIf Payment.OnlinePayments.Exists(Function(n) n = tPayment.PaymentType) Then
                     Return ePaymentstatus.UnpayedOnline
                 Else
                     Return ePaymentstatus.Unpayed
@@ -429,6 +429,11 @@ Namespace DataTypes.Booking.Place
                 Finally
                     tData.objConn.Close()
                 End Try
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(ByVal OverridePaymentCheck As Boolean) As List(Of Booking)
+            Get
+                Return BookingList(OverridePaymentCheck)
             End Get
         End Property
         '############################################################

@@ -520,7 +520,7 @@ Namespace Handlers.Booking.Person
                             If Not tPerson.ServiceList.Exists(Function(y) CInt(y) = tServiceId) Then Return ShowService
                             If tService.ServiceList.Exists(Function(n) n.Active And n.ServiceId = tServiceId) Then
                                 With tService.ServiceList.Find(Function(n) n.Active And n.ServiceId = tServiceId)
-                                    tServiceList.Add(.Self)
+                                    tServiceList.Add(tService.ServiceList.Find(Function(n) n.Active And n.ServiceId = tServiceId))
                                     tServiceTime += .Time
                                     tReservationBefore += .ReservationBefore
                                     tReservationAfter += .ReservationAfter
@@ -958,6 +958,11 @@ Namespace Handlers.Booking.Person
                 Catch ex As Exception
                     Throw New Exception("Unable to open cancellation (Handlers.Booking.Person.Person.Cancellation) [" & MyPoint & "] " & ex.Message, ex)
                 End Try
+            End Get
+        End Property
+        Default Protected Friend ReadOnly Property Item(ByVal BookingGUID As String, Optional ByVal OverrideStopError As Boolean = False) As Web.UI.Control
+            Get
+                Return Cancellation(BookingGUID, OverrideStopError)
             End Get
         End Property
 

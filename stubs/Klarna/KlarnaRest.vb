@@ -33,6 +33,11 @@ Namespace Klarna.Rest.Core
             Return Send(Of Model.PaymentCreditSession)(HttpMethod.Get, "payments/v1/sessions/" & Uri.EscapeDataString(sessionId), Nothing)
         End Function
 
+        ''' <summary>POST payments/v1/sessions.</summary>
+        Public Function CreateCreditSession(session As Model.PaymentCreditSession) As Task(Of Model.PaymentCreditSession)
+            Return Send(Of Model.PaymentCreditSession)(HttpMethod.Post, "payments/v1/sessions", session)
+        End Function
+
         ''' <summary>POST payments/v1/authorizations/{token}/order.</summary>
         Public Function CreateOrder(authorizationToken As String, order As Model.PaymentOrder) As Task(Of Model.PaymentOrderResponse)
             Return Send(Of Model.PaymentOrderResponse)(HttpMethod.Post, "payments/v1/authorizations/" & Uri.EscapeDataString(authorizationToken) & "/order", order)
@@ -105,6 +110,12 @@ Namespace Klarna.Rest.Core.Model
     Public Class PaymentCreditSession
         Public Property SessionId As String
         Public Property ClientToken As String
+        Public Property PurchaseCountry As String
+        Public Property PurchaseCurrency As String
+        Public Property Locale As String
+        Public Property OrderAmount As Integer?
+        Public Property OrderTaxAmount As Integer?
+        Public Property OrderLines As List(Of OrderLine)
     End Class
 
     Public Class PaymentOrderResponse

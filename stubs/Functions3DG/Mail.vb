@@ -90,12 +90,16 @@ Namespace Functions3DG.Mail
         Public Function SendMail() As Boolean
             Try
                 Dim acc As SMTP = If(UseSystemAddress OrElse SMTP_Account Is Nothing, SystemAccount(), SMTP_Account)
+                ' web.config <system.net><mailSettings><smtp>: its from address and pickup folder are applied here too (Mono's SmtpClient ignores them).
+                Dim cfg = TryCast(System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Configuration.SmtpSection)
                 Using msg As New MailMessage()
-                    If Not String.IsNullOrEmpty(acc.Address) Then msg.From = New MailAddress(acc.Address, If(FromName, ""))
+                    Dim from As String = If(String.IsNullOrEmpty(acc.Address) AndAlso cfg IsNot Nothing, cfg.From, acc.Address)
+                    If Not String.IsNullOrEmpty(from) Then msg.From = New MailAddress(from, If(FromName, ""))
                     For Each a As MailAddress In ToMail : msg.To.Add(a) : Next
                     For Each a As MailAddress In ToMailCC : msg.CC.Add(a) : Next
                     For Each a As MailAddress In _BCC : msg.Bcc.Add(a) : Next
                     For Each a As MailAddress In _ReplyTo : msg.ReplyToList.Add(a) : Next
+                    If _ReplyTo.Count > 0 Then msg.Headers("Reply-To") = _ReplyTo.ToString ' Mono writes no Reply-To from ReplyToList
                     msg.Subject = Subject
                     msg.SubjectEncoding = Encoding.UTF8
                     msg.Body = If(AddHTML, TaggFixedMessage(), Message)
@@ -111,6 +115,10 @@ Namespace Functions3DG.Mail
                         If Not String.IsNullOrEmpty(acc.Server) Then
                             client.EnableSsl = acc.SSL
                             If Not String.IsNullOrEmpty(acc.Account) Then client.Credentials = New NetworkCredential(acc.Account, acc.Password)
+                        End If
+                        If cfg IsNot Nothing AndAlso cfg.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                            client.DeliveryMethod = cfg.DeliveryMethod
+                            client.PickupDirectoryLocation = cfg.SpecifiedPickupDirectory.PickupDirectoryLocation
                         End If
                         client.Send(msg)
                     End Using

@@ -65,7 +65,7 @@ Namespace HttpHandlers
 
             ' Categories and products are listed only on non-mobile sites with the webshop
             ' function enabled.
-            If Not Me.isMobile AndAlso New DataTypes.Settings.SiteFunctions(False).IsFunctionAllowed(DataTypes.Settings.SiteFunctions.tFunctionType.Webshop) Then
+            If Not Me.isMobile AndAlso New DataTypes.Settings.SiteFunctions(False).IsFunctionAllowed(SiteFunctionType.Webshop) Then
                 For Each c In New DataTypes.Webshop.Category().Categories
                     For Each ct In c.CategoryTexts.FindAll(Function(n) n.Name.Length > 0)
                         writer.WriteStartElement("url")

@@ -69,6 +69,13 @@ Namespace DataTypes.Booking
             Member = 2
         End Enum
 
+        ''' <summary>The booking function ids IsFunctionAllowed checks.</summary>
+        Public Enum tFunction
+            Objects = 1
+            PersonTime = 2
+            Place = 3
+        End Enum
+
         Public Enum tValidatePno
             No = 0
             Yes = 1

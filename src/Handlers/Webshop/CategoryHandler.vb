@@ -199,7 +199,7 @@ Public Class CategoryHandler
 
                 ' Without the Search function there is no filter panel and no wfiltr, and the
                 ' alphabet links fall back to their plain hrefs.
-                If tShopSettings.IsFunctionAllowed(DataTypes.Webshop.Settings.tSettings.Search) Then
+                If tShopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.ProductSearch) Then
                     myControl.Controls.Add(FilterControl)
                 End If
 

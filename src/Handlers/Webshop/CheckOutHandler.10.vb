@@ -206,7 +206,7 @@ Namespace Handlers.Webshop
                             ' entry.
                             Dim VatAmount As Integer = 25 '25%
 
-                            If BaseCheckout.tSettings.IsFunctionAllowed(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.CustomerSpecificVat) Then
+                            If BaseCheckout.tSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.OrderVatPerCountry) Then
 
                                 intDebug = 360
                                 Dim objVatPerCountry As New VatPerCountry

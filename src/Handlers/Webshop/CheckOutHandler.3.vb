@@ -278,7 +278,7 @@ Namespace Handlers.Webshop
 
                     'Invoiceaddress
                     tlastStep = 700
-                    If tSettings.IsFunctionAllowed([Function].InvoiceAddress) Then
+                    If tSettings.IsFunctionAllowed(tFunction.InvoiceAddress) Then
                         tlastStep = 710
                         tControl.GetType.GetProperty("InvoiceAddress").SetValue(tControl, InvoiceAddressControl, Nothing)
                     End If

@@ -348,7 +348,7 @@ Partial Public Class CheckOutHandler
                 'Invoice Addresss
                 tReturn = 1100
                 ' The invoice address is shown only when that function is allowed for the shop.
-                If tSettings.IsFunctionAllowed(DataTypes.CoreFunctions.tCoreFunctons.Webshop_AddInvoiceAddress) Then
+                If tSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.InvoiceAddress) Then
                     tReturn = 1110
                     Dim tInvoiceAddressShow As New UserControl
                     tReturn = 1010

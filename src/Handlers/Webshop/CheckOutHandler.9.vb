@@ -241,7 +241,7 @@ Namespace Handlers.Webshop
                     ' replaces it only when the OrderVatPerCountry function is allowed and a row
                     ' exists for the order's country.
                     Dim _VatAmount As Integer = 25
-                    If Me.BaseCheckout.tSettings.IsFunctionAllowed(DataTypes.Enums.SiteFunctions.OrderVatPerCountry) Then
+                    If Me.BaseCheckout.tSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.OrderVatPerCountry) Then
                         Dim VatPerCountry As VatPerCountry = New VatPerCountry()
                         If VatPerCountry.VatList.Exists(Function(n As VatPerCountry) n.Country = Me.BaseCheckout.tOrder.Country) Then
                             _VatAmount = VatPerCountry.VatList.Find(Function(n As VatPerCountry) n.Country = Me.BaseCheckout.tOrder.Country).VAT

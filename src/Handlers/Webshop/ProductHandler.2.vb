@@ -263,7 +263,7 @@ Partial Public Class ProductHandler
             ' 0, which is returned as-is, so it must be set to -1 before the first read for the
             ' lookup to run.
             If _CountrySpecificVAT = -1 Then
-                If CountryId > 0 AndAlso _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.FunctionRelationships.tFunction.WebshopCountrySpecifictVat) Then
+                If CountryId > 0 AndAlso _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.OrderVatPerCountry) Then
                     Dim v As New DataTypes.Webshop.VatPerCountry
                     If v.VatList.Exists(Function(c) c.Country = CountryId) Then
                         _CountrySpecificVAT = v.VatList.Find(Function(c) c.Country = CountryId).VAT
@@ -429,7 +429,7 @@ Partial Public Class ProductHandler
 #Region "Share"
     ReadOnly Property Share As Boolean
         Get
-            Return _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.FunctionRelationships.tFunction.GeneralShare)
+            Return _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.GeneralShare)
         End Get
     End Property
     ReadOnly Property ShareControl As System.Web.UI.Control

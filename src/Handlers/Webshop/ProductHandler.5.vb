@@ -170,7 +170,7 @@ Partial Public Class ProductHandler
 
     Public ReadOnly Property HasAlternativeProducts() As Boolean
         Get
-            If _WebshopSettings.IsFunctionAllowed(DataTypes.Webshop.Settings.tFunctionAllowed.AlternativeProduct) = False Then Return False
+            If _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.AlternativeProduct) = False Then Return False
             ' Only alternatives of this product as main product that have attributes in the
             ' current language count.
             Return ThisProduct.AlternativeProductsList.Exists(Function(n) n.MainProductId = _ProductId And n.AttributeList.Exists(Function(x) x.LanguageId = _LanguageId))
@@ -179,7 +179,7 @@ Partial Public Class ProductHandler
 
     Public ReadOnly Property IsAlternativeProduct() As Boolean
         Get
-            If _WebshopSettings.IsFunctionAllowed(DataTypes.Webshop.Settings.tFunctionAllowed.AlternativeProduct) = False Then Return False
+            If _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.AlternativeProduct) = False Then Return False
             If AlternativeData Is Nothing Then Return False
             ' A product is a variant only if its main product is another, non-zero product and it
             ' has a parent.
@@ -196,7 +196,7 @@ Partial Public Class ProductHandler
             ' empty object is kept and returned, never Nothing.
             If _AlternativeData Is Nothing Then
                 _AlternativeData = New DataTypes.Webshop.Product.AlternativeProducts
-                If _WebshopSettings.IsFunctionAllowed(DataTypes.Webshop.Settings.tFunctionAllowed.AlternativeProduct) Then
+                If _WebshopSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.AlternativeProduct) Then
                     If _AlternativeData.AlternativeList.Exists(Function(n) n.AlternativeProductId = _ProductId) Then _AlternativeData = _AlternativeData.AlternativeList.Find(Function(n) n.AlternativeProductId = _ProductId)
                 End If
             End If

@@ -107,7 +107,7 @@ Public Class ProductSearch
 
             Try
                 intStep = 10
-                If mySettings.IsFunctionAllowed(QuasaDex.DataTypes.Webshop.Settings.tFunctions.ProductSearch) = False Then
+                If mySettings.IsFunctionAllowed(QuasaDex.DataTypes.SiteFunctions.tFunction.ProductSearch) = False Then
                     Return New Label() With {.CssClass = "obs", .Text = "[Function not active!]"}
                 End If
 
@@ -349,7 +349,7 @@ Public Class ProductSearch
                     intStep = 1310
                     Dim lisProductIds As New List(Of Integer)
 
-                    If bolUseDesc AndAlso mySettings.IsFunctionAllowed(QuasaDex.DataTypes.Webshop.Settings.tFunctions.ProductTabs) Then
+                    If bolUseDesc AndAlso mySettings.IsFunctionAllowed(QuasaDex.DataTypes.SiteFunctions.tFunction.ProductTabs) Then
                         intStep = 1320
 
                         Dim lisTabs As IEnumerable(Of DataTypes.Webshop.Product.ProductTabs) = From myTabs In (New DataTypes.Webshop.Product.ProductTabs()).TabsList _
@@ -599,7 +599,7 @@ Public Class ProductSearch
             Dim mySettings As New QuasaDex.DataTypes.Webshop.Settings(True)
             Try
                 intStep = 10
-                If mySettings.IsFunctionAllowed(QuasaDex.DataTypes.Webshop.Settings.tFunctions.ProductSearch) = False Then
+                If mySettings.IsFunctionAllowed(QuasaDex.DataTypes.SiteFunctions.tFunction.ProductSearch) = False Then
                     Return New Label() With {.CssClass = "obs", .Text = "[Function not active!]"}
                 End If
 

@@ -153,7 +153,7 @@ Public Class Order
             cMethod = 200
             Dim tInvoiceAddress As DataTypes.Webshop.Order.InvoiceAddress = Nothing
             Dim cInvoiceMainInfo As String = ""
-            If tSettings.IsFunctionAllowed(DataTypes.Webshop.Settings.tFunctions.InvoiceAddress_singel) Then
+            If tSettings.IsFunctionAllowed(DataTypes.SiteFunctions.tFunction.InvoiceAddress) Then
                 cMethod = 210
                 tInvoiceAddress = tOrder.OrderInvoiceAddress(False)
                 If tInvoiceAddress IsNot Nothing Then

@@ -565,7 +565,7 @@ Namespace DataTypes.Booking.Objects
                 ' site function is off, SiteFunctions is queried again on every read.
                 If _UseMobile = False Then
                     Dim MySiteFunctions As New QuasaDex.DataTypes.Settings.SiteFunctions(False)
-                    _UseMobile = MySiteFunctions.IsFunctionAllowed(DataTypes.Settings.SiteFunctions.eSiteFunctions.SeparateMobileContentFlare)
+                    _UseMobile = MySiteFunctions.IsFunctionAllowed(SiteFunctionType.Images_UseMobileVersion)
                     MySiteFunctions = Nothing
                 End If
                 Return _UseMobile

@@ -430,7 +430,7 @@ Namespace DataTypes.Booking.Place
                 Get
                     If Not _UseMobile Then
                         Dim CS As New QuasaDex.DataTypes.Settings.SiteFunctions(False)
-                        _UseMobile = CS.IsFunctionAllowed(QuasaDex.DataTypes.Settings.SiteFunctions.Functions.Images_UseMobileVersion)
+                        _UseMobile = CS.IsFunctionAllowed(SiteFunctionType.Images_UseMobileVersion)
                         CS = Nothing
                     End If
                     Return _UseMobile

@@ -152,7 +152,7 @@ Public Class Objects
 
                 _GlobalData.jQuery = True
 
-                If Not tSettings.IsFunctionAllowed(QuasaDex.SiteFunctionEnum.Booking) Then
+                If Not tSettings.IsFunctionAllowed(DataTypes.Booking.Settings.tFunction.Objects) Then
                     Dim noFunctionControl As New Label()
                     noFunctionControl.CssClass = "obs"
                     noFunctionControl.Text = "Function missing for this site"

@@ -114,7 +114,7 @@ Public Class Place
             Dim StepNr As Integer = 0
             Try
                 StepNr = 10
-                If tSettings.IsFunctionAllowed(DataTypes.Booking.Settings.tFunctions.Place) = False Then
+                If tSettings.IsFunctionAllowed(DataTypes.Booking.Settings.tFunction.Place) = False Then
                     Return New System.Web.UI.WebControls.Label With {.CssClass = "obs", .Text = "Function missing for this site"}
                 End If
 

@@ -31,7 +31,7 @@ Public Class GoogleAnalytics
 
         Try
 
-            If cSettingsSiteFunctions.IsFunctionAllowed(DataTypes.SiteFunctions.SettingsShort.SiteFunctionsGroupsIdentity.GoogleAnalytics) Then
+            If cSettingsSiteFunctions.IsFunctionAllowed(SiteFunctionType.GoogleAnalytics) Then
 
                 ' The V1 setting wins when both are present. A value of four characters or fewer
                 ' counts as unset.

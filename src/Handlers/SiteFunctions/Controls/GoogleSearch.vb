@@ -77,7 +77,7 @@ Public Class GoogleSearch
 
             ' A disabled function yields a visible "[Function not active!]" label rather than an
             ' exception or an empty control.
-            If Not cSettingsSiteFunctions.IsFunctionAllowed(DataTypes.SiteFunctions.SettingsShort.SiteFunctionsGroupsIdentity.GoogleSearch) Then Return New System.Web.UI.WebControls.Label With {.CssClass = "obs", .Text = "[Function not active!]"}
+            If Not cSettingsSiteFunctions.IsFunctionAllowed(SiteFunctionType.GoogleSearch) Then Return New System.Web.UI.WebControls.Label With {.CssClass = "obs", .Text = "[Function not active!]"}
 
             Dim uscControl As New System.Web.UI.UserControl
             uscControl = LoadControl("~/UserControls/SiteFunctions/GoogleSearch01/GoogleSearch01.ascx")

@@ -79,7 +79,7 @@ Namespace Handlers.SiteFunctions.Controls
                     Dim tS As New DataTypes.Settings.SiteFunctions(False)
                     ' When the function is switched off, a visible label is returned instead of
                     ' throwing, and no script libraries are requested.
-                    If Not tS.IsFunctionAllowed(DataTypes.Settings.SiteFunctions.tFunction.ImageViewer) Then
+                    If Not tS.IsFunctionAllowed(SiteFunctionType.ImageViewer) Then
                         Return New Label() With {.Text = "Error: Function not active!", .CssClass = "obs"}
                     End If
 

@@ -51,6 +51,7 @@ Partial Class Session
                 Dim type As Byte, status As Byte
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
+                Console.WriteLine($"DBG {DateTime.Now:HH:mm:ss.fff} in type {type} status {status} len {msg.Length}")
                 If (status And &H18) <> 0 Then w.Write(CByte(&HE3)) : w.Write(CUShort(3)) : w.Write(New Byte() {18, 0, 0}) ' reset ack
                 Select Case type
                     Case &H12 : Prelogin()
@@ -99,7 +100,9 @@ Partial Class Session
     ' Sends the buffered token stream as tabular-result packets (type 4).
     Sub Flush(Optional size As Integer = 0)
         Dim data = outBuf.ToArray(), max = If(size > 0, size, packetSize) - 8, pos = 0
+        Console.WriteLine($"DBG {DateTime.Now:HH:mm:ss.fff} out {BitConverter.ToString(data)}")
         outBuf.SetLength(0)
+        If data.Length = 0 Then Return
         Do
             Dim n = Math.Min(max, data.Length - pos)
             Dim last = pos + n >= data.Length

@@ -51,7 +51,6 @@ Partial Class Session
                 Dim type As Byte, status As Byte
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
-                Console.WriteLine($"DBG {DateTime.Now:HH:mm:ss.fff} in type {type} status {status} len {msg.Length}")
                 If (status And &H18) <> 0 Then w.Write(CByte(&HE3)) : w.Write(CUShort(3)) : w.Write(New Byte() {18, 0, 0}) ' reset ack
                 Select Case type
                     Case &H12 : Prelogin()
@@ -100,7 +99,6 @@ Partial Class Session
     ' Sends the buffered token stream as tabular-result packets (type 4).
     Sub Flush(Optional size As Integer = 0)
         Dim data = outBuf.ToArray(), max = If(size > 0, size, packetSize) - 8, pos = 0
-        Console.WriteLine($"DBG {DateTime.Now:HH:mm:ss.fff} out {BitConverter.ToString(data)}")
         outBuf.SetLength(0)
         If data.Length = 0 Then Return
         Do
@@ -169,7 +167,7 @@ Partial Class Session
             Case GetType(Decimal) : Return "d"
             Case GetType(Double) : Return "f8"
             Case GetType(Single) : Return "f4"
-            Case GetType(DateTime) : Return "dt"
+            Case GetType(DateTime), GetType(DateOnly) : Return "dt"
             Case Else : Return "s"
         End Select
     End Function
@@ -207,7 +205,7 @@ Partial Class Session
                 Dim b = mant.ToByteArray()
                 w.Write(CByte(17)) : w.Write(CByte(If(d < 0, 0, 1))) : w.Write(b) : w.Write(New Byte(15 - b.Length) {})
             Case "dt"
-                Dim dt = CDate(v)
+                Dim dt = If(TypeOf v Is DateOnly, CType(v, DateOnly).ToDateTime(TimeOnly.MinValue), CDate(v))
                 If dt.Kind = DateTimeKind.Utc Then dt = dt.ToLocalTime()
                 Dim days = (dt.Date - New DateTime(1900, 1, 1)).Days, t = CLng(Math.Round((dt - dt.Date).Ticks * 300.0 / 10000000.0))
                 If t >= 25920000 Then days += 1 : t = 0
@@ -274,7 +272,7 @@ Partial Class Session
                 p.Value = CType(m, Decimal) / CDec(Math.Pow(10, scale)) * If(sign = 0, -1, 1)
             Case &H28 ' DATEN
                 Dim n = r.ReadByte(), b = r.ReadBytes(n)
-                If n = 3 Then p.Value = New DateTime(1, 1, 1).AddDays(b(0) Or (b(1) << 8) Or (b(2) << 16))
+                If n = 3 Then p.Value = New DateTime(1, 1, 1).AddDays(b(0) Or (CInt(b(1)) << 8) Or (CInt(b(2)) << 16))
             Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR NCHAR BIGVARCHAR BIGCHAR
                 p.Len = r.ReadUInt16() : r.ReadBytes(5)
                 Dim enc = If(p.Type = &HE7 OrElse p.Type = &HEF, Encoding.Unicode, Encoding.Latin1)

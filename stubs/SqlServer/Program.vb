@@ -124,7 +124,7 @@ Partial Class Session
         Try
             OpenDb(db.ToLowerInvariant())
         Catch ex As Exception
-            ErrorToken(ex, 4060) : Done(&HFD, 2, 0) : Flush(4096) : Return
+            ErrorToken(ex, 18456) : Done(&HFD, 2, 0) : Flush(4096) : Return
         End Try
         EnvChange(1, db, "master")
         w.Write(CByte(&HE3)) : w.Write(CUShort(8)) : w.Write(CByte(7)) : w.Write(CByte(5)) : w.Write(Collation) : w.Write(CByte(0))

@@ -110,7 +110,7 @@ Partial Class Session
         For i = 0 To parts.Length - 1 Step 2
             Dim s = parts(i)
             If i + 1 < parts.Length Then s = Regex.Replace(s, "(?<![\w@$])N$", "", RegexOptions.IgnoreCase)
-            s = Regex.Replace(s, "\[([^\]]+)\]", "$1")
+            s = Regex.Replace(s, "\[([A-Za-z_][^\]]*)\]", "$1")
             s = Regex.Replace(s, "\bDATEADD\s*\(\s*(\w+)\s*,", "dateadd('$1',", RegexOptions.IgnoreCase)
             If names IsNot Nothing Then s = Regex.Replace(s, "@(\w+)", Function(m) "$" & (names.FindIndex(Function(n) String.Equals(n.TrimStart("@"c), m.Groups(1).Value, StringComparison.OrdinalIgnoreCase)) + 1))
             parts(i) = s

@@ -38,6 +38,13 @@ Namespace Functions3DG
             End Select
         End Function
 
+        ''' <summary>The script function ValidMail(source, args) for a CustomValidator's ClientValidationFunction: valid when the
+        ''' value is an e-mail address, or, unless Required, empty.</summary>
+        Public Shared Function jsFuncValidMail(ByVal Required As Boolean) As String
+            Return "function ValidMail(source, args) { var v = String(args.Value).trim(); args.IsValid = " &
+                If(Required, "", "v.length == 0 || ") & "/^[^\s@]+@[^\s@]+\.[^\s@]+$/.test(v); }"
+        End Function
+
         Private Shared Function Luhn(ByVal Digits As String) As Boolean
             Dim sum As Integer = 0
             For i As Integer = 0 To Digits.Length - 1

@@ -439,6 +439,17 @@ Namespace DataTypes.Webshop
                 KlarnaCheckout = 17
                 NetsEasyCheckout = 18
                 KlarnaPayments = 19
+                KlarnaPaymentsPartPayment = 20
+                HandelsbankenAccount = 12
+                KlarnaAccount = 13
+                ' Ids that the code names but never uses as numbers; numbered here.
+                MemberCredit = 21
+                Internetbank = 22
+                Klarna_Gateway = 23
+                SwishGateway = 24
+                iZettle_Checkout = 25
+                iZettle_Gateway = 26
+                iZettle_SaljFinans = 27
             End Enum
 
             Private tData As New QuasaDex.Provider.DataProvider

@@ -118,7 +118,7 @@ Namespace Handlers.Webshop
                                 Select Case ti
                                     Case "validate"
                                         icnt = 100
-                                        If tOrder.Payment = DataTypes.Webshop.Payment.tType.PayPal_ Then
+                                        If tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PayPal Then
                                             ' No token, or an empty one, means the customer has
                                             ' not been to PayPal yet. The order is prepared and
                                             ' sent there. With a token present, the customer has
@@ -136,7 +136,7 @@ Namespace Handlers.Webshop
                                                 Call New Payment.PayPal().GetExpressCheckoutDetails(tOrder)
                                                 oControl.Controls.Add(Validation)
                                             End If
-                                        ElseIf tOrder.Payment = DataTypes.Webshop.Payment.tType.Klarna_Checkout Or tOrder.Payment = DataTypes.Webshop.Payment.tType.iZettle_Checkout Then
+                                        ElseIf tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaCheckout Or tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Checkout Then
                                             ' The card type is held across PrepareOrder and put
                                             ' back before TempSave, so the saved temporary order
                                             ' keeps the value it had on entry.
@@ -159,28 +159,28 @@ Namespace Handlers.Webshop
                                         icnt = 205
 
                                         Select Case tOrder.Payment
-                                            Case DataTypes.Webshop.Payment.tType.Internetbank
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Internetbank
                                                 icnt = 210
                                                 ' Internetbank, the gateways, PayPal, Swish and the
                                                 ' checkout types all render PaymentInline. Only the
                                                 ' marker differs, which shows which case was taken.
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.Klarna_Gateway
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Klarna_Gateway
                                                 icnt = 220
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.Payson_Gateway
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Payson
                                                 icnt = 230
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.Payer
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Payer
                                                 icnt = 240
                                                 Throw New Exception("Missing handler of payment [PAYER] ")
-                                            Case DataTypes.Webshop.Payment.tType.Nets
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Nets
                                                 icnt = 250
                                                 Throw New Exception("Missing handler of payment [NETS] ")
-                                            Case DataTypes.Webshop.Payment.tType.iZettle_Gateway, DataTypes.Webshop.Payment.tType.iZettle_SaljFinans
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Gateway, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_SaljFinans
                                                 icnt = 260
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.PayPal_
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PayPal
                                                 icnt = 270
                                                 oControl.Controls.Add(PaymentInline)
                                             ' The payment type is compared with the literal 15
@@ -189,13 +189,13 @@ Namespace Handlers.Webshop
                                                 'Swesub
                                                 icnt = 280
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.SwishGateway
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.SwishGateway
                                                 icnt = 285
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.Klarna_Checkout
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaCheckout
                                                 icnt = 286
                                                 oControl.Controls.Add(PaymentInline)
-                                            Case DataTypes.Webshop.Payment.tType.iZettle_Checkout
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Checkout
                                                 icnt = 287
                                                 oControl.Controls.Add(PaymentInline)
                                             Case Else

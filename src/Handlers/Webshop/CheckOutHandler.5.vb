@@ -141,7 +141,7 @@ If(payPal.Username.Length > 2 And payPal.Password.Length > 2 And payPal.Signatur
                     ' hidden, so a later payment change does not need a new control. "return
                     ' false" stops the click from posting the page back.
                     cmdGetAddress = New Button With {.Visible = True, .CssClass = "button getaddressbutton", .Text = tTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.DeliveryAddress_05)}
-                    If (tOrder.Payment = Configuration.internalPayments.KlarnaCheckout Or tOrder.Payment = Configuration.internalPayments.KlarnaInvoice) And tOrder.Country = Countries.Sweden And (client.Eid.Length > 2 And client.Key.Length > 2) Then
+                    If (tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaCheckout Or tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Klarna) And tOrder.Country = Countries.Sweden And (client.Eid.Length > 2 And client.Key.Length > 2) Then
                         cmdGetAddress.Attributes.Add("onclick", "KlarnaCollectAddress();return false;")
                     Else
                         cmdGetAddress.Attributes.Add("style", "display:none;")
@@ -234,7 +234,7 @@ function InvoiceTextfieldValidate(source, clientside_arguments) { clientside_arg
                 iCurrent = 70
                 ' The invoice form is shown only for Invoice payment. Any other payment calls
                 ' SetValueInvoiceAddress with "Delete" every time this control is built.
-                Dim tshowInvoice As Boolean = tOrder.Payment = Configuration.internalPayments.Invoice
+                Dim tshowInvoice As Boolean = tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Invoice
                 controlAddress.GetType.GetProperty("Show").SetValue(controlAddress, tshowInvoice, Nothing)
                 If tshowInvoice = False Then SetValueInvoiceAddress("Delete", "")
                 iCurrent = 100

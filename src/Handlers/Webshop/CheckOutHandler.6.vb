@@ -111,7 +111,7 @@ Partial Public Class CheckOutHandler
 
                 iStep = 20
                 Select Case tOrder.Payment
-                    Case DataTypes.Webshop.Order.tPayment.SwedishKlarnaCheckout, DataTypes.Webshop.Order.tPayment.SwedishKlarnaCheckoutV3
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Klarna, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaAccount
                         '-------------------------------------------------------------------------------------------------
                         iStep = 5000
                         Dim klarna As New Payment.Klarna With {
@@ -133,7 +133,7 @@ Partial Public Class CheckOutHandler
                         End If
                         klarna = Nothing
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.SwedishDibs
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Dibs
                         '-------------------------------------------------------------------------------------------------
                         iStep = 7000
                         ' Response.Redirect with one argument ends the response, so this branch
@@ -141,20 +141,20 @@ Partial Public Class CheckOutHandler
                         ' branches.
                         HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/startshopdibs.system.htm?ismobile=" & _IsMobile.ToString.ToLower)
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.SwedishPayson
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Payson
                         '-------------------------------------------------------------------------------------------------
                         iStep = 8000
                         Dim payson As New Payment.Payson
                         payson.IsMobile = _IsMobile
                         payson.ShopWindow(HttpContext.Current)
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenInvoice, DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenCard
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Handelsbanken, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.HandelsbankenAccount
                         '-------------------------------------------------------------------------------------------------
                         iStep = 11000
                         ' A card payment with an Extcampid of -1 goes to the hosted start page.
                         ' Any other Extcampid, and every invoice payment, is created directly with
                         ' the bank here.
-                        If tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenCard And tOrder.HandelsbankenExtcampid = -1 Then
+                        If tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.HandelsbankenAccount And tOrder.HandelsbankenExtcampid = -1 Then
                             HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/startshophandelsbanken.system.htm?ismobile=" & _IsMobile.ToString.ToLower)
                         Else
                             Dim handelsbanken As New Payment.Handelsbanken With {
@@ -163,7 +163,7 @@ Partial Public Class CheckOutHandler
                             }
                             Dim bOk As Boolean = False
                             Dim sError As String = ""
-                            If tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenInvoice Then
+                            If tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Handelsbanken Then
                                 bOk = handelsbanken.CreateInvoice(tOrder, sError)
                             Else
                                 bOk = handelsbanken.CreateAccount(tOrder, sError)
@@ -203,7 +203,7 @@ Partial Public Class CheckOutHandler
                             handelsbanken = Nothing
                         End If
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.PayPal
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PayPal
                         '-------------------------------------------------------------------------------------------------
                         iStep = 14000
                         Dim paypal As New Payment.PayPal With {
@@ -213,7 +213,7 @@ Partial Public Class CheckOutHandler
                         paypal.DoExpressCheckoutPayment(tOrder)
                         ctrl.Controls.Add(Me(False))
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.MemberCredit
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.MemberCredit
                         '-------------------------------------------------------------------------------------------------
                         iStep = 15000
                         If (New Payment.MemberCredit With {.IsMobile = _IsMobile, .LanguageId = _LanguageId}).ProcessPayment(tOrder) Then
@@ -234,14 +234,14 @@ Partial Public Class CheckOutHandler
                             txt = Nothing
                         End If
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.NetsEasyCheckout
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.NetsEasyCheckout
                         '-------------------------------------------------------------------------------------------------
                         iStep = 16000
                         Dim netsEasy As New Payment.NetsEasyCheckout
                         netsEasy.IsMobile = _IsMobile
                         netsEasy.ShopWindow(HttpContext.Current)
                         '-------------------------------------------------------------------------------------------------
-                    Case DataTypes.Webshop.Order.tPayment.SwedishKlarnaPayments, DataTypes.Webshop.Order.tPayment.SwedishKlarnaPaymentsPartPayment
+                    Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaPayments, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaPaymentsPartPayment
                         '-------------------------------------------------------------------------------------------------
                         iStep = 17000
                         HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/startklarnapayments.system.htm?ismobile=" & _IsMobile.ToString.ToLower)
@@ -457,7 +457,7 @@ Partial Public Class CheckOutHandler
                 ' Only Klarna orders may look up an address. The unselect path is let through for
                 ' any payment type so that a filled-in address can still be cleared after
                 ' switching method.
-                If Not (tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishKlarnaCheckout Or tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishKlarnaCheckoutV3) AndAlso Not unselect Then
+                If Not (tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Klarna Or tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaAccount) AndAlso Not unselect Then
                     Throw New Exception("This function can only be used for Klarna!")
                 End If
 
@@ -592,7 +592,7 @@ Partial Public Class CheckOutHandler
 
                 iStep = 150
                 ' Only orders paying by Handelsbanken invoice or card may call this feed.
-                If Not (tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenInvoice Or tOrder.Payment = DataTypes.Webshop.Order.tPayment.SwedishHandelsbankenCard) Then
+                If Not (tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Handelsbanken Or tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.HandelsbankenAccount) Then
                     Throw New Exception("This function can only be used for Handelsbanken!")
                 End If
 

@@ -28,8 +28,8 @@ Namespace Handlers.Webshop
                         Me._GlobalData.checkoutPaysonDebug = True
                         ' The order is switched to Payson Checkout 2 and saved only when it holds
                         ' another payment type. This avoids a save on every render.
-                        If Me.BaseCheckout.tOrder.Payment <> DataTypes.Enums.ePaymentType.Payson_Checkout_2 Then
-                            Me.BaseCheckout.tOrder.Payment = DataTypes.Enums.ePaymentType.Payson_Checkout_2
+                        If Me.BaseCheckout.tOrder.Payment <> DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PaysonCheckout2 Then
+                            Me.BaseCheckout.tOrder.Payment = DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PaysonCheckout2
                             Me.BaseCheckout.tOrder.TempSave()
                         End If
                         _ErrorStep = 20

@@ -1520,7 +1520,7 @@ Public Class Objects
                     _newPayment.Save()
 
                     Select Case _newPayment.PaymentType
-                        Case PaymentTypesHandler.ePaymentType.Dibs
+                        Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Dibs
                             System.Web.HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) _
                                                                              & "/obstartdibs.system.htm?" _
                                                                              & "lang=" & _LanguageId _

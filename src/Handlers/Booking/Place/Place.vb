@@ -868,7 +868,7 @@ Public Class Place
                     Dim MyBookingPayment As New DataTypes.Booking.Payment With {.BookingGUID = MyBooking.BookingGUID, .PaymentType = PaymentId, .PaymentAmount = MyBooking.Price}
                     MyBookingPayment.Save()
                     Select Case MyBookingPayment.PaymentType
-                        Case DataTypes.Booking.Payment.tPayment.Dibs : System.Web.HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/plstartdibs.system.htm?lang=" & _LanguageId & "&ismobile=" & _IsMobile.ToString.ToLower & "&bg=" & MyBooking.BookingGUID)
+                        Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Dibs : System.Web.HttpContext.Current.Response.Redirect(Functions3DG.URL.GetFullHost(True, True) & "/plstartdibs.system.htm?lang=" & _LanguageId & "&ismobile=" & _IsMobile.ToString.ToLower & "&bg=" & MyBooking.BookingGUID)
                     End Select
                 End If
             End If

@@ -65,10 +65,10 @@ Public Class Site
     End Property
     ReadOnly Property SiteDir() As String
         Get
-            ' BaseDirectory ends with a backslash, so the last split element is empty and Length -
+            ' BaseDirectory ends with a (back)slash, so the last split element is empty and Length -
             ' 2 picks the folder name. For example, "C:\inetpub\shop1\" splits into 4 parts and
-            ' index 2 is "shop1".
-            Return System.AppDomain.CurrentDomain.BaseDirectory.Split("\"c)(System.AppDomain.CurrentDomain.BaseDirectory.Split("\"c).Length - 2)
+            ' index 2 is "shop1"; under Mono "/srv/shop1/" gives "shop1" the same way.
+            Return System.AppDomain.CurrentDomain.BaseDirectory.Split("\"c, "/"c)(System.AppDomain.CurrentDomain.BaseDirectory.Split("\"c, "/"c).Length - 2)
         End Get
     End Property
     Private Sub GetSiteBase()

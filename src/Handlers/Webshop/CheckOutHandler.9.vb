@@ -79,7 +79,7 @@ Namespace Handlers.Webshop
                             }
                             _CheckoutControl.Controls.Add(_ShoppingCartHandler.ShoppingCartControlSite(CartType:=ShoppingCartHandler.tCart.Stripped))
                             _CheckoutControl.Controls.Add(New System.Web.UI.WebControls.Literal() With {
-                                .Text = String.Format("<div class=""checkout-shopingcart-link""><a href=""{0}"">{1}</a></div>", _ShoppingCartHandler.URL_ShoppingCart, _TextsModule.Text(eStandardTextuId:=Functions3DG.TextsStandardEnum.Standard.ShoppingCart))})
+                                .Text = String.Format("<div class=""checkout-shopingcart-link""><a href=""{0}"">{1}</a></div>", _ShoppingCartHandler.URL_ShoppingCart, _TextsModule.Text(tStandard:=Functions3DG.TextsStandardEnum.Standard.ShoppingCart))})
                             If Me.BaseCheckout.tSettings.CampaignCode Then
                                 _ErrorStep = 310
                                 Dim _CampainCode As String = ""

@@ -296,7 +296,7 @@ Namespace Handlers.SiteFunctions.Controls
                                         pageTemp = pageTemp.Pages.Find(Function(n) n.PageId = Me._PageId)
                                         If pageTemp.PageProtect = 0 OrElse lh(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, pageTemp.PageProtect) Then
                                             iErrLine = 450
-                                            listReturn.Add(New SearchResult() With {.Type = SearchResult.eType.Activity, .Name = postTemp.Title, .Description = Functions3DG.Conversion.ShortenText(Functions3DG.Security.RemoveHTML(postTemp.dnm, True, False), CharCount), .URL = Functions3DG.URL.GetFullHost(True, True) & postTemp.UrlLink(False), .Priority = 5})
+                                            listReturn.Add(New SearchResult() With {.Type = SearchResult.eType.Activity, .Name = postTemp.Title, .Description = Functions3DG.Conversion.ShortenText(Functions3DG.Security.RemoveHTML(postTemp.Post, True, False), CharCount), .URL = Functions3DG.URL.GetFullHost(True, True) & postTemp.UrlLink(False), .Priority = 5})
                                         End If
                                     End If
                                 End If
@@ -323,7 +323,7 @@ Namespace Handlers.SiteFunctions.Controls
                                         pageTemp = pageTemp.Pages.Find(Function(n) n.PageId = Me._PageId)
                                         If pageTemp.PageProtect = 0 OrElse lh(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None, pageTemp.PageProtect) Then
                                             iErrLine = 550
-                                            listReturn.Add(New SearchResult() With {.Type = SearchResult.eType.Forum, .Name = postTemp.Title, .Description = Functions3DG.Conversion.ShortenText(Functions3DG.Security.RemoveHTML(postTemp.dno, True, False), CharCount), .URL = Functions3DG.URL.GetFullHost(True, True) & postTemp.UrlLink(False), .Priority = 4})
+                                            listReturn.Add(New SearchResult() With {.Type = SearchResult.eType.Forum, .Name = postTemp.Title, .Description = Functions3DG.Conversion.ShortenText(Functions3DG.Security.RemoveHTML(postTemp.Post, True, False), CharCount), .URL = Functions3DG.URL.GetFullHost(True, True) & postTemp.UrlLink(False), .Priority = 4})
                                         End If
                                     End If
                                 End If

@@ -218,3 +218,8 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
 (3006, 'W terms and conditions');
+-- The ids the booking handlers write as literals.
+INSERT INTO tbl_Texts_Standard (id, English) VALUES
+(251, 'Hide information'), (252, 'Show information'), (253, 'Search times'), (254, 'Minutes'), (258, 'Addons'),
+(262, 'Book'), (270, 'The time to cancel the booking has passed.'), (271, 'Please call'), (275, 'Previous'), (276, 'Next'),
+(277, 'Places'), (281, 'Object'), (322, 'Free places');

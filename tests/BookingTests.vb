@@ -43,7 +43,9 @@ Public Class BookingTests
     Shared Function AddPerson(Name As String) As Integer()
         Dim schema = Id("INSERT INTO tbl_Booking_Person_Schema (Name) VALUES (@p0)", Name)
         Sql(SiteDb, "INSERT INTO tbl_Booking_Person_Schema_Worktime (SchemaId, TimeFrom, TimeTo, WeekDay) SELECT @p0, '2000-01-01 08:00', '2000-01-01 20:00', d FROM generate_series(0, 6) d", schema)
-        Dim service = Id("INSERT INTO tbl_Booking_Person_Service (CategoryId, Time, ReservationBefore, ReservationAfter, ServiceConnect, Addons, Price, NotBookable, BookMin, BookMax, CancelMin, Sort, Active, StartInterval) VALUES (0, 60, 0, 0, '', '', 100, false, 0, 0, 60, 0, true, 1)")
+        Dim cat = Id("INSERT INTO tbl_Booking_Category (Type, Sort, Active) VALUES (3, 0, true)")
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Category_Texts (CategoryId, LanguageId, Name, Description) VALUES (@p0, 6, @p1, '')", cat, Name)
+        Dim service = Id("INSERT INTO tbl_Booking_Person_Service (CategoryId, Time, ReservationBefore, ReservationAfter, ServiceConnect, Addons, Price, NotBookable, BookMin, BookMax, CancelMin, Sort, Active, StartInterval) VALUES (@p0, 60, 0, 0, '', '', 100, false, 0, 0, 60, 0, true, 1)", cat)
         Sql(SiteDb, "INSERT INTO tbl_Booking_Person_Service_Texts (ServiceId, LanguageId, Name, Description) VALUES (@p0, 6, @p1, '')", service, Name)
         Dim person = Id("INSERT INTO tbl_Booking_Person (CategoryId, Name, SchemaId, ServiceId, Mail, Active) VALUES (0, @p0, @p1, @p2, '', true)", Name, schema.ToString, service.ToString)
         Return {person, service}
@@ -162,5 +164,34 @@ Public Class BookingTests
         Dim refused = Request(url & "?d=bookingcancel&bg=" & lateGuid).Body
         Assert.Contains("The time to cancel the booking has passed", refused)
         Assert.DoesNotContain("Cancel booking", refused)
+    End Sub
+    Shared Function Price(Obj As Integer, TimeFrom As Date, TimeTo As Date, Optional Addons As String = "") As String
+        Return Request("/en/objectprice.cal", "start=" & TimeFrom.ToString("yyyy-MM-dd HH:mm") & "&end=" & TimeTo.ToString("yyyy-MM-dd HH:mm") &
+                       "&objectid=" & Obj & "&addons=" & Addons & "&language=6").Body
+    End Function
+
+    <Fact>
+    Public Sub Rules_ObjectPrice_AddonOnceAndDayRateBeforeHours()
+        Dim obj = AddObject(Unique("car"))
+        Dim addon = Id("INSERT INTO tbl_Booking_Addon (Price, Active) VALUES (40, true)")
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Addon (ObjectId, AddonId, PriceType) VALUES (@p0, @p1, 0)", obj(0), addon)
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Price (ObjectId, TypeId, Price, CountFrom, CountTo, UseDateLimits, DateLimitStart, DateLimitEnd) VALUES (@p0, 2, 500, 1, 0, false, '2000-01-01', '2000-01-01')", obj(0))
+        Changed(Caches)
+        Assert.Contains("<price>300 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(12), addon.ToString))
+        Assert.Contains("<price>875 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(36)))
+    End Sub
+
+    <Fact>
+    Public Sub Rules_ObjectAvailability_OpeningHoursAndOverlap()
+        Dim free = AddObject(Unique("hall")), taken = AddObject(Unique("hall"))
+        Dim url = AddBookingPage("bookingobject")
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Booking (BookingGUID, ObjectId, TimeFrom, TimeTo, Price, Mail) VALUES (@p0, @p1, @p2, @p3, 100, '')",
+            Unique("g"), taken(0), Day.AddHours(11), Day.AddHours(13))
+        Changed("DataTypes.Booking.Objects.Booking")
+        Dim found = Request(url & ObjectQuery(free, "otime")).Body
+        Assert.Contains("id=""obj" & free(0) & """", found)
+        Assert.DoesNotContain("id=""obj" & taken(0) & """", Request(url & ObjectQuery(taken, "otime")).Body)
+        Dim early = ObjectQuery(free, "otime").Replace("&sth=10&", "&sth=6&").Replace("&xeth=12&", "&xeth=7&")
+        Assert.DoesNotContain("id=""obj" & free(0) & """", Request(url & early).Body)
     End Sub
 End Class

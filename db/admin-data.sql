@@ -105,6 +105,7 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (1032, 'Mobile no'),
 (1033, 'My bookings'),
 (1034, 'My pages'),
+(1035, 'Next'),
 (1036, 'No matches on search'),
 (1037, 'Order value min'),
 (1038, 'Page search no match'),

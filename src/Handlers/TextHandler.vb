@@ -384,7 +384,7 @@ Namespace Handlers
                         Case "mail" : Share.ShareSettings.Buttons.Add(DataTypes.SiteFunctions.Share.tButtonsType.Mail)
                         Case "linkedin" : Share.ShareSettings.Buttons.Add(DataTypes.SiteFunctions.Share.tButtonsType.LinkedIn)
                         Case "google", "googleplus" : Share.ShareSettings.Buttons.Add(DataTypes.SiteFunctions.Share.tButtonsType.GooglePlus)
-                        Case "pinterest" : Share.ShareSettings.Buttons.Add(DataTypes.SiteFunctions.Share.tButtonsType.Twitter)
+                        Case "pinterest" : Share.ShareSettings.Buttons.Add(DataTypes.SiteFunctions.Share.tButtonsType.Pinterest)
                     End Select
                 End If
             Next

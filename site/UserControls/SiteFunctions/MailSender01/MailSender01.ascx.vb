@@ -1,6 +1,6 @@
 ''' <summary>Share-by-mail form: the visitor's name/mail, the friend's name/mail and a message, sent through MailSender.Send.</summary>
 Public Class MailSender01
-    Inherits UserControl
+    Inherits SiteControl
     Public Property LanguageId As Integer
     Public Property InfoText As String
     Public Property FromMail As String
@@ -14,7 +14,7 @@ Public Class MailSender01
     Protected ReplyLabel As Label
 
     Private Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        If HttpContext.Current.Request.HttpMethod = "POST" Then Return
+        If IsPostBack Then Return
         FromNameBox.Text = FromName : FromMailBox.Text = FromMail
         ToNameBox.Text = ToName : ToMailBox.Text = ToMail
         MessageBox.Text = Message

@@ -138,7 +138,7 @@ Namespace Handlers.SiteFunctions.Controls
                         If File.Exists(tFile) Then File.Delete(tFile)
 
                         Using wc As New WebClient
-                            wc.DownloadFile("https://www.instagram.com/" & context.Server.UrlEncode(context.Request.QueryString("username").Trim.ToString) & "/?__a=1", tFile)
+                            wc.DownloadFile(Global.System.Configuration.ConfigurationManager.AppSettings("Instagram.BaseUrl") & context.Server.UrlEncode(context.Request.QueryString("username").Trim.ToString) & "/?__a=1", tFile)
                         End Using
                     Catch ex As Exception
 

@@ -3,7 +3,7 @@ Imports GalleryItem = QuasaDex.DataTypes.SiteFunctions.Gallery
 ''' <summary>FancyBox gallery: a table of Columns x Rows thumbs linking the full images (rel/class imagegallery);
 ''' with AllowPage further pages by ?gp=, with Filter category links by ?gc=.</summary>
 Public Class FancyBox01
-    Inherits UserControl
+    Inherits SiteControl
     Public Property Columns As Integer
     Public Property Rows As Integer
     Public Property AllowPage As Boolean
@@ -13,7 +13,7 @@ Public Class FancyBox01
 
     Private ReadOnly Property Shown As List(Of GalleryItem)
         Get
-            Dim c = HttpContext.Current.Request.QueryString("gc")
+            Dim c = Request.QueryString("gc")
             Return If(Filter AndAlso IsNumeric(c), Gallery.FindAll(Function(g) g.CategoryId = CInt(c)), Gallery)
         End Get
     End Property
@@ -26,7 +26,7 @@ Public Class FancyBox01
 
     Private ReadOnly Property PageNo As Integer
         Get
-            Dim p = HttpContext.Current.Request.QueryString("gp")
+            Dim p = Request.QueryString("gp")
             Return If(AllowPage AndAlso IsNumeric(p), Math.Max(1, CInt(p)), 1)
         End Get
     End Property
@@ -49,7 +49,7 @@ Public Class FancyBox01
         If Not AllowPage OrElse pages < 2 Then Return ""
         Dim sb As New Text.StringBuilder("<div class=""gallery-pager"">")
         For p = 1 To pages
-            sb.AppendFormat(If(p = PageNo, "<span>{0}</span> ", "<a href=""?gp={0}{1}"">{0}</a> "), p, If(IsNumeric(HttpContext.Current.Request.QueryString("gc")), "&gc=" & HttpContext.Current.Request.QueryString("gc"), ""))
+            sb.AppendFormat(If(p = PageNo, "<span>{0}</span> ", "<a href=""?gp={0}{1}"">{0}</a> "), p, If(IsNumeric(Request.QueryString("gc")), "&gc=" & Request.QueryString("gc"), ""))
         Next
         Return sb.Append("</div>").ToString
     End Function

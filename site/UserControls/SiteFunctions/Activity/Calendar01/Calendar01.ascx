@@ -1,0 +1,2 @@
+<%@ Control Language="VB" AutoEventWireup="false" Inherits="QuasaDexSite.Calendar01" %>
+<div class="ActivityCalendar"><%= Calendar() %></div>

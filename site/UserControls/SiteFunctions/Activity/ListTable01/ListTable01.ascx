@@ -1,0 +1,2 @@
+<%@ Control Language="VB" AutoEventWireup="false" Inherits="QuasaDexSite.ListTable01" %>
+<table class="ActivityListTable"><%= Rows() %></table>

@@ -100,7 +100,7 @@ Public Class SiteFunctions1Tests
         Dim iv = Id("INSERT INTO tbl_ImageViewer (Name, Active) VALUES ('iv', true)")
         Sql(SiteDb, "INSERT INTO tbl_ImageViewer_Image (ImageViewerId, FileName) VALUES (@p0, @p1)", iv, "view" & iv)
         Dim body = PageWith($"|slider;{s}| |sliderv2;id={v2}| |imageviewer;id={iv}|", "DataTypes.SiteFunctions.Slider", "DataTypes.SiteFunctions.Slider.Panel",
-                            "DataTypes.SiteFunctions.SliderV2", "DataTypes.SiteFunctions.SliderV2.Panel", "DataTypes.SiteFunctions.ImageViewer")
+                            "DataTypes.SiteFunctions.SliderV2", "DataTypes.SiteFunctions.SliderV2.Panel", "DataTypes.SiteFunctions.ImageViewer", "DataTypes.SiteFunctions.ImageViewer.Images")
         Assert.Contains("<b>panel " & s & "</b>", body)
         Assert.Contains("new $JssorSlider$('slider" & v2 & "_container'", body)
         Assert.Contains("slide" & v2, body)

@@ -223,4 +223,66 @@ Public Class RoutingTests
         Assert.Equal(200, r.Status)
         Assert.Contains("posted page " & name, r.Body)
     End Sub
+    ' ---- rules the jobs rest on ----
+
+    <Fact>
+    Public Sub Rules_RedirectMatchingOrderAndForms()
+        SwitchOn(3)
+        AddDomain(Alias_, False, False)
+        Dim target = Unique("rt")
+        Dim id = NewPage(target, "x")
+        Dim exact = "/" & Unique("ex") & ".htm", part = Unique("part"), late = "/" & Unique("late") & ".htm"
+        Sql(SiteDb, "INSERT INTO tbl_RedirectionService (Type, ExactMatch, UrlFrom, UrlTo, Active) VALUES (302, true, @p0, @p1, true)", exact, "|pagelink;pageid=" & id & ";language=6|")
+        Sql(SiteDb, "INSERT INTO tbl_RedirectionService (Type, ExactMatch, UrlFrom, UrlTo, Active) VALUES (301, false, @p0, 'http://example.com/x', true)", part)
+        Sql(SiteDb, "INSERT INTO tbl_RedirectionService (Type, ExactMatch, UrlFrom, UrlTo, Active, TimeTo) VALUES (302, true, @p0, '/en/home.htm', true, '2001-01-01')", late)
+        Changed("DataTypes.SiteFunctions.RedirectionService")
+        ' a rule wins over the host check, a |pagelink| target becomes the page on the main domain
+        Dim r = Request(exact, Host:=Alias_)
+        Assert.Equal(302, r.Status)
+        Assert.Matches("^http://(127\.0\.0\.1|localhost)" & Url(target) & "$", r.Location)
+        ' a non-exact rule matches part of the address, query included
+        r = Request("/en/a" & part & ".htm?q=1")
+        Assert.Equal(301, r.Status)
+        Assert.Equal("http://example.com/x", r.Location)
+        ' a rule out of its time is not applied
+        Assert.Equal(404, Request(late).Status)
+    End Sub
+
+    <Fact>
+    Public Sub Rules_MobileDecisions()
+        SwitchOn(4)
+        AddDomain(MobileHost, True, True)
+        Dim name = Unique("desk")
+        NewPage(name, "desktop " & name)
+        ' an iPad gets the desktop site
+        Assert.Equal(200, Request(Url(name), UserAgent:="Mozilla/5.0 (iPad; CPU OS 16_0 like Mac OS X) Mobile/15E148").Status)
+        ' ?mobile=false keeps a phone on the desktop site and the cookie keeps it there
+        Dim jar As New CookieContainer
+        Assert.Equal(200, Request(Url(name) & "?mobile=false", Cookies:=jar, UserAgent:=IPhone).Status)
+        Assert.Equal(200, Request(Url(name), Cookies:=jar, UserAgent:=IPhone).Status)
+        ' the mobile host serves mobile pages only, whatever the device
+        Assert.Equal(404, Request(Url(name), Host:=MobileHost).Status)
+    End Sub
+
+    <Fact>
+    Public Sub Rules_TagExpansion()
+        Dim desk = Unique("dt")
+        Dim deskId = NewPage(desk, "x")
+        Dim text = Unique("ins")
+        Dim insert = Sql(SiteDb, "INSERT INTO tbl_TextInsert (Name, Text, Active) VALUES ('t', @p0, true) RETURNING id", text)
+        Changed("DataTypes.SiteFunctions.TextInsert")
+        Dim name = Unique("rules")
+        NewPage(name, "<p>5|6|7</p><i>|pagelink;pageid|</i><b>|textinsert;textid=" & insert & ";page=" & deskId & "|</b>")
+        Dim body = Request(Url(name)).Body
+        ' plain pipes survive, a broken tag becomes an error label, a text insert shows only on its listed pages
+        Assert.Contains("<p>5|6|7</p>", body)
+        Assert.Matches("<i><span class=""obs"">Unable to create control", body)
+        Assert.DoesNotContain(text, body)
+        ' a link from a mobile page to a desktop page is absolute and keeps the phone on the desktop site
+        SwitchOn(4)
+        AddDomain(MobileHost, True, True)
+        Dim mob = Unique("ml")
+        NewPage(mob, "<a href=""|pagelink;pageid=" & deskId & "|"">d</a>", Mobile:=True)
+        Assert.Matches("href=""http://(127\.0\.0\.1|localhost)" & Url(desk) & "\?mobile=false""", Request(Url(mob), Host:=MobileHost, UserAgent:=IPhone).Body)
+    End Sub
 End Class

@@ -218,3 +218,5 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
 (3006, 'W terms and conditions');
+-- Webshop texts the cart and checkout code names by number.
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Text webshop 13'), (14, 'Text webshop 14'), (15, 'Text webshop 15'), (16, 'Text webshop 16'), (17, 'Text webshop 17'), (55, 'Text webshop 55'), (62, 'Text webshop 62'), (63, 'Text webshop 63'), (146, 'Text webshop 146'), (218, 'Text webshop 218'), (219, 'Text webshop 219'), (296, 'Text webshop 296'), (301, 'Text webshop 301'), (302, 'Text webshop 302'), (306, 'Text webshop 306'), (309, 'Text webshop 309'), (310, 'Text webshop 310'), (314, 'Text webshop 314'), (317, 'Text webshop 317'), (365, 'Text webshop 365'), (369, 'Text webshop 369'), (370, 'Text webshop 370'), (152, 'Text webshop 152'), (216, 'Text webshop 216') ON CONFLICT (id) DO NOTHING;

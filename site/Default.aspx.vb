@@ -29,6 +29,7 @@ Public Class DefaultPage
     End Sub
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
+        Form.Action = Request.RawUrl
         Header.Title = h.Title
         Place("HeadContent", New Literal With {.Text = h.Meta_Top & h.Meta_Keywords & h.Meta_Description & h.CSSfiles & h.CSSspecific & h.Head & h.JavascriptFunctions & h.NavigateJavaScript})
         Place("Tracker", New Literal With {.Text = h.Tracker})

@@ -35,6 +35,11 @@ Public Class DefaultPage
         Place("Tracker", New Literal With {.Text = h.Tracker})
     End Sub
 
+    ''' <summary>A handler's Response.Redirect ends the request by aborting it; the redirect stands, the abort is no error.</summary>
+    Private Sub Page_Error(sender As Object, e As EventArgs) Handles Me.Error
+        If Response.IsRequestBeingRedirected Then Server.ClearError()
+    End Sub
+
     Private Sub Place(Name As String, Content As Control)
         Dim Holder As Control = Master.FindControl(Name)
         If Holder IsNot Nothing AndAlso Content IsNot Nothing Then Holder.Controls.Add(Content)

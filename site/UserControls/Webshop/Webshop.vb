@@ -65,7 +65,7 @@ Public Class CheckOut01
     Public Property InfoShoppingcart As String = ""
 
     Protected Overrides Sub OnInit(e As EventArgs)
-        Dim code = Request.QueryString("code")
+        Dim code = HttpContext.Current.Request.QueryString("code")
         If code IsNot Nothing Then Add("<div class=""CheckOutError"">Error code " & HtmlEncode(code) & "</div>", Nothing)
         For Each s In {New With {.N = "ShoppingCart", .C = ShoppingCart}, New With {.N = "Freight", .C = Freight}, New With {.N = "Payment", .C = Payment},
                        New With {.N = "Campain", .C = Campain}, New With {.N = "BonusPoints", .C = BonusPoints}, New With {.N = "DeliveryAddress", .C = DeliveryAddress},
@@ -105,8 +105,8 @@ Public MustInherit Class CheckoutChoice
     Protected MustOverride Sub Save(Id As Integer)
 
     Protected Overrides Sub OnLoad(e As EventArgs)
-        Dim v = Request.Form(FieldName)
-        If IsNumeric(v) AndAlso CInt(v) <> SelectedValue Then Save(CInt(v)) : Response.Redirect(Request.RawUrl, False)
+        Dim v = HttpContext.Current.Request.Form(FieldName)
+        If IsNumeric(v) AndAlso CInt(v) <> SelectedValue Then Save(CInt(v)) : HttpContext.Current.Response.Redirect(HttpContext.Current.Request.RawUrl, False)
     End Sub
 
     Protected Overrides Sub Render(w As HtmlTextWriter)
@@ -166,8 +166,8 @@ Public Class CampainCode01
     Public Property PriceCart As Double
 
     Protected Overrides Sub OnLoad(e As EventArgs)
-        Dim v = Request.Form("CampainCode")
-        If v IsNot Nothing AndAlso v <> CampainCode Then Call New CheckOutHandler().SetValueCampainCode(v, PriceCart) : Response.Redirect(Request.RawUrl, False)
+        Dim v = HttpContext.Current.Request.Form("CampainCode")
+        If v IsNot Nothing AndAlso v <> CampainCode Then Call New CheckOutHandler().SetValueCampainCode(v, PriceCart) : HttpContext.Current.Response.Redirect(HttpContext.Current.Request.RawUrl, False)
     End Sub
 
     Protected Overrides Sub Render(w As HtmlTextWriter)

@@ -29,10 +29,16 @@ Public Class DefaultPage
     End Sub
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
+        Form.Action = Request.RawUrl
         Header.Title = h.Title
         Form.Action = Request.RawUrl ' post back to the friendly URL, not to the rewrite target
         Place("HeadContent", New Literal With {.Text = h.Meta_Top & h.Meta_Keywords & h.Meta_Description & h.CSSfiles & h.CSSspecific & h.Head & h.JavascriptFunctions & h.NavigateJavaScript})
         Place("Tracker", New Literal With {.Text = h.Tracker})
+    End Sub
+
+    ''' <summary>A handler's Response.Redirect ends the request by aborting it; the redirect stands, the abort is no error.</summary>
+    Private Sub Page_Error(sender As Object, e As EventArgs) Handles Me.Error
+        If Response.IsRequestBeingRedirected Then Server.ClearError()
     End Sub
 
     Private Sub Place(Name As String, Content As Control)

@@ -218,3 +218,5 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
 (3006, 'W terms and conditions');
+INSERT INTO tbl_Texts_Standard (id, English) VALUES
+(18, 'Text 18'), (76, 'Text 76'), (77, 'Text 77'), (246, 'Text 246'), (284, 'Text 284'), (353, 'Filter'), (360, 'Text 360');

@@ -215,7 +215,7 @@ End Class
                 Index = 1
                 If Current.Cache("DataTypes.Webshop.CurrencyRate") Is Nothing Then
                     Index = 2
-                    Dim stream As IO.Stream = System.Net.WebRequest.Create("http://www.ecb.int/stats/eurofxref/eurofxref-daily.xml").GetResponse().GetResponseStream()
+                    Dim stream As IO.Stream = System.Net.WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings("Currency.EcbRatesUrl")).GetResponse().GetResponseStream()
 
                     Index = 3
                     Dim xmlDoc As New XmlDocument

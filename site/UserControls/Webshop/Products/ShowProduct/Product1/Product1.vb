@@ -1,0 +1,31 @@
+Imports QuasaDex.Handlers.Webshop
+
+Namespace Shop
+    ''' <summary>Product page (Product1.ascx): everything the ProductHandler offers, with a buy button calling AddToCart.</summary>
+    Public Class Product1
+        Inherits UserControl
+        Public Property ProductHandler As ProductHandler
+
+        Protected Overrides Sub CreateChildControls()
+            Dim h = ProductHandler
+            Add("<div class=""Product""><h1>{0}</h1><div class=""ArtNo"">{1}</div><div class=""Manufacturer"">{2}</div><div id=""productGallery""><img src=""{3}"" alt="""" /></div><div class=""DescriptionShort"">{4}</div>",
+                HttpUtility.HtmlEncode(h.Name), h.ArtNo, HttpUtility.HtmlEncode(h.Manufacturer), h.ImageMain(), h.DescriptionShort)
+            Add("<div class=""Price"">{0}</div><div class=""PriceOld"">{1}</div><div class=""Discount"">{2}</div>", h.PriceWithCurrencySign, h.PriceOldWithCurrencySign, h.DiscountPercentString)
+            Controls.Add(h.Availability)
+            Controls.Add(h.Attribute)
+            Controls.Add(h.ProductAlternative)
+            If h.AvailableForPurchase AndAlso Not h.OnlyShow Then
+                Add("<script type=""text/javascript"">{0}</script><a class=""BuyButton"" href=""javascript:AddToCart({1},1,'')"">+</a>", h.AttributeJavascript, h.ProductId)
+            End If
+            For Each c In {h.ExtraFieldsControl, h.ProductDescription, h.CategoryLinksControl, h.Review(True), h.AskUsControl,
+                           h.InterestNotificationControl, h.WishlistControl, h.ShareControl, h.OthersHavePurchased, h.WeRecommend, h.Extradiv7}
+                If c IsNot Nothing Then Controls.Add(c)
+            Next
+            Add("</div>")
+        End Sub
+
+        Private Sub Add(Html As String, ParamArray Values() As Object)
+            Controls.Add(New LiteralControl(String.Format(Html, Values)))
+        End Sub
+    End Class
+End Namespace

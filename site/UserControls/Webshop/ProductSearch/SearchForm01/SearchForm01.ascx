@@ -3,8 +3,8 @@
     ' Product search form: a GET back to the search page with q, c (category), m (manufacturer), p1/p2 (price span), desc and the extra-field/attribute selects.
     Public Property LanguageId As Integer
     Public Property IsMobile As Boolean
-    Public Property CategoryList As List(Of QuasaDex.Handlers.Webshop.ProductSearch.CategoryItems)
-    Public Property Manufacturer As List(Of String)
+    Public Property CategoryList As System.Collections.Generic.List(Of QuasaDex.Handlers.Webshop.ProductSearch.CategoryItems)
+    Public Property Manufacturer As System.Collections.Generic.List(Of String)
     Public Property PriceMin As Double
     Public Property PriceMax As Double
     Public Property ProductSearchformExtendedExtrafields As HtmlControls.HtmlGenericControl
@@ -20,8 +20,8 @@
 </script>
 <div class="SearchForm" id="SearchForm01">
 <input type="text" name="q" value="<%= HttpUtility.HtmlAttributeEncode(HttpContext.Current.Request.QueryString("q")) %>" />
-<select name="c"><option value=""></option><% For Each c In CategoryList %><option value="<%= c.CategoryId %>"<%= Sel("c", c.CategoryId) %>><%= New String("-"c, c.Indent) & HttpUtility.HtmlEncode(c.Name) %></option><% Next %></select>
-<select name="m"><option value=""></option><% For Each m In Manufacturer %><option<%= Sel("m", m) %>><%= HttpUtility.HtmlEncode(m) %></option><% Next %></select>
+<select name="c"><option value=""></option><% For Each c As QuasaDex.Handlers.Webshop.ProductSearch.CategoryItems In CategoryList %><option value="<%= c.CategoryId %>"<%= Sel("c", c.CategoryId) %>><%= New String("-"c, c.Indent) & HttpUtility.HtmlEncode(c.Name) %></option><% Next %></select>
+<select name="m"><option value=""></option><% For Each m As String In Manufacturer %><option<%= Sel("m", m) %>><%= HttpUtility.HtmlEncode(m) %></option><% Next %></select>
 <% If PriceMin > -1 Then %><input name="p1" value="<%= PriceMin %>" /> - <input name="p2" value="<%= PriceMax %>" /><% End If %>
 <input type="checkbox" name="desc" value="1" />
 <asp:PlaceHolder ID="phExtended" runat="server" />

@@ -5,7 +5,7 @@
     Public Property AverageGrade As Double
     Public Property GradersNo As Integer
     Public Property ShowList As Boolean
-    Public Property Review As List(Of QuasaDex.DataTypes.Webshop.ProductReview)
+    Public Property Review As System.Collections.Generic.List(Of QuasaDex.DataTypes.Webshop.ProductReview)
     Public Property WriteReview As UserControl
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -13,5 +13,5 @@
     End Sub
 </script>
 <div class="Review"><span class="ReviewGrade"><%= AverageGrade.ToString("0.0") %></span> (<%= GradersNo %>)
-<% If ShowList Then %><% For Each r In Review %><div class="ReviewItem"><%= r.Grade %>: <%= HttpUtility.HtmlEncode(r.Review) %></div><% Next %><% End If %>
+<% If ShowList Then %><% For Each r As QuasaDex.DataTypes.Webshop.ProductReview In Review %><div class="ReviewItem"><%= r.Grade %>: <%= HttpUtility.HtmlEncode(r.Review) %></div><% Next %><% End If %>
 <a id="rewiew1" href="#writereview">+</a><div id="writereview"><asp:PlaceHolder ID="phWrite" runat="server" /></div></div>

@@ -6,7 +6,7 @@
     Public Property IsAllowed As Boolean
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        If IsAllowed AndAlso HttpContext.Current.Request.Form("review_text") IsNot Nothing AndAlso IsNumeric(HttpContext.Current.Request.Form("review_grade")) Then
+        If IsAllowed AndAlso HttpContext.Current.Request.Form("review_text") IsNot Nothing AndAlso Microsoft.VisualBasic.IsNumeric(HttpContext.Current.Request.Form("review_grade")) Then
             Call New QuasaDex.Handlers.Webshop.ProductHandler With {.ProductId = CInt(HttpContext.Current.Request.QueryString("prodid")), .LanguageId = LanguageId}.SaveReview(CDbl(HttpContext.Current.Request.Form("review_grade")), HttpContext.Current.Request.Form("review_text"))
         End If
     End Sub

@@ -8,8 +8,9 @@ Namespace Shop
 
         Protected Overrides Sub CreateChildControls()
             Dim h = ProductHandler
-            Add("<div class=""Product""><h1>{0}</h1><div class=""ArtNo"">{1}</div><div class=""Manufacturer"">{2}</div><div id=""productGallery""><img src=""{3}"" alt="""" /></div><div class=""DescriptionShort"">{4}</div>",
-                HttpUtility.HtmlEncode(h.Name), h.ArtNo, HttpUtility.HtmlEncode(h.Manufacturer), h.ImageMain(), h.DescriptionShort)
+            Add("<div class=""Product""><h1>{0}</h1><div class=""ArtNo"">{1}</div><div class=""Manufacturer"">{2}</div><div id=""productGallery""><img src=""{3}"" alt="""" /></div>",
+                HttpUtility.HtmlEncode(h.Name), h.ArtNo, HttpUtility.HtmlEncode(h.Manufacturer), h.ImageMain())
+            Controls.Add(h.DescriptionShort)
             Add("<div class=""Price"">{0}</div><div class=""PriceOld"">{1}</div><div class=""Discount"">{2}</div>", h.PriceWithCurrencySign, h.PriceOldWithCurrencySign, h.DiscountPercentString)
             Controls.Add(h.Availability)
             Controls.Add(h.Attribute)

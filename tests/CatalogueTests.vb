@@ -30,7 +30,7 @@ Public Class CatalogueTests
             Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Category (ProductId, CategoryId, MainCategory) VALUES (@p0, @p1, true)", id, cat)
             p(0) = "/en/shop/" & Name & "/" & p(0) & "-pid" & id & ".htm"
         Next
-        Changed("DataTypes.Webshop.Category", "DataTypes.Webshop.CategoryText", "DataTypes.Webshop.Product", "DataTypes.Webshop.ProductCategory", "DataTypes.Webshop.ProductCategory.ProductMainCategory")
+        Changed("DataTypes.Webshop.Category", "DataTypes.Webshop.CategoryText", "DataTypes.Webshop.Product", "DataTypes.Webshop.ProductCategory", "DataTypes.Webshop.ProductCategory.ProductMainCategory", "DataTypes.Webshop.Searchtext.6")
         Return "/en/shop/" & Name & "-cid" & cat & ".htm"
     End Function
 
@@ -43,6 +43,10 @@ Public Class CatalogueTests
             If body.Contains(Text) Then Return raw & body
         Next
         Return ""
+    End Function
+
+    Private Shared Function Id(Url As String) As String
+        Return System.Text.RegularExpressions.Regex.Match(Url, "\d+(?=\.htm)").Value
     End Function
 
     <Fact>
@@ -82,7 +86,7 @@ Public Class CatalogueTests
     Public Sub VariantFeed_ChoosesTheAlternativeOfTheAttribute()
         Dim c = Unique("cat"), main = {Unique("main"), 50, "M"}, alt = {Unique("alt"), 60, "M"}
         AddCategory(c, 10, main, alt)
-        Dim mainId = main(0).Split("d"c).Last.Split("."c)(0), altId = alt(0).Split("d"c).Last.Split("."c)(0)
+        Dim mainId = Id(main(0)), altId = Id(alt(0))
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Alternative (MainProductId, AlternativeProductId, AttributeId, AttributeText) VALUES (@p0, @p1, '7', 'Red')", CInt(mainId), CInt(altId))
         Changed("DataTypes.Webshop.Product.AlternativeProducts")
         Dim r = Request("/getalternativeproduct.system.xml", "selectfrom=selection&mainproduct=" & mainId & "&languageid=6&ismobile=false&AttributeSelectionId=7&AttributeSelectionText=Red&sender=0")

@@ -231,15 +231,15 @@ End Class
 
                     ' The rate date is the time attribute of the middle Cube, and every rate gets
                     ' that date.
-                    Dim ValueDate As DateTime = CDate(xmlDoc.SelectSingleNode("/gesmes:Envelope/def:Cube/def:Cube", nsmanager).Attributes.Item("time").Value)
+                    Dim ValueDate As DateTime = CDate(xmlDoc.SelectSingleNode("/gesmes:Envelope/def:Cube/def:Cube", nsmanager).Attributes("time").Value)
                     Index = 6
                     For Each node As XmlNode In xmlDoc.SelectNodes("/gesmes:Envelope/def:Cube/def:Cube/def:Cube", nsmanager)
                         Index = 7
                         Dim rateItem As New CurrencyRate
-                        rateItem.Currency = node.Attributes.Item("currency").Value
+                        rateItem.Currency = node.Attributes("currency").Value
                         ' The feed writes rates with a point. It is swapped for a comma before
                         ' CDbl, which parses with the current culture.
-                        rateItem.Rate = CDbl(node.Attributes.Item("rate").Value.Replace(".", ","))
+                        rateItem.Rate = CDbl(node.Attributes("rate").Value.Replace(".", ","))
                         rateItem.Update = ValueDate
                         rateItem.Check = DateTime.Now
                         Value.Add(rateItem)

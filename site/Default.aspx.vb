@@ -29,7 +29,6 @@ Public Class DefaultPage
     End Sub
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
-        Form.Action = Request.RawUrl
         Header.Title = h.Title
         Form.Action = Request.RawUrl ' post back to the friendly URL, not to the rewrite target
         Place("HeadContent", New Literal With {.Text = h.Meta_Top & h.Meta_Keywords & h.Meta_Description & h.CSSfiles & h.CSSspecific & h.Head & h.JavascriptFunctions & h.NavigateJavaScript})

@@ -113,7 +113,7 @@ Namespace Handlers.Webshop.Payment
                     context.Response.Write("<body>" & vbNewLine)
 
                     Step_ = 100
-                    Dim DibsActionUrl As String = "https://payment.architrade.com/paymentweb/start.action"
+                    Dim DibsActionUrl As String = System.Configuration.ConfigurationManager.AppSettings("Dibs.PaymentUrl")
                     MyLog &= "Action URL : " & DibsActionUrl & vbNewLine
                     context.Response.Write("<form id=""startdibsform"" name=""startdibsform"" method=""post"" action=""" & DibsActionUrl & """>" & vbNewLine)
 
@@ -371,7 +371,7 @@ Namespace Handlers.Webshop.Payment
                 context.Response.Write("<body>" & vbNewLine)
 
                 Step_ = 300
-                Dim DibsActionUrl As String = "https://payment.architrade.com/paymentweb/start.action"
+                Dim DibsActionUrl As String = System.Configuration.ConfigurationManager.AppSettings("Dibs.PaymentUrl")
                 context.Response.Write("<form id=""startdibsform"" name=""startdibsform"" method=""post"" action=""" & DibsActionUrl & """>" & vbNewLine)
 
                 Step_ = 350
@@ -478,7 +478,7 @@ Namespace Handlers.Webshop.Payment
                 MyHTML = ""
 
                 Step_ = 50
-                Dim DibsActionUrl As String = "https://payment.architrade.com/paymentweb/start.action"
+                Dim DibsActionUrl As String = System.Configuration.ConfigurationManager.AppSettings("Dibs.PaymentUrl")
                 MyHTML &= "<html>" & vbNewLine
                 MyHTML &= "<head>" & vbNewLine
                 MyHTML &= "<title>Start payment</title>" & vbNewLine

@@ -85,7 +85,7 @@ Namespace Handlers.Webshop.Payment
                     If _Currency <> "SEK" Then _Price = New DataTypes.Webshop.CurrencyRate().ExchangeCalculation(_Price, _Currency, "SEK")
                     Dim client As se.handelsbanken.saljfinans.ws.AccountClient
                     If HandelsbankenSettings.UseBetaTestServer Then
-                        client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, "https://test.saljfinans.handelsbanken.se")
+                        client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.TestUrl"))
                     Else
                         client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID)
                     End If
@@ -135,7 +135,7 @@ Namespace Handlers.Webshop.Payment
                         intCase = 100
                         Dim client As se.handelsbanken.saljfinans.ws.AccountClient
                         If HandelsbankenSettings.UseBetaTestServer Then
-                            client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, "https://test.saljfinans.handelsbanken.se")
+                            client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.TestUrl"))
                         Else
                             client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID)
                         End If
@@ -217,7 +217,7 @@ Namespace Handlers.Webshop.Payment
                 intCase = 50
                 Dim client As se.handelsbanken.saljfinans.ws.InvoiceClient
                 If HandelsbankenSettings.UseBetaTestServer Then
-                    client = New se.handelsbanken.saljfinans.ws.InvoiceClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, "https://test.saljfinans.handelsbanken.se")
+                    client = New se.handelsbanken.saljfinans.ws.InvoiceClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.TestUrl"))
                 Else
                     client = New se.handelsbanken.saljfinans.ws.InvoiceClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID)
                 End If
@@ -316,7 +316,7 @@ Namespace Handlers.Webshop.Payment
                 intCase = 50
                 Dim client As se.handelsbanken.saljfinans.ws.AccountClient
                 If HandelsbankenSettings.UseBetaTestServer Then
-                    client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, "https://test.saljfinans.handelsbanken.se")
+                    client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID, System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.TestUrl"))
                 Else
                     client = New se.handelsbanken.saljfinans.ws.AccountClient(HandelsbankenSettings.SystemUser, HandelsbankenSettings.SystemPassword, HandelsbankenSettings.MerchantID)
                 End If
@@ -373,8 +373,8 @@ Namespace Handlers.Webshop.Payment
                 context.Response.Write("</head>" & vbCrLf)
                 context.Response.Write("<body>" & vbCrLf)
                 intCase = 100
-                Dim Url As String = "https://saljfinans.handelsbanken.se/kassa"
-                If HandelsbankenSettings.UseBetaTestServer Then Url = "https://test.saljfinans.handelsbanken.se/kassa"
+                Dim Url As String = System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.KassaUrl")
+                If HandelsbankenSettings.UseBetaTestServer Then Url = System.Configuration.ConfigurationManager.AppSettings("Handelsbanken.KassaTestUrl")
                 context.Response.Write("<form id=""starthbform"" name=""starthbform"" method=""post"" action=""" & Url & """>" & vbCrLf)
                 intCase = 200
                 Dim PriceTotal As Double = tOrder.PriceTotal + tOrder.VatTotal

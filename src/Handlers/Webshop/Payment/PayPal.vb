@@ -76,7 +76,7 @@ Namespace Handlers.Webshop.Payment
                     ' "99.50". F2 adds no group separators, so only the decimal mark changes.
                     Dim strQuery As String = String.Format("USER={0}&PWD={1}&SIGNATURE={2}&VERSION={3}&METHOD={4}&RETURNURL={5}&CANCELURL={6}&LOCALECODE={7}&PAYMENTREQUEST_0_PAYMENTACTION={8}&PAYMENTREQUEST_0_AMT={9}&PAYMENTREQUEST_0_CURRENCYCODE={10}&PAYMENTREQUEST_0_CUSTOM={11}", o_PaypalSettings.Username, o_PaypalSettings.Password, o_PaypalSettings.Signature, "124.0", "SetExpressCheckout", HttpUtility.UrlEncode(URL.GetFullRawURL(True, True)), HttpUtility.UrlEncode(URL.GetFullRawURL(False, True)), If(LanguageId = 1, "sv_SE", "en_US"), "Sale", (tOrder.PriceTotal + tOrder.VatTotal).ToString("F2").Replace(",", "."), o_Settings.Currency_Standard, tOrder.OrderNo)
                     intProg = 100
-                    Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(If(o_PaypalSettings.UseBetaTestServer = True, "https://api-3t.sandbox.paypal.com/nvp", "https://api-3t.paypal.com/nvp"))
+                    Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings(If(o_PaypalSettings.UseBetaTestServer = True, "PayPal.SandboxNvpUrl", "PayPal.NvpUrl")))
                     objBetaRequest.Method = "POST"
                     objBetaRequest.ContentType = "application/x-www-form-urlencoded"
                     intProg = 110
@@ -96,7 +96,7 @@ Namespace Handlers.Webshop.Payment
                     ' least 3 characters. Anything else aborts before a link is built.
                     If objColl("ACK") Is Nothing OrElse objColl("ACK").ToString() <> "Success" OrElse objColl("TOKEN") Is Nothing OrElse objColl("TOKEN").ToString().Length < 3 Then Throw New Exception("Not successful reply from PayPal!")
                     intProg = 180
-                    Dim strReturn As String = If(o_PaypalSettings.UseBetaTestServer = True, "https://www.sandbox.paypal.com", "https://www.paypal.com") & "/cgi-bin/webscr?cmd=_express-checkout&token=" & objColl("TOKEN").ToString()
+                    Dim strReturn As String = System.Configuration.ConfigurationManager.AppSettings(If(o_PaypalSettings.UseBetaTestServer = True, "PayPal.SandboxWebUrl", "PayPal.WebUrl")) & "/cgi-bin/webscr?cmd=_express-checkout&token=" & objColl("TOKEN").ToString()
                     intProg = 190
                     objResponseText = Nothing
                     objBetaRequest = Nothing
@@ -127,7 +127,7 @@ Namespace Handlers.Webshop.Payment
                 ' The token is decoded from the request and then encoded again for the NVP body.
                 Dim strQuery As String = String.Format("USER={0}&PWD={1}&SIGNATURE={2}&VERSION={3}&METHOD={4}&TOKEN={5}", o_PaypalSettings.Username, o_PaypalSettings.Password, o_PaypalSettings.Signature, "124.0", "GetExpressCheckoutDetails", HttpUtility.UrlEncode(HttpContext.Current.Server.UrlDecode(HttpContext.Current.Request.QueryString("token"))))
                 intProg = 100
-                Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(If(o_PaypalSettings.UseBetaTestServer = True, "https://api-3t.sandbox.paypal.com/nvp", "https://api-3t.paypal.com/nvp"))
+                Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings(If(o_PaypalSettings.UseBetaTestServer = True, "PayPal.SandboxNvpUrl", "PayPal.NvpUrl")))
                 objBetaRequest.Method = "POST"
                 objBetaRequest.ContentType = "application/x-www-form-urlencoded"
                 intProg = 110
@@ -202,7 +202,7 @@ Namespace Handlers.Webshop.Payment
                 ' SetExpressCheckout. OrderNo is sent both as CUSTOM and as INVNUM.
                 Dim strQuery As String = String.Format("USER={0}&PWD={1}&SIGNATURE={2}&VERSION={3}&METHOD={4}&TOKEN={5}&PAYERID={6}&PAYMENTREQUEST_0_PAYMENTACTION={7}&PAYMENTREQUEST_0_AMT={8}&PAYMENTREQUEST_0_CURRENCYCODE={9}&PAYMENTREQUEST_0_CUSTOM={10}&PAYMENTREQUEST_0_INVNUM={11}", o_PaypalSettings.Username, o_PaypalSettings.Password, o_PaypalSettings.Signature, "124.0", "DoExpressCheckoutPayment", HttpUtility.UrlEncode(HttpContext.Current.Server.UrlDecode(objConn("token"))), HttpUtility.UrlEncode(HttpContext.Current.Server.UrlDecode(objConn("payerid"))), "Sale", (tOrder.PriceTotal + tOrder.VatTotal).ToString("F2").Replace(",", "."), o_Settings.Currency_Standard, tOrder.OrderNo, tOrder.OrderNo)
                 intProg = 100
-                Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(If(o_PaypalSettings.UseBetaTestServer = True, "https://api-3t.sandbox.paypal.com/nvp", "https://api-3t.paypal.com/nvp"))
+                Dim objBetaRequest As System.Net.WebRequest = System.Net.WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings(If(o_PaypalSettings.UseBetaTestServer = True, "PayPal.SandboxNvpUrl", "PayPal.NvpUrl")))
                 objBetaRequest.Method = "POST"
                 objBetaRequest.ContentType = "application/x-www-form-urlencoded"
                 intProg = 110

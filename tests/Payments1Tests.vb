@@ -1,0 +1,77 @@
+Imports System.Net
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>Jobs 73, 74, 76, 82, 84 with Dibs, Payson 1.0, PayPal and Handelsbanken through the providers'
+''' stand-in (stubs/Payments on 127.0.0.1:8090, merchant keys as in stubs/Payments/merchants.txt); then
+''' the signature and amount rules.</summary>
+Public Class Payments1Tests
+    Const Stand As String = "http://127.0.0.1:8090"
+    Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
+
+    ''' <summary>Switches a payment type on for the shop (0) or bookings (1) with the stand-in's merchant settings.</summary>
+    Shared Sub PaymentOn(PaymentId As Integer, UseFor As Integer, Settings As String, Name As String)
+        Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, Company, Pic, Sort, DeliveryTypes, OnlyDomestic, HasSettings, Active) SELECT @p0, @p1, 9000 + @p0, @p1, '', 0, '2', false, true, true WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_PaymentTypes WHERE id = @p0)", PaymentId, Name)
+        Sql(AdminDb, "INSERT INTO tbl_Texts_Standard (id, English) VALUES (9000 + @p0, @p1) ON CONFLICT (id) DO NOTHING", PaymentId, Name)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, UseFor, Settings) SELECT @p0, @p1, @p2 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = @p0 AND UseFor = @p1)", PaymentId, UseFor, Settings)
+        Sql(SiteDb, "UPDATE tbl_Webshop_DeliveryPayment SET Settings = @p2 WHERE PaymentId = @p0 AND UseFor = @p1 AND Settings <> @p2", PaymentId, UseFor, Settings)
+        Changed("DataTypes.Webshop.CustomerPayment.Settings", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Paymenttypes", "DataTypes.TextsStandard")
+    End Sub
+
+    ''' <summary>A browser's POST (or GET) to any address, not following redirects.</summary>
+    Shared Function Browse(Url As String, Optional Form As String = Nothing) As Reply
+        Dim req = DirectCast(WebRequest.Create(Url), HttpWebRequest)
+        req.AllowAutoRedirect = False
+        If Form IsNot Nothing Then
+            req.Method = "POST" : req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes = Text.Encoding.UTF8.GetBytes(Form)
+            Using s = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = DirectCast(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = DirectCast(ex.Response, HttpWebResponse)
+        End Try
+        Using r As New IO.StreamReader(resp.GetResponseStream())
+            Return New Reply With {.Status = CInt(resp.StatusCode), .Location = resp.Headers("Location"), .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    ''' <summary>Submits the page's auto-posting form as the browser's script does.</summary>
+    Shared Function SubmitForm(Page As String) As Reply
+        Dim action = WebUtility.HtmlDecode(Regex.Match(Page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
+        Dim fields = Regex.Matches(Page, "<input type=""hidden"" name=""([^""]+)"" value=""([^""]*)""").Cast(Of Match)().
+            Select(Function(m) m.Groups(1).Value & "=" & WebUtility.UrlEncode(WebUtility.HtmlDecode(m.Groups(2).Value)))
+        Return Browse(action, String.Join("&", fields))
+    End Function
+
+    Shared Sub Approve(Key As String)
+        Browse(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
+    End Sub
+
+    Shared Function Field(Page As String, Name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(Page, "name=""" & Name & """ value=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub Job82_PayAnObjectBookingByCard()
+        PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
+        Dim name = Unique("sauna"), mail = name & "@customer.example.com"
+        Dim obj = BookingTests.AddObject(name)
+        Dim url = BookingTests.AddBookingPage("bookingobject")
+        Dim checkout = Request(url & BookingTests.ObjectQuery(obj, "obook")).Body
+        Dim fields = BookingTests.Customer(mail) : fields("Payment") = "7"
+        Dim start = BookingTests.PostBack(url & BookingTests.ObjectQuery(obj, "obook"), checkout, "Book", fields)
+        Assert.Contains("/obstartdibs.system.htm?", start.Location)
+        Dim window = Request(start.Location.Substring(start.Location.IndexOf("/obstartdibs"))).Body
+        Dim orderId = Field(window, "orderid")
+        Approve(orderId)
+        Dim accepted = SubmitForm(window)
+        Assert.Contains("/bookingthankyou.system.htm?", accepted.Location)
+        Assert.Contains("setTimeout", Request(accepted.Location.Substring(accepted.Location.IndexOf("/bookingthankyou"))).Body)
+        Dim guid = CStr(Sql(SiteDb, "SELECT BookingGUID FROM tbl_Booking_Objects_Booking WHERE id = @p0", CInt(orderId.Substring(3))))
+        Assert.Equal("1 TEST - VISA", CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || TransactCardtype FROM tbl_Booking_Payment WHERE BookingGUID = @p0", guid)))
+        Assert.Equal(1, BookingTests.MailTo(mail))
+    End Sub
+End Class

@@ -1,4 +1,5 @@
 Imports System.Net
+Imports System.Web
 Imports System.Text.RegularExpressions
 Imports Xunit
 
@@ -7,7 +8,7 @@ Imports Xunit
 ''' the signature and amount rules.</summary>
 Public Class Payments1Tests
     Const Stand As String = "http://127.0.0.1:8090"
-    Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
+    Friend Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
 
     ''' <summary>Switches a payment type on for the shop (0) or bookings (1) with the stand-in's merchant settings.</summary>
     Shared Sub PaymentOn(PaymentId As Integer, UseFor As Integer, Settings As String, Name As String)
@@ -75,3 +76,48 @@ Public Class Payments1Tests
         Assert.Equal(1, BookingTests.MailTo(mail))
     End Sub
 End Class
+
+''' <summary>Job 84: another program's page (this process, as a request to the site's host) shows the generic Dibs
+''' window; the callback to dibsgeneric is verified with the key it carries and forwarded to the program's notify URL.</summary>
+Public Class Payments1HookTests
+    Inherits InSite
+
+    Class SiteRequest
+        Inherits Hosting.SimpleWorkerRequest
+        Sub New()
+            MyBase.New("", "", New IO.StringWriter)
+        End Sub
+        Public Overrides Function GetServerName() As String
+            Return New Uri(BaseUrl).Host
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return New Uri(BaseUrl).Port
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub Job84_GenericCardPaymentIsForwardedToTheNotifyUrl()
+        HttpContext.Current = New HttpContext(New SiteRequest)
+        Dim port = New Random().Next(20000, 30000), orderId = Unique("GEN")
+        Dim listener As New Net.HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim notified = Threading.Tasks.Task.Run(Function()
+                                                    Dim c = listener.GetContext()
+                                                    Dim text = New IO.StreamReader(c.Request.InputStream).ReadToEnd()
+                                                    c.Response.Close()
+                                                    Return text
+                                                End Function)
+        Dim items As New List(Of QuasaDex.Handlers.Webshop.Payment.Dibs.structGenericWindowProducts) From {
+            New QuasaDex.Handlers.Webshop.Payment.Dibs.structGenericWindowProducts With {.QUANTITY = 2, .DESCRIPTION = "Ticket", .AMOUNT = 80, .VATAMOUNT = 40, .ITEMID = "t1"}}
+        Dim window = New QuasaDex.Hooks.Payment With {.LanguageId = 6}.DibsWindow("90001", Payments1Tests.DibsKey, True, True, orderId, items, BaseUrl & "/thanks", BaseUrl & "/",
+            "Ann", "Berg", "Street 1", "", "12345", "Town", "ann@example.com", "0701234567", NotifyURL:="http://127.0.0.1:" & port & "/notify")
+        Assert.Equal("20000", Payments1Tests.Field(window, "amount"))
+        Payments1Tests.Approve(orderId)
+        Assert.Equal(BaseUrl & "/thanks", Payments1Tests.SubmitForm(window).Location)
+        Assert.True(notified.Wait(30000))
+        listener.Stop()
+        Assert.Contains("orderId=" & orderId & "&cardTypeName=VISA&status=ACCEPTED&test=true&transaction=", notified.Result)
+    End Sub
+End Class
+

@@ -17,6 +17,9 @@ Module Program
     Sub Main(args As String())
         Routes("control") = AddressOf Control
         Routes("dibs") = AddressOf Dibs.Window
+        Routes("payson") = AddressOf PaysonLegacy.Handle
+        Routes("paypal") = AddressOf PayPal.Handle
+        Routes("handelsbanken") = AddressOf Handelsbanken.Handle
         Dim prefix = If(Environment.GetEnvironmentVariable("PAYMENTS_LISTEN"), "http://127.0.0.1:8090/")
         Dim listener As New HttpListener
         listener.Prefixes.Add(prefix)

@@ -435,7 +435,7 @@ Namespace Handlers.Webshop.Payment
                     If context.Request.QueryString("mac") Is Nothing OrElse context.Request.QueryString("mac").ToString.Length = 0 Then Throw New Exception("Param missing or empty")
                     intCase = 110
                     Dim CheckMac As String = HttpContext.Current.Server.UrlDecode(context.Request.QueryString("mac")).Replace(" ", "+")
-                    Dim CalculatedMac As String = CalculateMac(Functions3DG.URL.GetFullRawURL(True, True).Replace("&mac=" & context.Request.QueryString("mac"), ""), "MAC HBF RETUR")
+                    Dim CalculatedMac As String = CalculateMac(Functions3DG.URL.GetFullRawURL(True, True).Replace("&mac=" & context.Request.QueryString("mac").Replace(" ", "+"), ""), "MAC HBF RETUR")
                     If CheckMac <> CalculatedMac Then
                         Throw New Exception("Unable to match MAC for URL ")
                     End If

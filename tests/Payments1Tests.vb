@@ -75,6 +75,32 @@ Public Class Payments1Tests
         Assert.Equal("1 TEST - VISA", CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || TransactCardtype FROM tbl_Booking_Payment WHERE BookingGUID = @p0", guid)))
         Assert.Equal(1, BookingTests.MailTo(mail))
     End Sub
+    <Fact>
+    Public Sub Rules_DibsBooking_DeclinedWindowAndWrongMacLeaveTheBookingUnpaid()
+        PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
+        Dim obj = BookingTests.AddObject(Unique("pool")), guid = Unique("g")
+        Dim id = CInt(Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Booking (BookingGUID, ObjectId, TimeFrom, TimeTo, Price, FirstName, LastName, Mail) VALUES (@p0, @p1, @p2, @p3, 200, 'Ann', 'Berg', 'ann@example.com') RETURNING id",
+                              guid, obj(0), Date.Today.AddDays(3).AddHours(10), Date.Today.AddDays(3).AddHours(12)))
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Payment (BookingGUID, Payment, PaymentAmount) VALUES (@p0, 7, 200)", guid)
+        Changed("DataTypes.Booking.Objects.Booking", "DataTypes.Booking.Payment")
+        Dim window = Request("/obstartdibs.system.htm?lang=6&ismobile=false&bg=" & guid).Body
+        Assert.Contains("Payment declined", SubmitForm(window).Body)
+        Assert.Contains("Incorrect MAC", SubmitForm(window.Replace("name=""amount"" value=""20000""", "name=""amount"" value=""100""")).Body)
+        Request("/dibsbooking.system.htm?lang=6", "orderId=OBN" & id & "&status=ACCEPTED&transaction=1&MAC=" & New String("0"c, 64))
+        Assert.Equal(0, CInt(Sql(SiteDb, "SELECT PaymentStatus FROM tbl_Booking_Payment WHERE BookingGUID = @p0", guid)))
+    End Sub
+
+    <Fact>
+    Public Sub Rules_HandelsbankenOsn_AnswersFelForAWrongMacAndOgiltigForAnUnknownOrder()
+        Dim key = "9b:4a:81:aa:00:9d:c5:ea:8b:cb:c6:e7:b5:15:36:33:94:e2:80:4e:4f:1a:9e:6c:79:e5:13:42:d3:f5:a3:f1"
+        PaymentOn(11, 0, "90002|" & key & "|1|user|secret", "Handelsbanken")
+        Dim query = "datum=20240101&tid=120000&count=1&avtalsnr=90002&ordernr=987654321&status=2"
+        Dim k1 = key.Split(":"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray()
+        Dim k2 = New System.Security.Cryptography.HMACSHA1(k1).ComputeHash(Text.Encoding.UTF8.GetBytes("MAC HBF TILL BUTIK"))
+        Dim auth = Convert.ToBase64String(New System.Security.Cryptography.HMACSHA1(k2).ComputeHash(Text.Encoding.UTF8.GetBytes(query)))
+        Assert.Equal("987654321 FEL", Request("/handelsbanken-osn.system.htm?" & query & "&auth=AAAA").Body.Trim())
+        Assert.Equal("987654321 OGILTIG", Request("/handelsbanken-osn.system.htm?" & query & "&auth=" & WebUtility.UrlEncode(auth)).Body.Trim())
+    End Sub
 End Class
 
 ''' <summary>Job 84: another program's page (this process, as a request to the site's host) shows the generic Dibs

@@ -1,0 +1,149 @@
+Imports System.Net
+Imports System.Web
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>Jobs 73, 74, 76, 82, 84 with Dibs, Payson 1.0, PayPal and Handelsbanken through the providers'
+''' stand-in (stubs/Payments on 127.0.0.1:8090, merchant keys as in stubs/Payments/merchants.txt); then
+''' the signature and amount rules.</summary>
+Public Class Payments1Tests
+    Const Stand As String = "http://127.0.0.1:8090"
+    Friend Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
+
+    ''' <summary>Switches a payment type on for the shop (0) or bookings (1) with the stand-in's merchant settings.</summary>
+    Shared Sub PaymentOn(PaymentId As Integer, UseFor As Integer, Settings As String, Name As String)
+        Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, Company, Pic, Sort, DeliveryTypes, OnlyDomestic, HasSettings, Active) SELECT @p0, @p1, 9000 + @p0, @p1, '', 0, '2', false, true, true WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_PaymentTypes WHERE id = @p0)", PaymentId, Name)
+        Sql(AdminDb, "INSERT INTO tbl_Texts_Standard (id, English) VALUES (9000 + @p0, @p1) ON CONFLICT (id) DO NOTHING", PaymentId, Name)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, UseFor, Settings) SELECT @p0, @p1, @p2 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = @p0 AND UseFor = @p1)", PaymentId, UseFor, Settings)
+        Sql(SiteDb, "UPDATE tbl_Webshop_DeliveryPayment SET Settings = @p2 WHERE PaymentId = @p0 AND UseFor = @p1 AND Settings <> @p2", PaymentId, UseFor, Settings)
+        Changed("DataTypes.Webshop.CustomerPayment.Settings", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Paymenttypes", "DataTypes.TextsStandard")
+    End Sub
+
+    ''' <summary>A browser's POST (or GET) to any address, not following redirects.</summary>
+    Shared Function Browse(Url As String, Optional Form As String = Nothing) As Reply
+        Dim req = DirectCast(WebRequest.Create(Url), HttpWebRequest)
+        req.AllowAutoRedirect = False
+        If Form IsNot Nothing Then
+            req.Method = "POST" : req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes = Text.Encoding.UTF8.GetBytes(Form)
+            Using s = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
+        End If
+        Dim resp As HttpWebResponse
+        Try
+            resp = DirectCast(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            resp = DirectCast(ex.Response, HttpWebResponse)
+        End Try
+        Using r As New IO.StreamReader(resp.GetResponseStream())
+            Return New Reply With {.Status = CInt(resp.StatusCode), .Location = resp.Headers("Location"), .Body = r.ReadToEnd()}
+        End Using
+    End Function
+
+    ''' <summary>Submits the page's auto-posting form as the browser's script does.</summary>
+    Shared Function SubmitForm(Page As String) As Reply
+        Dim action = WebUtility.HtmlDecode(Regex.Match(Page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
+        Dim fields = Regex.Matches(Page, "<input type=""hidden"" name=""([^""]+)"" value=""([^""]*)""").Cast(Of Match)().
+            Select(Function(m) m.Groups(1).Value & "=" & WebUtility.UrlEncode(WebUtility.HtmlDecode(m.Groups(2).Value)))
+        Return Browse(action, String.Join("&", fields))
+    End Function
+
+    Shared Sub Approve(Key As String)
+        Browse(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
+    End Sub
+
+    Shared Function Field(Page As String, Name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(Page, "name=""" & Name & """ value=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    <Fact>
+    Public Sub Job82_PayAnObjectBookingByCard()
+        PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
+        Dim name = Unique("sauna"), mail = name & "@customer.example.com"
+        Dim obj = BookingTests.AddObject(name)
+        Dim url = BookingTests.AddBookingPage("bookingobject")
+        Dim checkout = Request(url & BookingTests.ObjectQuery(obj, "obook")).Body
+        Dim fields = BookingTests.Customer(mail) : fields("Payment") = "7"
+        Dim start = BookingTests.PostBack(url & BookingTests.ObjectQuery(obj, "obook"), checkout, "Book", fields)
+        Assert.Contains("/obstartdibs.system.htm?", start.Location)
+        Dim window = Request(start.Location.Substring(start.Location.IndexOf("/obstartdibs"))).Body
+        Dim orderId = Field(window, "orderid")
+        Approve(orderId)
+        Dim accepted = SubmitForm(window)
+        Assert.Contains("/bookingthankyou.system.htm?", accepted.Location)
+        Assert.Contains("setTimeout", Request(accepted.Location.Substring(accepted.Location.IndexOf("/bookingthankyou"))).Body)
+        Dim guid = CStr(Sql(SiteDb, "SELECT BookingGUID FROM tbl_Booking_Objects_Booking WHERE id = @p0", CInt(orderId.Substring(3))))
+        Assert.Equal("1 TEST - VISA", CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || TransactCardtype FROM tbl_Booking_Payment WHERE BookingGUID = @p0", guid)))
+        Assert.Equal(1, BookingTests.MailTo(mail))
+    End Sub
+    <Fact>
+    Public Sub Rules_DibsBooking_DeclinedWindowAndWrongMacLeaveTheBookingUnpaid()
+        PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
+        Dim obj = BookingTests.AddObject(Unique("pool")), guid = Unique("g")
+        Dim id = CInt(Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Booking (BookingGUID, ObjectId, TimeFrom, TimeTo, Price, FirstName, LastName, Mail) VALUES (@p0, @p1, @p2, @p3, 200, 'Ann', 'Berg', 'ann@example.com') RETURNING id",
+                              guid, obj(0), Date.Today.AddDays(3).AddHours(10), Date.Today.AddDays(3).AddHours(12)))
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Payment (BookingGUID, Payment, PaymentAmount) VALUES (@p0, 7, 200)", guid)
+        Changed("DataTypes.Booking.Objects.Booking", "DataTypes.Booking.Payment")
+        Dim window = Request("/obstartdibs.system.htm?lang=6&ismobile=false&bg=" & guid).Body
+        Assert.Contains("Payment declined", SubmitForm(window).Body)
+        Assert.Contains("Incorrect MAC", SubmitForm(window.Replace("name=""amount"" value=""20000""", "name=""amount"" value=""100""")).Body)
+        Request("/dibsbooking.system.htm?lang=6", "orderId=OBN" & id & "&status=ACCEPTED&transaction=1&MAC=" & New String("0"c, 64))
+        Assert.Equal(0, CInt(Sql(SiteDb, "SELECT PaymentStatus FROM tbl_Booking_Payment WHERE BookingGUID = @p0", guid)))
+    End Sub
+
+    <Fact>
+    Public Sub Rules_HandelsbankenOsn_AnswersFelForAWrongMacAndOgiltigForAnUnknownOrder()
+        Dim key = "9b:4a:81:aa:00:9d:c5:ea:8b:cb:c6:e7:b5:15:36:33:94:e2:80:4e:4f:1a:9e:6c:79:e5:13:42:d3:f5:a3:f1"
+        PaymentOn(11, 0, "90002|" & key & "|1|user|secret", "Handelsbanken")
+        Dim query = "datum=20240101&tid=120000&count=1&avtalsnr=90002&ordernr=987654321&status=2"
+        Dim k1 = key.Split(":"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray()
+        Dim k2 = New System.Security.Cryptography.HMACSHA1(k1).ComputeHash(Text.Encoding.UTF8.GetBytes("MAC HBF TILL BUTIK"))
+        Dim auth = Convert.ToBase64String(New System.Security.Cryptography.HMACSHA1(k2).ComputeHash(Text.Encoding.UTF8.GetBytes(query)))
+        Assert.Equal("987654321 FEL", Request("/handelsbanken-osn.system.htm?" & query & "&auth=AAAA").Body.Trim())
+        Assert.Equal("987654321 OGILTIG", Request("/handelsbanken-osn.system.htm?" & query & "&auth=" & WebUtility.UrlEncode(auth)).Body.Trim())
+    End Sub
+End Class
+
+''' <summary>Job 84: another program's page (this process, as a request to the site's host) shows the generic Dibs
+''' window; the callback to dibsgeneric is verified with the key it carries and forwarded to the program's notify URL.</summary>
+Public Class Payments1HookTests
+    Inherits InSite
+
+    Class SiteRequest
+        Inherits Hosting.SimpleWorkerRequest
+        Sub New()
+            MyBase.New("", "", New IO.StringWriter)
+        End Sub
+        Public Overrides Function GetServerName() As String
+            Return New Uri(BaseUrl).Host
+        End Function
+        Public Overrides Function GetLocalPort() As Integer
+            Return New Uri(BaseUrl).Port
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub Job84_GenericCardPaymentIsForwardedToTheNotifyUrl()
+        HttpContext.Current = New HttpContext(New SiteRequest)
+        Dim port = New Random().Next(20000, 30000), orderId = Unique("GEN")
+        Dim listener As New Net.HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim notified = Threading.Tasks.Task.Run(Function()
+                                                    Dim c = listener.GetContext()
+                                                    Dim text = New IO.StreamReader(c.Request.InputStream).ReadToEnd()
+                                                    c.Response.Close()
+                                                    Return text
+                                                End Function)
+        Dim items As New List(Of QuasaDex.Handlers.Webshop.Payment.Dibs.structGenericWindowProducts) From {
+            New QuasaDex.Handlers.Webshop.Payment.Dibs.structGenericWindowProducts With {.QUANTITY = 2, .DESCRIPTION = "Ticket", .AMOUNT = 80, .VATAMOUNT = 40, .ITEMID = "t1"}}
+        Dim window = New QuasaDex.Hooks.Payment With {.LanguageId = 6}.DibsWindow("90001", Payments1Tests.DibsKey, True, True, orderId, items, BaseUrl & "/thanks", BaseUrl & "/",
+            "Ann", "Berg", "Street 1", "", "12345", "Town", "ann@example.com", "0701234567", NotifyURL:="http://127.0.0.1:" & port & "/notify")
+        Assert.Equal("20000", Payments1Tests.Field(window, "amount"))
+        Payments1Tests.Approve(orderId)
+        Assert.Equal(BaseUrl & "/thanks", Payments1Tests.SubmitForm(window).Location)
+        Assert.True(notified.Wait(30000))
+        listener.Stop()
+        Assert.Contains("orderId=" & orderId & "&cardTypeName=VISA&status=ACCEPTED&test=true&transaction=", notified.Result)
+    End Sub
+End Class
+

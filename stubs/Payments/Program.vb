@@ -20,6 +20,11 @@ Module Program
         Routes("payson") = AddressOf PaysonLegacy.Handle
         Routes("paypal") = AddressOf PayPal.Handle
         Routes("handelsbanken") = AddressOf Handelsbanken.Handle
+        Routes("klarnakpm") = AddressOf KlarnaKpm.Handle
+        Routes("klarnaco") = AddressOf KlarnaCheckout.Handle
+        Routes("klarnapayments") = AddressOf KlarnaPayments.Handle
+        Routes("paysonco2") = AddressOf PaysonCheckout2.Handle
+        Routes("netseasy") = AddressOf NetsEasy.Handle
         Dim prefix = If(Environment.GetEnvironmentVariable("PAYMENTS_LISTEN"), "http://127.0.0.1:8090/")
         Dim listener As New HttpListener
         listener.Prefixes.Add(prefix)

@@ -56,6 +56,13 @@ Public Class Payments2Tests
         Return Payments1Tests.Browse(Url, Form)
     End Function
 
+    ''' <summary>The embedded checkout's feeds: delivery 21 chosen, its freight (99 incl. VAT) comes back in the price.</summary>
+    Shared Sub ChangeDelivery(Jar As CookieContainer, Prefix As String)
+        Assert.Contains("result=""ok""", Request(Shop & Prefix & "-deliverytype-set.system.xml?d=21", "x=1", Cookies:=Jar).Body)
+        Dim price = Request(Shop & Prefix & "-price.system.xml", "x=1", Cookies:=Jar).Body
+        Assert.Contains("<FreightName>Express</FreightName><FreightAmount>&lt;span class=""PriceExclVAT""&gt;&lt;span class=""PriceText""&gt;79,2 kr", price)
+    End Sub
+
     Shared Function Iframe(Html As String) As String
         Return WebUtility.HtmlDecode(Regex.Match(Html, "<iframe src=""([^""]+)""").Groups(1).Value)
     End Function
@@ -86,8 +93,7 @@ Public Class Payments2Tests
         Dim jar = Checkout(17, 100, mail)
         Dim pay = Iframe(Request(Shop & "check-out.htm", Cookies:=jar).Body)
         Assert.Contains("/klarnaco/pay/", pay)
-        Request(Shop & "klarnaco-deliverytype-set.system.xml?d=21", "d=21", Cookies:=jar)
-        Assert.Contains("99", Request(Shop & "klarnaco-price.system.xml", "x=1", Cookies:=jar).Body)
+        ChangeDelivery(jar, "klarnaco")
         Assert.Contains("""Text"":""Ok""", Request(Shop & "klarna-co.system.xml", "x=1", Cookies:=jar).Body)
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "given_name=Ann&family_name=Berg&street_address=Street+1&postal_code=12345&city=Town&country=se&email=" & mail)
         Assert.Contains("step=finished&klarna_order_id=", r.Location)
@@ -116,8 +122,7 @@ Public Class Payments2Tests
     Public Sub Job75_76_PaysonCheckout2_SnippetAndNotificationCreateTheOrder()
         Dim mail = Unique("pco") & "@example.com"
         Dim jar = Checkout(16, 100, mail)
-        Request(Shop & "payson-deliverytype-set.system.xml?d=21", "d=21", Cookies:=jar)
-        Assert.Contains("99", Request(Shop & "payson-price.system.xml", "x=1", Cookies:=jar).Body)
+        ChangeDelivery(jar, "payson")
         Dim xml = Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body
         Assert.Contains("<pco2 p=""load"">", xml)
         Dim pay = Iframe(xml)

@@ -2,7 +2,7 @@
 ' get_pclasses and reserve_amount. Written from the project's callers: the Klarna.Core stand-in
 ' (stubs/Klarna/KlarnaCore.vb) used by Payment/Klarna.vb. Each call's digest (Base64 SHA-512 of the
 ' fields and the merchant's secret, "klarna <eid> <secret>" in merchants.txt) is checked. Persons and
-' plans are this server's records in merchants.txt ("klarna-person <pno> first;last;street;zip;city",
+' plans are this server's records in merchants.txt ("klarna-person <pno> first;last;street;zip;city;country",
 ' "klarna-pclass <eid> id;description;months;startfee;invoicefee;interest;minamount;country;type;expire").
 ' reserve_amount checks that the goods add up to the amount and reserves it (status 1 = OK) only for a
 ' personal number a test approved; otherwise KPM refuses with a fault.
@@ -51,7 +51,7 @@ Module KlarnaKpm
 
     Sub Answer(ctx As HttpListenerContext, value As Object)
         Dim v = If(TypeOf value Is XElement, CType(value, XElement), ToValue(value))
-        Reply(ctx, "<?xml version=""1.0""?><methodResponse><params><param>" & v.ToString() & "</param></params></methodResponse>", 200, "text/xml")
+        Reply(ctx, "<?xml version=""1.0""?><methodResponse><params><param>" & v.ToString(SaveOptions.DisableFormatting) & "</param></params></methodResponse>", 200, "text/xml")
     End Sub
 
     ''' <summary>The merchant's secret for eid; the digest is over the fields and the secret joined by ":".</summary>

@@ -15,7 +15,7 @@ Module NetsEasy
     Sub Handle(ctx As HttpListenerContext, rest As String)
         If rest = "v1/payments" AndAlso ctx.Request.HttpMethod = "POST" Then
             Dim p = JsonNode.Parse(Body(ctx)).AsObject()
-            If MerchantKey("netseasy", CStr(p("merchantNumber"))) <> ctx.Request.Headers("Authorization") Then Reply(ctx, "{""message"":""Unauthorized""}", 401, "application/json") : Return
+            If MerchantKey("netseasy", p("merchantNumber")?.ToString()) <> ctx.Request.Headers("Authorization") Then Reply(ctx, "{""message"":""Unauthorized""}", 401, "application/json") : Return
             If p("order")?("amount") Is Nothing OrElse String.IsNullOrEmpty(CStr(p("order")("reference"))) Then Reply(ctx, "{""errors"":{""order"":[""amount and reference are required""]}}", 400, "application/json") : Return
             Dim id = Guid.NewGuid.ToString("N")
             p("paymentId") = id

@@ -218,3 +218,4 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
 (3006, 'W terms and conditions');
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (38, 'User name'), (39, 'Password'), (44, 'Your login'), (55, 'Text webshop 55'), (189, 'First name'), (190, 'Last name'), (323, 'New registration'), (324, 'A new member has registered.'), (325, 'A new member has registered and awaits verification.') ON CONFLICT (id) DO NOTHING;

@@ -30,12 +30,21 @@ Public Class DefaultPage
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
         Header.Title = h.Title
+        Form.Action = Request.RawUrl ' postbacks go to the friendly URL, not to the rewritten Default.aspx
         Place("HeadContent", New Literal With {.Text = h.Meta_Top & h.Meta_Keywords & h.Meta_Description & h.CSSfiles & h.CSSspecific & h.Head & h.JavascriptFunctions & h.NavigateJavaScript})
         Place("Tracker", New Literal With {.Text = h.Tracker})
     End Sub
 
     Private Sub Place(Name As String, Content As Control)
         Dim Holder As Control = Master.FindControl(Name)
-        If Holder IsNot Nothing AndAlso Content IsNot Nothing Then Holder.Controls.Add(Content)
+        If Holder IsNot Nothing AndAlso Content IsNot Nothing Then SetPage(Content) : Holder.Controls.Add(Content)
+    End Sub
+
+    ''' <summary>Controls that a handler loaded through its own Page object render, post back and register scripts on this page.</summary>
+    Private Sub SetPage(Content As Control)
+        Content.Page = Me
+        For Each Child As Control In Content.Controls
+            SetPage(Child)
+        Next
     End Sub
 End Class

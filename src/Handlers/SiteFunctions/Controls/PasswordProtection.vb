@@ -273,7 +273,7 @@ Namespace Handlers.SiteFunctions.Controls
                         If GroupData.GroupsList.Exists(Function(n) n.GroupId = _RegId And n.Registration = DataTypes.SiteFunctions.PasswordProtection.Groups.tRegistration.OnSite) = True Then LoginRegOnSite = True
                     End If
                     Dim TextControl As New TextHandler : TextControl.GlobalData = _GlobalData
-                    oControl.Controls.Add(TextControl(GroupData.GroupsList.Find(Function(n) n.GroupId = _RegId).Texts.Find(Function(x) x.Language = _LanguageId).LoginText, False))
+                    If GroupData.Texts.Exists(Function(x) x.Language = _LanguageId) Then oControl.Controls.Add(TextControl(GroupData.GroupsList.Find(Function(n) n.GroupId = _RegId).Texts.Find(Function(x) x.Language = _LanguageId).LoginText, False))
                 End If
 
                 iStep = 400
@@ -393,7 +393,7 @@ Namespace Handlers.SiteFunctions.Controls
                                 If CInt(Current.Request.QueryString("g").ToString) > 0 Then
                                     Dim LoginGroup As New DataTypes.SiteFunctions.PasswordProtection.Groups : LoginGroup = LoginGroup.GroupsList.Find(Function(n) n.GroupId = CInt(Current.Request.QueryString("g").ToString) AndAlso (n.Registration = DataTypes.SiteFunctions.PasswordProtection.Groups.tRegistration.OnSite Or n.Registration = DataTypes.SiteFunctions.PasswordProtection.Groups.tRegistration.OnSiteVerify))
 
-                                    If LoginGroup.Texts.Exists(Function(n) n.Language = _LanguageId) AndAlso LoginGroup.Texts.Find(Function(n) n.Language = _LanguageId).RegistrationTerms.Length > 0 Then
+                                    If LoginGroup IsNot Nothing AndAlso LoginGroup.Texts.Exists(Function(n) n.Language = _LanguageId) AndAlso LoginGroup.Texts.Find(Function(n) n.Language = _LanguageId).RegistrationTerms.Length > 0 Then
                                         Dim TextControl As New TextHandler : TextControl.GlobalData = _GlobalData
                                         SettingsControl.GetType.GetProperty("RegistrationTerms").SetValue(SettingsControl, TextControl(LoginGroup.Texts.Find(Function(n) n.Language = _LanguageId).RegistrationTerms, False), Nothing)
 

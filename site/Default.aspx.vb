@@ -42,6 +42,14 @@ Public Class DefaultPage
 
     Private Sub Place(Name As String, Content As Control)
         Dim Holder As Control = Master.FindControl(Name)
-        If Holder IsNot Nothing AndAlso Content IsNot Nothing Then Holder.Controls.Add(Content)
+        If Holder IsNot Nothing AndAlso Content IsNot Nothing Then SetPage(Content) : Holder.Controls.Add(Content)
+    End Sub
+
+    ''' <summary>Controls that a handler loaded through its own Page object render, post back and register scripts on this page.</summary>
+    Private Sub SetPage(Content As Control)
+        Content.Page = Me
+        For Each Child As Control In Content.Controls
+            SetPage(Child)
+        Next
     End Sub
 End Class

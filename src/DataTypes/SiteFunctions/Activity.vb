@@ -137,8 +137,8 @@ Namespace DataTypes.SiteFunctions
         End Property
 
         ''' <summary>
-        ''' Returns "" when no page is set (0) or the page id is not in Pages. Otherwise a page text
-        ''' in _LanguageId must exist, since its URL is read directly from the Find result.
+        ''' Returns "" when no page is set (0), the page id is not in Pages or the page has no text
+        ''' in _LanguageId.
         ''' </summary>
         Protected Friend ReadOnly Property Url(Optional IsMobile As Boolean = False) As String
             Get
@@ -148,6 +148,7 @@ Namespace DataTypes.SiteFunctions
                 If Not p.Pages.Exists(Function(n) n.PageId = returnPageId) Then Return ""
 
                 p = p.Pages.Find(Function(n) n.PageId = returnPageId)
+                If Not p.PageTexts.Exists(Function(n) n.Language = _LanguageId) Then Return ""
                 Dim returnUrl As String = p.PageTexts.Find(Function(n) n.Language = _LanguageId).URL
                 Return returnUrl
             End Get

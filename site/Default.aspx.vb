@@ -30,6 +30,7 @@ Public Class DefaultPage
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
         Header.Title = h.Title
+        Form.Action = Request.RawUrl
         Place("HeadContent", New Literal With {.Text = h.Meta_Top & h.Meta_Keywords & h.Meta_Description & h.CSSfiles & h.CSSspecific & h.Head & h.JavascriptFunctions & h.NavigateJavaScript})
         Place("Tracker", New Literal With {.Text = h.Tracker})
     End Sub

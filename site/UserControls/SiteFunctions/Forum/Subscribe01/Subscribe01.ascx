@@ -1,0 +1,1 @@
+<%@ Control Language="VB" Inherits="QuasaDexSite.SiteFunctions2.Subscribe01" %>

@@ -67,4 +67,63 @@ Public Class SiteFunctions2Tests
         Assert.Contains("Cc: " & name & "@sender.test", sent)
         Assert.Contains(name & "@a.test, " & name & "@b.test", CStr(Sql(SiteDb, "SELECT MailTo FROM tbl_Forms_Saved WHERE FormName = @p0", name)))
     End Sub
+
+    <Fact>
+    Public Sub ContactList_SearchShowsOnlyMatchingContacts()
+        Dim name = Unique("contact")
+        Dim field = Sql(SiteDb, "INSERT INTO tbl_Contactlist_Fields (Name, Active) VALUES (@p0, true) RETURNING id", name)
+        For Each who In {"Anna", "Bertil"}
+            Sql(SiteDb, "INSERT INTO tbl_Contactlist_Contacts (Categories, Images, Fielddata, Active) VALUES ('0;0', ';;0;0', @p0, true)", field & ";" & who & name)
+        Next
+        Changed("DataTypes.SiteFunctions.Contactlist", "DataTypes.SiteFunctions.Contactlist.Fields")
+        Dim url = PageWith("|contactlist;search=true;category=0;hideimage=true|")
+        Dim r = Submit(url, "btnSearch", "Field2" & field, "anna" & name)
+        Assert.Contains("Anna" & name, r.Body)
+        Assert.DoesNotContain("Bertil" & name, r.Body)
+    End Sub
+
+    <Fact>
+    Public Sub NewsletterSignup_SavesTheAddressInItsCategory()
+        Dim mail = Unique("nl") & "@mail.test"
+        Dim cat = Sql(SiteDb, "INSERT INTO tbl_Newsletter_Category (Name) VALUES (@p0) RETURNING id", mail)
+        Changed("DataTypes.SiteFunctions.Newsletter.Category")
+        Dim r = Submit(PageWith("|newsletteradd;" & cat & "|"), "btnSubscribe", "Name", "Nina", "Mail", mail)
+        Assert.Contains(mail & " is added", r.Body)
+        Assert.Equal("Nina", Sql(SiteDb, "SELECT Name FROM tbl_Newsletter_Addresses WHERE Mail = @p0 AND CategoryId = @p1", mail, cat))
+    End Sub
+
+    <Fact>
+    Public Sub NewsletterArchive_ListsSentVisibleLettersNewestFirst()
+        Dim title = Unique("letter")
+        Dim guids = {Guid.NewGuid.ToString, Guid.NewGuid.ToString, Guid.NewGuid.ToString}
+        Sql(SiteDb, "INSERT INTO tbl_Newsletter (LetterGUID, DateSent, LanguageId, Title, Hide) VALUES (@p0, '2020-01-01', 6, @p3, false), " &
+            "(@p1, '2021-01-01', 6, @p3, false), (@p2, '2022-01-01', 6, @p3, true)", guids(0), guids(1), guids(2), title)
+        Changed("DataTypes.SiteFunctions.Newsletter")
+        Dim body = Request(PageWith("|newsletterlist|")).Body
+        Assert.InRange(body.IndexOf("newsletter.system.htm?g=" & guids(1)), 0, body.IndexOf("newsletter.system.htm?g=" & guids(0)))
+        Assert.DoesNotContain(guids(2), body)
+    End Sub
+
+    <Fact>
+    Public Sub NewsletterPage_ShowsTheLetterAndUnsubscribesAMail()
+        Dim g = Guid.NewGuid.ToString, mail = Unique("off") & "@mail.test"
+        Sql(SiteDb, "INSERT INTO tbl_Newsletter (LetterGUID, DateSent, LanguageId, Title, Lettertext) VALUES (@p0, '2020-01-01', 6, 'Spring news', @p1)", g, "Body " & g)
+        Sql(SiteDb, "INSERT INTO tbl_Newsletter_Addresses (CategoryId, Name, Mail) VALUES (1, 'a', @p0), (2, 'b', @p0)", mail)
+        Changed("DataTypes.SiteFunctions.Newsletter", "DataTypes.SiteFunctions.Newsletter.Address")
+        Dim letter = Request("/newsletter.system.htm?g=" & g).Body
+        Assert.Contains("<title>Spring news", letter)
+        Assert.Contains("Body " & g, letter)
+        Assert.Contains(mail & " borttagen/removed", Request("/newsletter.system.htm?m=" & mail).Body)
+        Assert.Equal(0L, CLng(Sql(SiteDb, "SELECT count(*) FROM tbl_Newsletter_Addresses WHERE Mail = @p0", mail)))
+    End Sub
+
+    <Fact>
+    Public Sub SmsSignup_SavesTheNumberAndRefusesABadOne()
+        Dim cat = Sql(SiteDb, "INSERT INTO tbl_SMS_Category (Name) VALUES (@p0) RETURNING id", Unique("sms"))
+        Changed("DataTypes.SiteFunctions.SMS.Category")
+        Dim url = PageWith("|smsphonenumberadd;category=" & cat & "|")
+        Assert.Contains("is added", Submit(url, "btnAdd", "Phone", "0701234567").Body)
+        Assert.Equal("0701234567", Sql(SiteDb, "SELECT Phone FROM tbl_SMS_Number WHERE CategoryId = @p0", cat))
+        Assert.Contains("Phonenumber not correct format [07x]", Submit(url, "btnAdd", "Phone", "07x").Body)
+    End Sub
 End Class

@@ -218,3 +218,4 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
 (3006, 'W terms and conditions');
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (240, 'Write a new topic'), (245, 'This thread is locked'), (249, 'New forum post'), (250, 'A new post was written in a forum you follow:');

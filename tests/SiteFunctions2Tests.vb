@@ -126,4 +126,34 @@ Public Class SiteFunctions2Tests
         Assert.Equal("0701234567", Sql(SiteDb, "SELECT Phone FROM tbl_SMS_Number WHERE CategoryId = @p0", cat))
         Assert.Contains("Phonenumber not correct format [07x]", Submit(url, "btnAdd", "Phone", "07x").Body)
     End Sub
+
+    ''' <summary>An active forum (anyone reads and writes, subscriptions on) shown on its own page, with two categories and a topic in the first; returns forum id, category ids, topic id.</summary>
+    Private Shared Function AddForum(Name As String, Optional Settings As String = "") As Integer()
+        FunctionOn(8)
+        Dim forum = CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Settings (Name, Categories, AllCanAdd, AllCanRead, Subscribe, Active) VALUES (@p0, true, true, true, true, true) RETURNING id", Name))
+        If Settings.Length > 0 Then Sql(SiteDb, "UPDATE tbl_Forum_Settings SET " & Settings & " WHERE id = @p0", forum)
+        PageWith("|forum;forum=" & forum & "|")
+        Sql(SiteDb, "UPDATE tbl_Forum_Settings SET ShowOnPage = (SELECT max(id) FROM tbl_Sites) WHERE id = @p0", forum)
+        Dim cats = (From c In {"Cars", "Boats"} Select CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Category (ForumId, Language, Name, Active) VALUES (@p0, 6, @p1, true) RETURNING id", forum, c & Name))).ToArray
+        Dim topic = CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Posts (ForumId, CategoryId, Title, Post, Name, Active) VALUES (@p0, @p1, @p2, 'First words', 'Olle', true) RETURNING id", forum, cats(0), "Topic" & Name))
+        Changed("DataTypes.SiteFunctions.Forum", "DataTypes.SiteFunctions.Forum.Category", "DataTypes.SiteFunctions.Forum.Post", "DataTypes.Page", "DataTypes.PageTexts")
+        Return {forum, cats(0), cats(1), topic}
+    End Function
+
+    Private Shared Function Link(Body As String, Text As String) As String
+        Dim m = Regex.Match(Body, "href=""([^""]*)"">" & Regex.Escape(Text) & "<")
+        Assert.True(m.Success, "no link " & Text)
+        Return m.Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub ForumOverview_ListsCategoriesWhoseLinksListTheirTopics()
+        Dim name = Unique("f")
+        AddForum(name)
+        Dim forumPage = Request("/en/" & CStr(Sql(SiteDb, "SELECT Name FROM tbl_Sites_Text WHERE Site = (SELECT ShowOnPage FROM tbl_Forum_Settings WHERE Name = @p0)", name)).ToLower & ".htm").Body
+        Assert.Contains("Boats" & name, forumPage)
+        Dim category = Request(Link(forumPage, "Cars" & name))
+        Assert.Equal(200, category.Status)
+        Assert.Contains("Topic" & name, category.Body)
+    End Sub
 End Class

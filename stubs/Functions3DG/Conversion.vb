@@ -23,9 +23,10 @@ Namespace Functions3DG
             Return Regex.Replace(sb.ToString, "-{2,}", "-")
         End Function
 
-        ''' <summary>Appends "." and the first of the comma-separated extensions unless the last segment already has one.</summary>
+        ''' <summary>A link for the browser: an app-relative "~/" becomes "/"; appends "." and the first of the comma-separated extensions unless the last segment already has one.</summary>
         Public Shared Function UrlLinkFix(ByVal Url As String, ByVal TopLevelExtensions As String) As String
             If String.IsNullOrEmpty(Url) Then Return ""
+            If Url.StartsWith("~/") Then Url = Url.Substring(1)
             If Url.Substring(Url.LastIndexOf("/"c) + 1).Contains(".") OrElse String.IsNullOrEmpty(TopLevelExtensions) Then Return Url
             Return Url & "." & TopLevelExtensions.Split(","c)(0).Trim
         End Function

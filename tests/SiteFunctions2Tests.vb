@@ -132,8 +132,8 @@ Public Class SiteFunctions2Tests
         FunctionOn(8)
         Dim forum = CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Settings (Name, Categories, AllCanAdd, AllCanRead, Subscribe, Active) VALUES (@p0, true, true, true, true, true) RETURNING id", Name))
         If Settings.Length > 0 Then Sql(SiteDb, "UPDATE tbl_Forum_Settings SET " & Settings & " WHERE id = @p0", forum)
-        PageWith("|forum;forum=" & forum & "|")
-        Sql(SiteDb, "UPDATE tbl_Forum_Settings SET ShowOnPage = (SELECT max(id) FROM tbl_Sites) WHERE id = @p0", forum)
+        PageTests.AddPage(Name, "|forum;forum=" & forum & "|")
+        Sql(SiteDb, "UPDATE tbl_Forum_Settings SET ShowOnPage = (SELECT Site FROM tbl_Sites_Text WHERE Name = @p0) WHERE id = @p1", Name, forum)
         Dim cats = (From c In {"Cars", "Boats"} Select CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Category (ForumId, Language, Name, Active) VALUES (@p0, 6, @p1, true) RETURNING id", forum, c & Name))).ToArray
         Dim topic = CInt(Sql(SiteDb, "INSERT INTO tbl_Forum_Posts (ForumId, CategoryId, Title, Post, Name, Active) VALUES (@p0, @p1, @p2, 'First words', 'Olle', true) RETURNING id", forum, cats(0), "Topic" & Name))
         Changed("DataTypes.SiteFunctions.Forum", "DataTypes.SiteFunctions.Forum.Category", "DataTypes.SiteFunctions.Forum.Post", "DataTypes.Page", "DataTypes.PageTexts")
@@ -150,10 +150,65 @@ Public Class SiteFunctions2Tests
     Public Sub ForumOverview_ListsCategoriesWhoseLinksListTheirTopics()
         Dim name = Unique("f")
         AddForum(name)
-        Dim forumPage = Request("/en/" & CStr(Sql(SiteDb, "SELECT Name FROM tbl_Sites_Text WHERE Site = (SELECT ShowOnPage FROM tbl_Forum_Settings WHERE Name = @p0)", name)).ToLower & ".htm").Body
+        Dim forumPage = Request("/en/" & name & ".htm").Body
         Assert.Contains("Boats" & name, forumPage)
         Dim category = Request(Link(forumPage, "Cars" & name))
         Assert.Equal(200, category.Status)
         Assert.Contains("Topic" & name, category.Body)
+    End Sub
+
+    ''' <summary>The URL of the forum's topic, found as a visitor would: forum page, category, topic.</summary>
+    Private Shared Function TopicUrl(Name As String) As String
+        Dim forumPage = Request("/en/" & Name & ".htm").Body
+        Return Link(Request(Link(forumPage, "Cars" & Name)).Body, "Topic" & Name)
+    End Function
+
+    <Fact>
+    Public Sub ForumThread_ShowsOpeningPostRepliesAndEditor()
+        Dim name = Unique("f")
+        Dim ids = AddForum(name)
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Posts (ForumId, CategoryId, ParentId, Title, Post, Name, Active) VALUES (@p0, @p1, @p2, 'Re', 'A reply here', 'Pia', true)", ids(0), ids(1), ids(3))
+        Changed("DataTypes.SiteFunctions.Forum.Post")
+        Dim body = Request(TopicUrl(name)).Body
+        Assert.InRange(body.IndexOf("First words"), 0, body.IndexOf("A reply here"))
+        Assert.Contains("ForumEditor", body)
+    End Sub
+
+    <Fact>
+    Public Sub ForumReply_IsSavedAndMailedToSubscribers()
+        Dim name = Unique("f")
+        Dim ids = AddForum(name)
+        Dim member = Guid.NewGuid.ToString
+        Sql(SiteDb, "INSERT INTO tbl_Login_Users (LoginGUID, Mail, Active) VALUES (@p0, @p1, true)", member, name & "@member.test")
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Subscribe (CategoryId, PostId, LoginGUID) VALUES (@p0, 0, @p1)", ids(1), member)
+        Changed("DataTypes.Users", "DataTypes.SiteFunctions.Forum.Subscription")
+        Dim r = Submit(TopicUrl(name), "btnSend", "Name", "Stina", "Mail", "stina@mail.test", "Text", "My reply " & name)
+        Assert.Equal(302, r.Status)
+        Assert.Equal("Stina", Sql(SiteDb, "SELECT Name FROM tbl_Forum_Posts WHERE ParentId = @p0 AND Post = @p1", ids(3), "My reply " & name))
+        Assert.Contains("Subject: New forum post", MailTo(name & "@member.test"))
+    End Sub
+
+    <Fact>
+    Public Sub PageSearch_BoxLeadsToSearchPageListingTheMatchingPage()
+        FunctionOn(15)
+        Dim word = Unique("word")
+        Dim url = PageWith("<p>Text about " & word & "</p>|pagesearch;button=true|")
+        Dim r = Submit(url, "btnSearch", "q", word)
+        Assert.Equal(302, r.Status)
+        Dim results = Request(New Uri(r.Location).PathAndQuery).Body
+        Assert.Contains("href=""" & url & """", results)
+    End Sub
+
+    <Fact>
+    Public Sub MemberDirectory_ListsActiveMembersOfTheGroup()
+        Dim name = Unique("m")
+        Dim group = CInt(Sql(SiteDb, "INSERT INTO tbl_Login_Groups (Name) VALUES (@p0) RETURNING id", name))
+        For Each u In {New With {.N = "Active" & name, .A = True}, New With {.N = "Gone" & name, .A = False}}
+            Sql(SiteDb, "INSERT INTO tbl_Login_Users (LoginGUID, FirstName, LoginGroup, Active) VALUES (@p0, @p1, @p2, @p3)", Guid.NewGuid.ToString, u.N, group, u.A)
+        Next
+        Changed("DataTypes.Users")
+        Dim body = Request(PageWith("|loginusers;logingroup=" & group & "|")).Body
+        Assert.Contains("Active" & name, body)
+        Assert.DoesNotContain("Gone" & name, body)
     End Sub
 End Class

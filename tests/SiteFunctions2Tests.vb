@@ -195,8 +195,8 @@ Public Class SiteFunctions2Tests
         Dim url = PageWith("<p>Text about " & word & "</p>|pagesearch;button=true|")
         Dim r = Submit(url, "btnSearch", "q", word)
         Assert.Equal(302, r.Status)
-        Dim results = Request(New Uri(r.Location).PathAndQuery).Body
-        Assert.Contains("href=""" & url & """", results)
+        Dim results = Request(r.Location).Body
+        Assert.Contains(url & """>", results)
     End Sub
 
     <Fact>

@@ -211,4 +211,18 @@ Public Class SiteFunctions2Tests
         Assert.Contains("Active" & name, body)
         Assert.DoesNotContain("Gone" & name, body)
     End Sub
+
+    <Fact>
+    Public Sub ForumRules_BadMailIsRefusedAndALockedThreadTakesNoReply()
+        Dim name = Unique("f")
+        Dim ids = AddForum(name)
+        Dim url = TopicUrl(name)
+        Assert.Contains("Error! E-mail address (no-mail) is not valid.", Submit(url, "btnSend", "Name", "Stina", "Mail", "no-mail", "Text", "Rejected words").Body)
+        Assert.Equal(0L, CLng(Sql(SiteDb, "SELECT count(*) FROM tbl_Forum_Posts WHERE ParentId = @p0", ids(3))))
+        Sql(SiteDb, "UPDATE tbl_Forum_Posts SET ReplyLock = true WHERE id = @p0", ids(3))
+        Changed("DataTypes.SiteFunctions.Forum.Post")
+        Dim locked = Request(url).Body
+        Assert.Contains("This thread is locked", locked)
+        Assert.DoesNotContain("btnSend", locked)
+    End Sub
 End Class

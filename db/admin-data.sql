@@ -232,3 +232,4 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Text webshop 13'), (14
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (18, 'Text 18'), (76, 'Text 76'), (77, 'Text 77'), (246, 'Text 246'), (284, 'Text 284'), (353, 'Filter'), (360, 'Text 360');
 INSERT INTO tbl_Texts_Standard (id, English) VALUES (38, 'User name'), (39, 'Password'), (44, 'Your login'), (55, 'Text webshop 55'), (189, 'First name'), (190, 'Last name'), (323, 'New registration'), (324, 'A new member has registered.'), (325, 'A new member has registered and awaits verification.') ON CONFLICT (id) DO NOTHING;
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (240, 'Write a new topic'), (245, 'This thread is locked'), (249, 'New forum post'), (250, 'A new post was written in a forum you follow:');

@@ -34,7 +34,10 @@ Public Class Payments2Tests
         Assert.True(Ready)
         Dim jar As New CookieContainer
         CartTests.Feed(jar, "a=addtocart&amount=1&product=" & CartTests.AddProduct(Unique("p2"), Price))
-        Assert.Equal(302, Request(Shop & "check-out.htm", "DeliveryType=20&PaymentType=" & Payment, Cookies:=jar).Status)
+        Dim co = Request(Shop & "check-out.htm", "DeliveryType=20&PaymentType=" & Payment, Cookies:=jar)
+        If co.Status <> 302 Then IO.File.WriteAllText("/tmp/pay2-co500.html", co.Body)
+        Assert.Equal(302, co.Status)
+        Request(Shop & "check-out.htm", Cookies:=jar)
         For Each f In {"FirstName=Ann", "LastName=Berg", "PostAddress1=Street 1", "PostZip=12345", "PostCity=Town", "Mail=" & Mail, "OrgNo=" & OrgNo}
             Request(Shop & "checkouttemp.system.xml", "a=delivery_address_save&field=" & f.Split("="c)(0) & "&value=" & Uri.EscapeDataString(f.Split("="c)(1)), Cookies:=jar)
         Next
@@ -52,7 +55,7 @@ Public Class Payments2Tests
 
     ''' <summary>The provider's page the snippet or redirect points at, read and posted (the buyer paying) after the test approved Key.</summary>
     Shared Function PayAt(Url As String, Key As String, Optional Form As String = "x=1") As Reply
-        Payments1Tests.Approve(Key)
+        Approve(Key)
         Return Payments1Tests.Browse(Url, Form)
     End Function
 
@@ -61,6 +64,10 @@ Public Class Payments2Tests
         Assert.Contains("result=""ok""", Request(Shop & Prefix & "-deliverytype-set.system.xml?d=21", "x=1", Cookies:=Jar).Body)
         Dim price = Request(Shop & Prefix & "-price.system.xml", "x=1", Cookies:=Jar).Body
         Assert.Contains("<FreightName>Express</FreightName><FreightAmount>&lt;span class=""PriceExclVAT""&gt;&lt;span class=""PriceText""&gt;79,2 kr", price)
+    End Sub
+
+    Shared Sub Approve(Key As String)
+        Payments1Tests.Browse(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
     End Sub
 
     Shared Function Iframe(Html As String) As String
@@ -81,7 +88,7 @@ Public Class Payments2Tests
         Dim mail = Unique("ki") & "@example.com", pno = New Random().Next(100000000, 999999999).ToString & "1"
         Dim jar = Checkout(5, 100, mail, pno)
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
-        Payments1Tests.Approve(pno)
+        Approve(pno)
         Assert.Equal(200, Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Status)
         Assert.Equal("5 1 4", OrderRow(jar))
         Assert.True(MailTo(mail))
@@ -94,7 +101,9 @@ Public Class Payments2Tests
         Dim pay = Iframe(Request(Shop & "check-out.htm", Cookies:=jar).Body)
         Assert.Contains("/klarnaco/pay/", pay)
         ChangeDelivery(jar, "klarnaco")
-        Assert.Contains("""Text"":""Ok""", Request(Shop & "klarna-co.system.xml", "x=1", Cookies:=jar).Body)
+        Dim kco = Request(Shop & "klarna-co.system.xml", "x=1", Cookies:=jar).Body
+        IO.File.WriteAllText("/tmp/pay2-kco.html", kco)
+        Assert.Contains("""Text"":""Ok""", kco)
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "given_name=Ann&family_name=Berg&street_address=Street+1&postal_code=12345&city=Town&country=se&email=" & mail)
         Assert.Contains("step=finished&klarna_order_id=", r.Location)
         Assert.Equal("17 1 301", OrderRow(jar))

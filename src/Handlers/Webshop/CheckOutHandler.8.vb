@@ -413,10 +413,9 @@ Namespace Handlers.Webshop
                                                     nepPaymenttypes._AdditionalHTML = str
                                                     kpClass = Nothing
 
-                                                Else
-                                                    ' In every other case the card type is cleared and
-                                                    ' the temporary order is saved. This happens each
-                                                    ' time one of these methods is listed in edit mode.
+                                                ElseIf tOrder.Payment = 19 Or tOrder.Payment = 20 Then
+                                                    ' In edit mode an order paying by one of these methods
+                                                    ' drops its session and the temporary order is saved.
                                                     tOrder.TransactCardtype = String.Empty
                                                     tOrder.TempSave()
                                                 End If

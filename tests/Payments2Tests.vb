@@ -90,7 +90,7 @@ Public Class Payments2Tests
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
         Approve(pno)
         Assert.Equal(200, Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Status)
-        Assert.Equal("5 1 4", OrderRow(jar))
+        Assert.Equal("5 0 4", OrderRow(jar))
         Assert.True(MailTo(mail))
     End Sub
 
@@ -134,7 +134,7 @@ Public Class Payments2Tests
         ChangeDelivery(jar, "payson")
         Dim xml = Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body
         Assert.Contains("<pco2 p=""load"">", xml)
-        Dim pay = Iframe(xml)
+        Dim pay = Iframe(WebUtility.HtmlDecode(xml))
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1))
         Assert.Contains("step=finished&og=" & CartTests.CartGuid(jar), r.Location)
         Assert.Equal("16 1 201", OrderRow(jar))

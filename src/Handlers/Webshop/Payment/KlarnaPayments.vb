@@ -217,13 +217,12 @@ Public Class KlarnaPayments
     End Function
 
     ''' <summary>
-    ''' Opens a Klarna Payments credit session for the temp order, priced first, with the amounts and lines of
+    ''' Opens a Klarna Payments credit session for the temp order, with the amounts and lines of
     ''' GetKlarnaCreateOrderRequest, and keeps its id and client token. Returns False when no request
     ''' can be built or Klarna refuses; the reason is then in KlarnaError.
     ''' </summary>
     Protected Friend Function CreatePaymentSession(tOrder As DataTypes.Webshop.Order) As Boolean
         Try
-            tOrder.TempPriceCalculation()
             Dim data As PaymentOrder = GetKlarnaCreateOrderRequest(tOrder)
             If data Is Nothing Then Return False
             Dim klarna As New Global.Klarna.Rest.Core.Klarna(tKlarnaPayments.Eid, tKlarnaPayments.Key, KlarnaEnvironment, "")

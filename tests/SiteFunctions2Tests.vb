@@ -188,6 +188,33 @@ Public Class SiteFunctions2Tests
         Assert.Contains("Subject: New forum post", MailTo(name & "@member.test"))
     End Sub
 
+    ''' <summary>A forum member (moderator or not) logged in; returns the cookies and the member's GUID.</summary>
+    Private Shared Function ForumMember(Moderator As Boolean) As (Cookies As CookieContainer, Guid As String)
+        Dim user = LoginTests.NewUser(FromFunction:=3)
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Member (LoginGUID, Moderator) VALUES (@p0, @p1)", user.Guid, Moderator)
+        Changed("DataTypes.SiteFunctions.Forum.Member")
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LoginTests.LogIn(PageWith("|login|"), user.Name, LoginTests.Pass, cookies).Status)
+        Return (cookies, user.Guid)
+    End Function
+
+    <Fact>
+    Public Sub ForumModerator_HidesAndLocksAThread()
+        Dim name = Unique("f")
+        Dim ids = AddForum(name)
+        Submit(TopicUrl(name), ForumMember(True).Cookies, "Moderate" & ids(3), "Hide" & ids(3), "on", "Lock" & ids(3), "on")
+        Assert.Equal(True, Sql(SiteDb, "SELECT Hidden AND ReplyLock FROM tbl_Forum_Posts WHERE id = @p0", ids(3)))
+    End Sub
+
+    <Fact>
+    Public Sub ForumSubscribe_SavesTheMembersSubscription()
+        Dim name = Unique("f")
+        Dim ids = AddForum(name)
+        Dim member = ForumMember(False)
+        Assert.Equal(302, Submit(TopicUrl(name), member.Cookies, "btnSubscribe").Status)
+        Assert.Equal(1L, CLng(Sql(SiteDb, "SELECT count(*) FROM tbl_Forum_Subscribe WHERE PostId = @p0 AND LoginGUID = @p1", ids(3), member.Guid)))
+    End Sub
+
     <Fact>
     Public Sub PageSearch_BoxLeadsToSearchPageListingTheMatchingPage()
         FunctionOn(15)

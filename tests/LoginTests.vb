@@ -162,6 +162,22 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub MyBookings_ListsMembersUpcomingBooking()
+        Dim user = NewUser(FromFunction:=4)
+        Dim name = Unique("obj")
+        Dim obj = BookingTests.AddObject(name)
+        Dim id = Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Booking (BookingGUID, ObjectId, TimeFrom, TimeTo, LoginGUID) VALUES (@p0, @p1, now() + interval '2 days', now() + interval '2 days 1 hour', @p2) RETURNING id",
+                     Guid.NewGuid.ToString, obj(0), user.Guid)
+        Changed("DataTypes.Booking.Objects.Booking", "DataTypes.Booking.Objects.Objects", "DataTypes.Booking.Objects.Objects.Texts", "DataTypes.Booking.Settings")
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LogIn(Account & "my-bookings.htm", user.Name, Pass, cookies).Status)
+        Dim body = Request(Account & "my-bookings.htm", Cookies:=cookies).Body
+        Assert.Contains("id=""MyBookingsListFuture""", body)
+        Assert.Contains("BookingItem1_" & id, body)
+        Assert.Contains(name, body)
+    End Sub
+
+    <Fact>
     Public Sub Login_RefusesWrongPasswordAndInactiveAccount()
         Dim url = PageTests.AddPage(Unique("page"), "|login|")
         Dim user = NewUser(), inactive = NewUser(Active:=False)

@@ -130,7 +130,7 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (1054, 'Shopping cart'),
 (1055, 'Visa kundvagn'),
 (1056, 'Webshop checkout assistance first'),
-(1057, 'Your credit balance'),
+(1057, 'Your credit balance: %%credit%%'),
 (1058, 'January'),
 (1059, 'February'),
 (1060, 'March'),

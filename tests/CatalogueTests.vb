@@ -153,4 +153,31 @@ Public Class CatalogueTests
         ' stubs/Ecb/rates.txt: 11 SEK to the euro
         Assert.Contains("10", System.Text.RegularExpressions.Regex.Match(Request(p(0), Cookies:=jar).Body, "class=""Price"">[^<]*").Value)
     End Sub
+
+    <Fact>
+    Public Sub Review_MemberPostsGradeAndText()
+        Dim p = {Unique("rev"), 10, "M"}
+        AddCategory(Unique("cat"), 10, p)
+        Dim member = LoginTests.LoggedIn(1)
+        Assert.Equal(302, Request(p(0), "review_grade=4&review_text=Fine+" & p(0), Cookies:=member.Cookies).Status)
+        Assert.Equal(4D, CDec(Sql(SiteDb, "SELECT Grade FROM tbl_Webshop_Products_Review WHERE LoginGUID = @p0 AND Review = @p1", member.Guid, "Fine " & p(0))))
+    End Sub
+
+    <Fact>
+    Public Sub Wishlist_MemberAddsTheProduct()
+        Dim p = {Unique("wish"), 10, "M"}
+        AddCategory(Unique("cat"), 10, p)
+        Dim member = LoginTests.LoggedIn(1)
+        Assert.Contains("?wishlist=add", Request(p(0), Cookies:=member.Cookies).Body)
+        Assert.Equal(302, Request(p(0) & "?wishlist=add", Cookies:=member.Cookies).Status)
+        Assert.Equal(CInt(Id(p(0))), Sql(SiteDb, "SELECT Product FROM tbl_Webshop_Member_Wishlist WHERE LoginGUID = @p0", member.Guid))
+    End Sub
+
+    <Fact>
+    Public Sub MemberCreditTag_ShowsTheMembersBalance()
+        Dim member = LoginTests.LoggedIn(1)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Member_Credit (LoginGUID, Credits) VALUES (@p0, 321)", member.Guid)
+        Changed("DataTypes.Webshop.Member.MemberCredit.Members")
+        Assert.Contains("Your credit balance: 321", Request(PageTests.AddPage(Unique("credit"), "|membercredit|"), Cookies:=member.Cookies).Body)
+    End Sub
 End Class

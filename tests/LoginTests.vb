@@ -4,11 +4,11 @@ Imports Xunit
 
 ''' <summary>Jobs 11 and 47–54: protected pages, log in and out, forgotten password, register, profile and member pages.</summary>
 Public Class LoginTests
-    Friend Const Pass As String = "secret-pw"
+    Const Pass As String = "secret-pw"
     Const Account As String = "/en/account-catalog/"
 
     ''' <summary>An active member (unless told otherwise) with password Pass; returns its user name and login GUID.</summary>
-    Friend Shared Function NewUser(Optional Group As Integer = 0, Optional FromFunction As Integer = 0, Optional Active As Boolean = True) As (Name As String, Guid As String)
+    Private Shared Function NewUser(Optional Group As Integer = 0, Optional FromFunction As Integer = 0, Optional Active As Boolean = True) As (Name As String, Guid As String)
         Dim User = (Unique("member"), Guid.NewGuid.ToString)
         Sql(SiteDb, "INSERT INTO tbl_Login_Users (LoginGUID, UserName, Password, Mail, LoginGroup, FromFunction, Active) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
             User.Item2, User.Item1, Functions3DG.Security.Encrypt(Pass), User.Item1 & "@example.com", Group, FromFunction, Active)
@@ -47,8 +47,16 @@ Public Class LoginTests
         Return Request(action, String.Join("&", form.AllKeys.Select(Function(k) k & "=" & Uri.EscapeDataString(form(k)))), Cookies:=Cookies)
     End Function
 
-    Friend Shared Function LogIn(Url As String, Name As String, Password As String, Cookies As CookieContainer) As Reply
+    Private Shared Function LogIn(Url As String, Name As String, Password As String, Cookies As CookieContainer) As Reply
         Return Submit(Request(Url, Cookies:=Cookies), Cookies, "UserName", Name, "Password", Password, "LoginButton", "Log in")
+    End Function
+
+    ''' <summary>A new member of the function logged in through a login box; returns the cookies and the member's GUID.</summary>
+    Friend Shared Function LoggedIn(FromFunction As Integer) As (Cookies As CookieContainer, Guid As String)
+        Dim user = NewUser(FromFunction:=FromFunction)
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LogIn(PageTests.AddPage(Unique("page"), "|login|"), user.Name, Pass, cookies).Status)
+        Return (cookies, user.Guid)
     End Function
 
     ''' <summary>The decoded body of the newest mail sent to Address.</summary>

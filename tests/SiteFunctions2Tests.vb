@@ -190,12 +190,10 @@ Public Class SiteFunctions2Tests
 
     ''' <summary>A forum member (moderator or not) logged in; returns the cookies and the member's GUID.</summary>
     Private Shared Function ForumMember(Moderator As Boolean) As (Cookies As CookieContainer, Guid As String)
-        Dim user = LoginTests.NewUser(FromFunction:=3)
-        Sql(SiteDb, "INSERT INTO tbl_Forum_Member (LoginGUID, Moderator) VALUES (@p0, @p1)", user.Guid, Moderator)
+        Dim member = LoginTests.LoggedIn(3)
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Member (LoginGUID, Moderator) VALUES (@p0, @p1)", member.Guid, Moderator)
         Changed("DataTypes.SiteFunctions.Forum.Member")
-        Dim cookies As New CookieContainer
-        Assert.Equal(302, LoginTests.LogIn(PageWith("|login|"), user.Name, LoginTests.Pass, cookies).Status)
-        Return (cookies, user.Guid)
+        Return member
     End Function
 
     <Fact>

@@ -44,8 +44,8 @@ Public Class CartTests
     End Function
 
     ''' <summary>A cart with Amount of a new product, delivery and invoice chosen, address fields saved as the page's script saves them.</summary>
-    Shared Function FilledCheckout(Name As String, Price As Double, Amount As Integer, Optional Mail As String = "ann@example.com") As CookieContainer
-        Dim jar As New CookieContainer
+    Shared Function FilledCheckout(Name As String, Price As Double, Amount As Integer, Optional Mail As String = "ann@example.com", Optional Cookies As CookieContainer = Nothing) As CookieContainer
+        Dim jar = If(Cookies, New CookieContainer)
         Feed(jar, "a=addtocart&amount=" & Amount & "&product=" & AddProduct(Name, Price))
         Assert.Equal(302, Request(Shop & "check-out.htm", "DeliveryType=2&PaymentType=4", Cookies:=jar).Status)
         For Each f In {"FirstName=Ann", "LastName=" & Name, "PostAddress1=Street 1", "PostZip=12345", "PostCity=Town", "Mail=" & Mail}
@@ -132,6 +132,30 @@ Public Class CartTests
         Dim r = Request("/order.system.htm?o=" & guid & "&s=1")
         Assert.Contains("<h1>Order confirmation</h1>", r.Body)
         Assert.Contains("ann@example.com", r.Body)
+    End Sub
+
+    ''' <summary>A member pays with credit (payment 15) and uses a bonus reward: the credit is drawn and the reward's points taken.</summary>
+    <Fact>
+    Public Sub Job73_MemberCreditOrderWithBonusPoints()
+        Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET FunctionsAllowed = FunctionsAllowed || ';1' WHERE ';' || FunctionsAllowed || ';' NOT LIKE '%;1;%'")
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, OnlyDomestic, Sort) SELECT 15, true, 3 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = 15)")
+        Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, DeliveryTypes, OnlyDomestic, Active) VALUES (15, 'Member credit', 9004, '2', true, true) ON CONFLICT (id) DO NOTHING")
+        Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';15' WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;15;%'")
+        Dim reward = Sql(SiteDb, "INSERT INTO tbl_Webshop_Bonus_Reward (Points, Discount) VALUES (1000, 10) RETURNING id")
+        Dim member = LoginTests.LoggedIn(1)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Member_Credit (LoginGUID, Credits) VALUES (@p0, 1000)", member.Guid)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Bonus_Member (LoginGUID, Points) VALUES (@p0, 1500)", member.Guid)
+        Changed("DataTypes.Webshop.Settings", "DataTypes.Webshop.Paymenttypes", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer",
+                "DataTypes.Webshop.BonusRewards", "DataTypes.Webshop.BonusMembers", "DataTypes.Webshop.Member.MemberCredit.Members")
+        Dim jar = FilledCheckout(Unique("mc"), 100, 2, Cookies:=member.Cookies)
+        Dim guid = CartGuid(jar)
+        Assert.Equal(302, Request(Shop & "check-out.htm", "PaymentType=15", Cookies:=jar).Status)
+        Assert.Equal(302, Request(Shop & "check-out.htm", "BonusPoints=" & reward.ToString, Cookies:=jar).Status)
+        Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
+        Assert.Equal(200, Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Status)
+        Assert.Equal(15, CInt(Sql(SiteDb, "SELECT Payment FROM tbl_Webshop_Order WHERE OrderGuid = @p0", guid)))
+        Assert.True(CDec(Sql(SiteDb, "SELECT Credits FROM tbl_Webshop_Member_Credit WHERE LoginGUID = @p0", member.Guid)) < 1000D)
+        Assert.True(CInt(Sql(SiteDb, "SELECT Points FROM tbl_Webshop_Bonus_Member WHERE LoginGUID = @p0", member.Guid)) < 1500)
     End Sub
 
     ''' <summary>Rules: the review prices the cart without VAT plus freight and invoice fee without VAT; a percent campaign code takes its share off; free freight from 1000.</summary>

@@ -442,8 +442,8 @@ Namespace DataTypes.Webshop
                 KlarnaPaymentsPartPayment = 20
                 HandelsbankenAccount = 12
                 KlarnaAccount = 13
+                MemberCredit = 15
                 ' Ids that the code names but never uses as numbers; numbered here.
-                MemberCredit = 21
                 Internetbank = 22
                 Klarna_Gateway = 23
                 SwishGateway = 24

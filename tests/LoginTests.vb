@@ -51,6 +51,14 @@ Public Class LoginTests
         Return Submit(Request(Url, Cookies:=Cookies), Cookies, "UserName", Name, "Password", Password, "LoginButton", "Log in")
     End Function
 
+    ''' <summary>A new member of the function logged in through a login box; returns the cookies and the member's GUID.</summary>
+    Friend Shared Function LoggedIn(FromFunction As Integer) As (Cookies As CookieContainer, Guid As String)
+        Dim user = NewUser(FromFunction:=FromFunction)
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LogIn(PageTests.AddPage(Unique("page"), "|login|"), user.Name, Pass, cookies).Status)
+        Return (cookies, user.Guid)
+    End Function
+
     ''' <summary>The decoded body of the newest mail sent to Address.</summary>
     Private Shared Function MailTo(Address As String) As String
         Dim file = IO.Directory.GetFiles(MailFolder).Where(Function(f) IO.File.ReadAllText(f).Contains("To: " & Address)).OrderBy(Function(f) IO.File.GetLastWriteTime(f)).Last
@@ -159,6 +167,22 @@ Public Class LoginTests
         Dim cookies As New CookieContainer
         Assert.Equal(302, LogIn(Account & "bonus.htm", user.Name, Pass, cookies).Status)
         Assert.Contains("<span class=""BonusPoints"">4711</span>", Request(Account & "bonus.htm", Cookies:=cookies).Body)
+    End Sub
+
+    <Fact>
+    Public Sub MyBookings_ListsMembersUpcomingBooking()
+        Dim user = NewUser(FromFunction:=4)
+        Dim name = Unique("obj")
+        Dim obj = BookingTests.AddObject(name)
+        Dim id = Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Booking (BookingGUID, ObjectId, TimeFrom, TimeTo, LoginGUID) VALUES (@p0, @p1, now() + interval '2 days', now() + interval '2 days 1 hour', @p2) RETURNING id",
+                     Guid.NewGuid.ToString, obj(0), user.Guid)
+        Changed("DataTypes.Booking.Objects.Booking", "DataTypes.Booking.Objects.Objects", "DataTypes.Booking.Objects.Objects.Texts", "DataTypes.Booking.Settings")
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LogIn(Account & "my-bookings.htm", user.Name, Pass, cookies).Status)
+        Dim body = Request(Account & "my-bookings.htm", Cookies:=cookies).Body
+        Assert.Contains("id=""MyBookingsListFuture""", body)
+        Assert.Contains("BookingItem1_" & id, body)
+        Assert.Contains(name, body)
     End Sub
 
     <Fact>

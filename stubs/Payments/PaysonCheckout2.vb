@@ -3,13 +3,15 @@
 ' HTTP Basic agentId:apiKey, checked against "paysonco2 <agentId> <key>" in merchants.txt, camelCase
 ' JSON) used by the payson-co2 feed and the pco2-notify handler. A new checkout is "created" with a
 ' snippet (an iframe of the checkout page here). The checkout page (POST, as the buyer pays) sets it
-' readyToShip with a purchaseId only when a test approved the checkout's id, calls
+' readyToShip with a purchaseId and the buyer's posted details as its customer only when a test approved
+' the checkout's id, calls
 ' merchant.notificationUri?checkout=<id> and sends the browser to merchant.confirmationUri.
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Text.Json.Nodes
 
 Module PaysonCheckout2
+    ReadOnly CustomerFields As String() = {"firstName", "lastName", "street", "postalCode", "city", "countryCode", "email", "phone", "identityNumber"}
     ReadOnly Checkouts As New ConcurrentDictionary(Of String, JsonObject)(StringComparer.OrdinalIgnoreCase)
 
     Sub Handle(ctx As HttpListenerContext, rest As String)
@@ -45,9 +47,15 @@ Module PaysonCheckout2
         Dim c As JsonObject = Nothing
         If Not Checkouts.TryGetValue(id, c) Then Reply(ctx, "Unknown checkout", 404) : Return
         If ctx.Request.HttpMethod <> "POST" OrElse Not Approved.ContainsKey(id) Then
-            Reply(ctx, "<html><body><form method=""post"">" & If(ctx.Request.HttpMethod = "POST", "<h1>Payment declined</h1>", "") & "<button>Pay</button></form></body></html>", 200, "text/html; charset=utf-8")
+            Reply(ctx, "<html><body><form method=""post"">" & If(ctx.Request.HttpMethod = "POST", "<h1>Payment declined</h1>", "") &
+                  String.Concat(CustomerFields.Select(Function(f) "<input name=""" & f & """ placeholder=""" & f & """ />")) & "<button>Pay</button></form></body></html>", 200, "text/html; charset=utf-8")
             Return
         End If
+        Dim posted = Form(ctx), customer As New JsonObject
+        For Each f In CustomerFields
+            customer(f) = If(posted(f), "")
+        Next
+        c("customer") = customer
         c("status") = "readyToShip"
         c("purchaseId") = Random.Shared.Next(1000000, 9999999)
         Using http As New Http.HttpClient

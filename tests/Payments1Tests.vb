@@ -55,6 +55,45 @@ Public Class Payments1Tests
         Return WebUtility.HtmlDecode(Regex.Match(Page, "name=""" & Name & """ value=""([^""]*)""").Groups(1).Value)
     End Function
 
+    Const Shop As String = "/en/shop/"
+
+    ''' <summary>A cart of two new products (price 100) checked out with the payment type on delivery 2 up to the valid step; gives the
+    ''' cookie jar, the order guid and the reply to the valid step.</summary>
+    Shared Function CheckOut(PaymentId As Integer, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer) As Reply
+        Jar = CartTests.FilledCheckout(Name, 100, 2, Name & "@example.com")
+        Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';' || @p0 WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;' || @p0 || ';%'", CStr(PaymentId))
+        Changed("DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer")
+        Assert.Equal(302, Request(Shop & "check-out.htm", "DeliveryType=2&PaymentType=" & PaymentId, Cookies:=Jar).Status)
+        Guid = CartTests.CartGuid(Jar)
+        Assert.Equal(200, Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=Jar).Status)
+        Return Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=Jar)
+    End Function
+
+    ''' <summary>The order row's payment status, whether it has a transaction, its card type, and whether the confirmation went to the buyer.</summary>
+    Shared Function Paid(Guid As String, Name As String) As String
+        Dim mailed = IO.Directory.GetFiles(MailFolder).Any(Function(f) IO.File.ReadAllText(f).Contains("<" & Name & "@example.com>"))
+        Return CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || (Transact > 0) || ' ' || TransactCardtype FROM tbl_Webshop_Order WHERE OrderGuid = @p0", Guid)) & If(mailed, " mailed", "")
+    End Function
+
+    ''' <summary>Follows a redirect to the site with the visitor's cookies.</summary>
+    Shared Function Follow(Location As String, Jar As CookieContainer) As Reply
+        Return Request(New Uri(New Uri(BaseUrl), Location).PathAndQuery, Cookies:=Jar)
+    End Function
+
+    <Fact>
+    Public Sub Job73_74_DibsShop_CardPaymentMarksTheOrderPaid()
+        PaymentOn(7, 0, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
+        Dim name = Unique("dibs"), guid = "", jar As CookieContainer = Nothing
+        Dim start = CheckOut(7, name, guid, jar)
+        Assert.Contains("/startshopdibs.system.htm?", start.Location)
+        Dim window = Follow(start.Location, jar).Body
+        Approve(Field(window, "orderid"))
+        Dim accepted = SubmitForm(window)
+        Assert.Contains("step=finished&og=" & guid, accepted.Location)
+        Assert.Contains("<td>" & Field(window, "orderid") & "</td>", Follow(accepted.Location, jar).Body)
+        Assert.Equal("1 true TEST - VISA mailed", Paid(guid, name))
+    End Sub
+
     <Fact>
     Public Sub Job82_PayAnObjectBookingByCard()
         PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")

@@ -81,10 +81,9 @@ Namespace Handlers.Webshop
 
                     Else
 
-                        If ti <> "finished" Then
-                            ' Payment ids 16 and 17 ignore the step parameter and render the
+                            ' Payment ids 16 and 17 ignore any step but "finished" and render the
                             ' provider's own checkout instead of the step flow.
-                            If tOrder.Payment = 16 OrElse tOrder.Payment = 17 Then
+                            If ti <> "finished" AndAlso (tOrder.Payment = 16 OrElse tOrder.Payment = 17) Then
                                 icnt = 30
 
                                 ' Id 16 embeds PaysonCheckout2, which is given this page and the
@@ -159,7 +158,7 @@ Namespace Handlers.Webshop
                                         icnt = 205
 
                                         Select Case tOrder.Payment
-                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Internetbank
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Internetbank, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Dibs
                                                 icnt = 210
                                                 ' Internetbank, the gateways, PayPal, Swish and the
                                                 ' checkout types all render PaymentInline. Only the
@@ -177,7 +176,7 @@ Namespace Handlers.Webshop
                                             Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Nets
                                                 icnt = 250
                                                 Throw New Exception("Missing handler of payment [NETS] ")
-                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Gateway, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_SaljFinans
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Gateway, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_SaljFinans, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Handelsbanken, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.HandelsbankenAccount
                                                 icnt = 260
                                                 oControl.Controls.Add(PaymentInline)
                                             Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.PayPal
@@ -371,11 +370,6 @@ Namespace Handlers.Webshop
                                         oControl.Controls.Add(Details)
                                 End Select
                             End If
-                        Else
-                            icnt = 50
-                            oControl.Controls.Add(Details)
-
-                        End If
 
                     End If
 

@@ -8,6 +8,7 @@ Imports Xunit
 ''' the signature and amount rules.</summary>
 Public Class Payments1Tests
     Const Stand As String = "http://127.0.0.1:8090"
+    Const HbKey As String = "9b:4a:81:aa:00:9d:c5:ea:8b:cb:c6:e7:b5:15:36:33:94:e2:80:4e:4f:1a:9e:6c:79:e5:13:42:d3:f5:a3:f1"
     Friend Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
 
     ''' <summary>Switches a payment type on for the shop (0) or bookings (1) with the stand-in's merchant settings.</summary>
@@ -57,28 +58,35 @@ Public Class Payments1Tests
 
     Const Shop As String = "/en/shop/"
 
-    ''' <summary>A cart of two new products (price 100) checked out with the payment type on delivery 2 up to the valid step; gives the
-    ''' cookie jar, the order guid and the reply to the valid step.</summary>
-    Shared Function CheckOut(PaymentId As Integer, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer) As Reply
+    ''' <summary>A cart of two new products (price 100) checked out with the payment type on delivery 2 (Feed: a further form for the
+    ''' checkout feed); gives the cookie jar, the order guid and the reply to the review if it redirects, else to the valid step.</summary>
+    Shared Function CheckOut(PaymentId As Integer, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer, Optional Feed As String = Nothing) As Reply
         Jar = CartTests.FilledCheckout(Name, 100, 2, Name & "@example.com")
         Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';' || @p0 WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;' || @p0 || ';%'", CStr(PaymentId))
         Changed("DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer")
         Assert.Equal(302, Request(Shop & "check-out.htm", "DeliveryType=2&PaymentType=" & PaymentId, Cookies:=Jar).Status)
+        If Feed IsNot Nothing Then Assert.Contains("<status>ok</status>", Request(Shop & "checkouttemp.system.xml", Feed, Cookies:=Jar).Body)
         Guid = CartTests.CartGuid(Jar)
-        Assert.Equal(200, Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=Jar).Status)
-        Return Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=Jar)
+        Dim review = Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=Jar)
+        Return If(review.Status = 302, review, Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=Jar))
     End Function
 
-    ''' <summary>The order row's payment status, whether it has a transaction, its card type, and whether the confirmation went to the buyer.</summary>
+    ''' <summary>The order row's payment and transaction status, whether it has a transaction, its card type, and whether the confirmation went to the buyer.</summary>
     Shared Function Paid(Guid As String, Name As String) As String
         Dim mailed = IO.Directory.GetFiles(MailFolder).Any(Function(f) IO.File.ReadAllText(f).Contains("<" & Name & "@example.com>"))
-        Return CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || (Transact > 0) || ' ' || TransactCardtype FROM tbl_Webshop_Order WHERE OrderGuid = @p0", Guid)) & If(mailed, " mailed", "")
+        Return CStr(Sql(SiteDb, "SELECT PaymentStatus || ' ' || TransactStatus || ' ' || (Transact > 0) || ' ' || TransactCardtype FROM tbl_Webshop_Order WHERE OrderGuid = @p0", Guid)) & If(mailed, " mailed", "")
     End Function
 
     ''' <summary>Follows a redirect to the site with the visitor's cookies.</summary>
     Shared Function Follow(Location As String, Jar As CookieContainer) As Reply
         Return Request(New Uri(New Uri(BaseUrl), Location).PathAndQuery, Cookies:=Jar)
     End Function
+
+    ''' <summary>Follows the return to the shop (a GET, or a POST of Form) and checks that the confirmation shows the order's number.</summary>
+    Shared Sub Confirmation(Location As String, Jar As CookieContainer, Guid As String, Optional Form As String = Nothing)
+        Dim page = Request(New Uri(New Uri(BaseUrl), Location).PathAndQuery, Form, Cookies:=Jar).Body
+        Assert.Contains("<td>" & Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order WHERE OrderGuid = @p0", Guid).ToString & "</td>", page)
+    End Sub
 
     <Fact>
     Public Sub Job73_74_DibsShop_CardPaymentMarksTheOrderPaid()
@@ -90,8 +98,46 @@ Public Class Payments1Tests
         Approve(Field(window, "orderid"))
         Dim accepted = SubmitForm(window)
         Assert.Contains("step=finished&og=" & guid, accepted.Location)
-        Assert.Contains("<td>" & Field(window, "orderid") & "</td>", Follow(accepted.Location, jar).Body)
-        Assert.Equal("1 true TEST - VISA mailed", Paid(guid, name))
+        Confirmation(accepted.Location, jar, guid)
+        Assert.Equal("1 2 true TEST - VISA mailed", Paid(guid, name))
+    End Sub
+
+    <Fact>
+    Public Sub Job73_74_Payson_IpnMarksTheOrderPaid()
+        PaymentOn(8, 0, "90003|5b1e2c7a-0d4f-4c1b-9a33-2f6e8d1c7b40|shop@example.com|Shop|Owner", "Payson")
+        Dim name = Unique("payson"), guid = "", jar As CookieContainer = Nothing
+        Dim start = CheckOut(8, name, guid, jar)
+        Assert.StartsWith(Stand & "/payson/paySecure/?token=", start.Location)
+        Approve(guid)
+        Confirmation(Browse(start.Location).Location, jar, guid)
+        Assert.Equal("1 2 true " & start.Location.Split("="c).Last() & " mailed", Paid(guid, name))
+    End Sub
+
+    <Fact>
+    Public Sub Job73_74_PayPalExpress_ApprovedTokenIsCharged()
+        PaymentOn(14, 0, "shop90004_api1.example.com|6QX4K8TLM2R9WZ7B|SIG|true", "PayPal")
+        Dim name = Unique("paypal"), guid = "", jar As CookieContainer = Nothing
+        Dim start = CheckOut(14, name, guid, jar)
+        Assert.StartsWith(Stand & "/paypal/cgi-bin/webscr?cmd=_express-checkout&token=", start.Location)
+        Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
+        Dim back = Browse(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com")
+        Assert.Contains("formaction=""?step=valid""", Follow(back.Location, jar).Body)
+        Confirmation(Shop & "check-out.htm?step=valid", jar, guid, "x=1")
+        Assert.Equal("1 0 true  mailed", Paid(guid, name))
+    End Sub
+
+    <Fact>
+    Public Sub Job73_74_HandelsbankenKassa_NoticeCreatesTheOrder()
+        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
+        PaymentOn(12, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
+        Dim name = Unique("hb"), guid = "", jar As CookieContainer = Nothing
+        Dim start = CheckOut(12, name, guid, jar, "a=handelsbanken_partpayment_save&value=-1")
+        Assert.Contains("/startshophandelsbanken.system.htm?", start.Location)
+        Dim kassa = Follow(start.Location, jar).Body
+        Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
+        Dim back = Follow(SubmitForm(kassa).Location, jar).Body
+        Confirmation(Regex.Match(back, "window.location='([^']*)'").Groups(1).Value, jar, guid)
+        Assert.Equal("0 102 false Extcampid:-1 mailed", Paid(guid, name))
     End Sub
 
     <Fact>
@@ -131,10 +177,9 @@ Public Class Payments1Tests
 
     <Fact>
     Public Sub Rules_HandelsbankenOsn_AnswersFelForAWrongMacAndOgiltigForAnUnknownOrder()
-        Dim key = "9b:4a:81:aa:00:9d:c5:ea:8b:cb:c6:e7:b5:15:36:33:94:e2:80:4e:4f:1a:9e:6c:79:e5:13:42:d3:f5:a3:f1"
-        PaymentOn(11, 0, "90002|" & key & "|1|user|secret", "Handelsbanken")
+        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
         Dim query = "datum=20240101&tid=120000&count=1&avtalsnr=90002&ordernr=987654321&status=2"
-        Dim k1 = key.Split(":"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray()
+        Dim k1 = HbKey.Split(":"c).Select(Function(h) Convert.ToByte(h, 16)).ToArray()
         Dim k2 = New System.Security.Cryptography.HMACSHA1(k1).ComputeHash(Text.Encoding.UTF8.GetBytes("MAC HBF TILL BUTIK"))
         Dim auth = Convert.ToBase64String(New System.Security.Cryptography.HMACSHA1(k2).ComputeHash(Text.Encoding.UTF8.GetBytes(query)))
         Assert.Equal("987654321 FEL", Request("/handelsbanken-osn.system.htm?" & query & "&auth=AAAA").Body.Trim())

@@ -213,7 +213,7 @@ Public Class DeliveryAddress01
     Protected Overrides Sub OnInit(e As EventArgs)
         Controls.Add(New Literal With {.Text = FieldsHtml(OrderData, "CheckOutAddress", "ValueChange(this)") &
             "<div id=""CheckOutAddressComment""><textarea id=""txtComment"" name=""txtComment"" onchange=""ValueChange(this)"">" & HtmlEncode(OrderData.Comment) & "</textarea></div>"})
-        If cmdGetAddress IsNot Nothing Then Controls.Add(cmdGetAddress)
+        If cmdGetAddress IsNot Nothing Then cmdGetAddress.Page = CType(Context.Handler, Page) : Controls.Add(cmdGetAddress)
         If AdditionalFields IsNot Nothing Then
             For Each f In AdditionalFields
                 Controls.Add(New Literal With {.Text = "<div class=""CheckOutAddition""><label>" & HtmlEncode(f.Headline) & "</label> "})

@@ -120,10 +120,11 @@ Public Class Payments1Tests
         Dim start = CheckOut(14, name, guid, jar)
         Assert.StartsWith(Stand & "/paypal/cgi-bin/webscr?cmd=_express-checkout&token=", start.Location)
         Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
-        Dim back = Browse(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com")
+        Dim back = Browse(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com&PAYMENTREQUEST_0_SHIPTOSTREET=Street+1" &
+            "&PAYMENTREQUEST_0_SHIPTOZIP=12345&PAYMENTREQUEST_0_SHIPTOCITY=Town&PAYMENTREQUEST_0_SHIPTOCOUNTRYCODE=SE")
         Assert.Contains("formaction=""?step=valid""", Follow(back.Location, jar).Body)
         Confirmation(Shop & "check-out.htm?step=valid", jar, guid, "x=1")
-        Assert.Equal("1 0 true  mailed", Paid(guid, name))
+        Assert.Matches("^1 2 false TID=\w+&STA=Completed&PEND=None mailed$", Paid(guid, name))
     End Sub
 
     <Fact>

@@ -5,7 +5,8 @@
 ' page, for a payment a test approved (key = PAYMENTREQUEST_0_CUSTOM, the shop's order number), sends
 ' the buyer to RETURNURL with token and PayerID (the buyer's name, e-mail and shipping address are what
 ' the browser sends to the page, as a buyer enters them at PayPal); otherwise to CANCELURL. DoExpressCheckoutPayment
-' completes only an approved token with its payer and the amount and currency set at the start.
+' completes only an approved token with its payer and the currency set at the start, for the amount it names (as
+' PayPal takes the final total, shipping included, at this call).
 Imports System.Collections.Concurrent
 Imports System.Net
 
@@ -44,8 +45,7 @@ Module PayPal
                                "PAYMENTREQUEST_0_CURRENCYCODE", pay("PAYMENTREQUEST_0_CURRENCYCODE"), "PAYMENTREQUEST_0_CUSTOM", pay("PAYMENTREQUEST_0_CUSTOM")}.
                                Concat(Buyer.SelectMany(Function(k) {k, If(pay(k), "")})).ToArray()))
             Case "DoExpressCheckoutPayment"
-                If pay Is Nothing OrElse pay("PAYERID") Is Nothing OrElse pay("PAYERID") <> f("PAYERID") OrElse pay("PAYMENTREQUEST_0_AMT") <> f("PAYMENTREQUEST_0_AMT") OrElse
-                   pay("PAYMENTREQUEST_0_CURRENCYCODE") <> f("PAYMENTREQUEST_0_CURRENCYCODE") Then
+                If pay Is Nothing OrElse pay("PAYERID") Is Nothing OrElse pay("PAYERID") <> f("PAYERID") OrElse pay("PAYMENTREQUEST_0_CURRENCYCODE") <> f("PAYMENTREQUEST_0_CURRENCYCODE") Then
                     Reply(ctx, Nvp("ACK", "Failure", "L_ERRORCODE0", "10413", "L_SHORTMESSAGE0", "Transaction refused", "PAYMENTINFO_0_PAYMENTSTATUS", "Failed"))
                     Return
                 End If

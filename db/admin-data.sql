@@ -231,3 +231,5 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Text webshop 13'), (14, 'Text webshop 14'), (15, 'Text webshop 15'), (16, 'Text webshop 16'), (17, 'Text webshop 17'), (55, 'Text webshop 55'), (62, 'Text webshop 62'), (63, 'Text webshop 63'), (146, 'Text webshop 146'), (218, 'Text webshop 218'), (219, 'Text webshop 219'), (296, 'Text webshop 296'), (301, 'Text webshop 301'), (302, 'Text webshop 302'), (306, 'Text webshop 306'), (309, 'Text webshop 309'), (310, 'Text webshop 310'), (314, 'Text webshop 314'), (317, 'Text webshop 317'), (365, 'Text webshop 365'), (369, 'Text webshop 369'), (370, 'Text webshop 370'), (152, 'Text webshop 152'), (216, 'Text webshop 216') ON CONFLICT (id) DO NOTHING;
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (18, 'Text 18'), (76, 'Text 76'), (77, 'Text 77'), (246, 'Text 246'), (284, 'Text 284'), (353, 'Filter'), (360, 'Text 360');
+-- The text the Handelsbanken start and return pages name by number (their button and link).
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (315, 'Continue') ON CONFLICT (id) DO NOTHING;

@@ -440,7 +440,7 @@ Namespace Handlers.Webshop.Payment
                         Throw New Exception("Unable to match MAC for URL ")
                     End If
                     intCase = 120
-                    _LanguageId = New DataTypes.Webshop.Order().TempOrderList.Find(Function(n) n.OrderGuid = ThisOrderGuid).LanguageId
+                    _LanguageId = If(New DataTypes.Webshop.Order().TempOrderList.Find(Function(n) n.OrderGuid = ThisOrderGuid), New DataTypes.Webshop.Order().OrderList.Find(Function(n) n.OrderGuid = ThisOrderGuid)).LanguageId
                     RedirectURL = Functions3DG.URL.GetFullHost(True, True) & New QuasaDex.Handlers.Webshop.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile}.URL_Checkout.Replace("~", "") & "?step=finished&og=" & ThisOrderGuid
                 Else
                     intCase = 200

@@ -13,11 +13,12 @@ Public Class Payments1Tests
 
     ''' <summary>Switches a payment type on for the shop (0) or bookings (1) with the stand-in's merchant settings.</summary>
     Shared Sub PaymentOn(PaymentId As Integer, UseFor As Integer, Settings As String, Name As String)
-        Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, Company, Pic, Sort, DeliveryTypes, OnlyDomestic, HasSettings, Active) SELECT @p0, @p1, 9000 + @p0, @p1, '', 0, '2', false, true, true WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_PaymentTypes WHERE id = @p0)", PaymentId, Name)
-        Sql(AdminDb, "INSERT INTO tbl_Texts_Standard (id, English) VALUES (9000 + @p0, @p1) ON CONFLICT (id) DO NOTHING", PaymentId, Name)
-        Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, UseFor, Settings) SELECT @p0, @p1, @p2 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = @p0 AND UseFor = @p1)", PaymentId, UseFor, Settings)
-        Sql(SiteDb, "UPDATE tbl_Webshop_DeliveryPayment SET Settings = @p2 WHERE PaymentId = @p0 AND UseFor = @p1 AND Settings <> @p2", PaymentId, UseFor, Settings)
-        Changed("DataTypes.Webshop.CustomerPayment.Settings", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Paymenttypes", "DataTypes.TextsStandard")
+        ' The cached lists are dropped only when a row changed: a list dropped under another test's running page breaks that page.
+        Dim done = {Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, Company, Pic, Sort, DeliveryTypes, OnlyDomestic, HasSettings, Active) SELECT @p0, @p1, 9000 + @p0, @p1, '', 0, '2', false, true, true WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_PaymentTypes WHERE id = @p0) RETURNING id", PaymentId, Name),
+            Sql(AdminDb, "INSERT INTO tbl_Texts_Standard (id, English) VALUES (9000 + @p0, @p1) ON CONFLICT (id) DO NOTHING RETURNING id", PaymentId, Name),
+            Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, UseFor, Settings) SELECT @p0, @p1, @p2 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = @p0 AND UseFor = @p1) RETURNING PaymentId", PaymentId, UseFor, Settings),
+            Sql(SiteDb, "UPDATE tbl_Webshop_DeliveryPayment SET Settings = @p2 WHERE PaymentId = @p0 AND UseFor = @p1 AND Settings <> @p2 RETURNING PaymentId", PaymentId, UseFor, Settings)}
+        If done.Any(Function(x) x IsNot Nothing) Then Changed("DataTypes.Webshop.CustomerPayment.Settings", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Paymenttypes", "DataTypes.TextsStandard")
     End Sub
 
     ''' <summary>A browser's POST (or GET) to any address, not following redirects.</summary>
@@ -62,8 +63,9 @@ Public Class Payments1Tests
     ''' checkout feed); gives the cookie jar, the order guid and the reply to the review if it redirects, else to the valid step.</summary>
     Shared Function CheckOut(PaymentId As Integer, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer, Optional Feed As String = Nothing) As Reply
         Jar = CartTests.FilledCheckout(Name, 100, 2, Name & "@example.com")
-        Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';' || @p0 WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;' || @p0 || ';%'", CStr(PaymentId))
-        Changed("DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer")
+        If Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';' || @p0 WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;' || @p0 || ';%' RETURNING id", CStr(PaymentId)) IsNot Nothing Then
+            Changed("DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer")
+        End If
         Assert.Equal(302, Request(Shop & "check-out.htm", "DeliveryType=2&PaymentType=" & PaymentId, Cookies:=Jar).Status)
         If Feed IsNot Nothing Then Assert.Contains("<status>ok</status>", Request(Shop & "checkouttemp.system.xml", Feed, Cookies:=Jar).Body)
         Guid = CartTests.CartGuid(Jar)
@@ -139,6 +141,20 @@ Public Class Payments1Tests
         Dim back = Follow(SubmitForm(kassa).Location, jar).Body
         Confirmation(Regex.Match(back, "window.location='([^']*)'").Groups(1).Value, jar, guid)
         Assert.Equal("0 102 false Extcampid:-1 mailed", Paid(guid, name))
+    End Sub
+
+    ''' <summary>A payment the bank declines returns the buyer to the checkout form and leaves no order; a forged approval (wrong MAC) is refused.</summary>
+    <Fact>
+    Public Sub Rules_HandelsbankenKassa_DeclinedOrForgedReturnLeavesNoOrder()
+        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
+        PaymentOn(12, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
+        Dim name = Unique("hbno"), guid = "", jar As CookieContainer = Nothing
+        Dim start = CheckOut(12, name, guid, jar, "a=handelsbanken_partpayment_save&value=-1")
+        Dim back = SubmitForm(Follow(start.Location, jar).Body).Location
+        Assert.Contains("&result=no", back)
+        Assert.Contains("window.location='" & BaseUrl & Shop & "check-out.htm';", Follow(back, jar).Body)
+        Assert.Equal(500, Follow(back.Replace("result=no&status=4", "result=yes&status=2&mac=AAAA"), jar).Status)
+        Assert.Null(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order WHERE OrderGuid = @p0", guid))
     End Sub
 
     <Fact>

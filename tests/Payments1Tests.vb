@@ -59,9 +59,10 @@ Public Class Payments1Tests
 
     Const Shop As String = "/en/shop/"
 
-    ''' <summary>A cart of two new products (price 100) checked out with the payment type on delivery 2 (Feed: a further form for the
+    ''' <summary>A cart of two new products (price 100) checked out with the payment type (switched on with Settings) on delivery 2 (Feed: a further form for the
     ''' checkout feed); gives the cookie jar, the order guid and the reply to the review if it redirects, else to the valid step.</summary>
-    Shared Function CheckOut(PaymentId As Integer, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer, Optional Feed As String = Nothing) As Reply
+    Shared Function CheckOut(PaymentId As Integer, Settings As String, Name As String, ByRef Guid As String, ByRef Jar As CookieContainer, Optional Feed As String = Nothing) As Reply
+        PaymentOn(PaymentId, 0, Settings, "Provider " & PaymentId)
         Jar = CartTests.FilledCheckout(Name, 100, 2, Name & "@example.com")
         If Sql(AdminDb, "UPDATE tbl_Webshop_DeliveryTypes SET PaymentTypes = PaymentTypes || ';' || @p0 WHERE id = 2 AND ';' || PaymentTypes || ';' NOT LIKE '%;' || @p0 || ';%' RETURNING id", CStr(PaymentId)) IsNot Nothing Then
             Changed("DataTypes.Webshop.Deliverytypes", "DataTypes.Webshop.DeliverytypesCustomer")
@@ -92,9 +93,8 @@ Public Class Payments1Tests
 
     <Fact>
     Public Sub Job73_74_DibsShop_CardPaymentMarksTheOrderPaid()
-        PaymentOn(7, 0, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
         Dim name = Unique("dibs"), guid = "", jar As CookieContainer = Nothing
-        Dim start = CheckOut(7, name, guid, jar)
+        Dim start = CheckOut(7, "90001|" & DibsKey & "|1|SEK|1", name, guid, jar)
         Assert.Contains("/startshopdibs.system.htm?", start.Location)
         Dim window = Follow(start.Location, jar).Body
         Approve(Field(window, "orderid"))
@@ -106,20 +106,18 @@ Public Class Payments1Tests
 
     <Fact>
     Public Sub Job73_74_Payson_IpnMarksTheOrderPaid()
-        PaymentOn(8, 0, "90003|5b1e2c7a-0d4f-4c1b-9a33-2f6e8d1c7b40|shop@example.com|Shop|Owner", "Payson")
         Dim name = Unique("payson"), guid = "", jar As CookieContainer = Nothing
-        Dim start = CheckOut(8, name, guid, jar)
-        Assert.StartsWith(Stand & "/payson/paySecure/?token=", start.Location)
+        Dim start = CheckOut(8, "90003|5b1e2c7a-0d4f-4c1b-9a33-2f6e8d1c7b40|shop@example.com|Shop|Owner", name, guid, jar).Location
         Approve(guid)
-        Confirmation(Browse(start.Location).Location, jar, guid)
-        Assert.Equal("1 2 true " & start.Location.Split("="c).Last() & " mailed", Paid(guid, name))
+        Assert.StartsWith(Stand & "/payson/paySecure/?token=", start)
+        Confirmation(Browse(start).Location, jar, guid)
+        Assert.Equal("1 2 true " & start.Split("="c).Last() & " mailed", Paid(guid, name))
     End Sub
 
     <Fact>
     Public Sub Job73_74_PayPalExpress_ApprovedTokenIsCharged()
-        PaymentOn(14, 0, "shop90004_api1.example.com|6QX4K8TLM2R9WZ7B|SIG|true", "PayPal")
         Dim name = Unique("paypal"), guid = "", jar As CookieContainer = Nothing
-        Dim start = CheckOut(14, name, guid, jar)
+        Dim start = CheckOut(14, "shop90004_api1.example.com|6QX4K8TLM2R9WZ7B|SIG|true", name, guid, jar)
         Assert.StartsWith(Stand & "/paypal/cgi-bin/webscr?cmd=_express-checkout&token=", start.Location)
         Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
         Dim back = Browse(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com&PAYMENTREQUEST_0_SHIPTOSTREET=Street+1" &
@@ -129,14 +127,18 @@ Public Class Payments1Tests
         Assert.Matches("^1 2 false TID=\w+&STA=Completed&PEND=None mailed$", Paid(guid, name))
     End Sub
 
+    ''' <summary>A Handelsbanken card payment (12, campaign -1) up to the bank's kassa page, as the shop's start page posts it.</summary>
+    Shared Function AtKassa(Name As String, ByRef Guid As String, ByRef Jar As CookieContainer) As String
+        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
+        Dim start = CheckOut(12, "90002|" & HbKey & "|1|user|secret", Name, Guid, Jar, "a=handelsbanken_partpayment_save&value=-1")
+        Assert.Contains("/startshophandelsbanken.system.htm?", start.Location)
+        Return Follow(start.Location, Jar).Body
+    End Function
+
     <Fact>
     Public Sub Job73_74_HandelsbankenKassa_NoticeCreatesTheOrder()
-        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
-        PaymentOn(12, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
         Dim name = Unique("hb"), guid = "", jar As CookieContainer = Nothing
-        Dim start = CheckOut(12, name, guid, jar, "a=handelsbanken_partpayment_save&value=-1")
-        Assert.Contains("/startshophandelsbanken.system.htm?", start.Location)
-        Dim kassa = Follow(start.Location, jar).Body
+        Dim kassa = AtKassa(name, guid, jar)
         Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
         Dim back = Follow(SubmitForm(kassa).Location, jar).Body
         Confirmation(Regex.Match(back, "window.location='([^']*)'").Groups(1).Value, jar, guid)
@@ -146,11 +148,8 @@ Public Class Payments1Tests
     ''' <summary>A payment the bank declines returns the buyer to the checkout form and leaves no order; a forged approval (wrong MAC) is refused.</summary>
     <Fact>
     Public Sub Rules_HandelsbankenKassa_DeclinedOrForgedReturnLeavesNoOrder()
-        PaymentOn(11, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
-        PaymentOn(12, 0, "90002|" & HbKey & "|1|user|secret", "Handelsbanken")
-        Dim name = Unique("hbno"), guid = "", jar As CookieContainer = Nothing
-        Dim start = CheckOut(12, name, guid, jar, "a=handelsbanken_partpayment_save&value=-1")
-        Dim back = SubmitForm(Follow(start.Location, jar).Body).Location
+        Dim guid = "", jar As CookieContainer = Nothing
+        Dim back = SubmitForm(AtKassa(Unique("hbno"), guid, jar)).Location
         Assert.Contains("&result=no", back)
         Assert.Contains("window.location='" & BaseUrl & Shop & "check-out.htm';", Follow(back, jar).Body)
         Assert.Equal(500, Follow(back.Replace("result=no&status=4", "result=yes&status=2&mac=AAAA"), jar).Status)

@@ -88,6 +88,7 @@ Namespace Handlers.Webshop.Payment
                     intProg = 150
                     Dim sr As StreamReader = New StreamReader(objResponseText)
                     Dim response As String = sr.ReadToEnd()
+                    sr.Close()
                     intProg = 160
                     WriteLog("Reply from PayPal on SetExpressCheckout: " & response)
                     Dim objColl As NameValueCollection = System.Web.HttpUtility.ParseQueryString(response)
@@ -139,6 +140,7 @@ Namespace Handlers.Webshop.Payment
                 intProg = 150
                 Dim sr As StreamReader = New StreamReader(objResponseText)
                 Dim response As String = sr.ReadToEnd()
+                sr.Close()
                 intProg = 160
                 WriteLog("Reply from PayPal on GetExpressCheckoutDetails: " & response)
                 objColl = System.Web.HttpUtility.ParseQueryString(response)
@@ -214,6 +216,7 @@ Namespace Handlers.Webshop.Payment
                 intProg = 150
                 Dim sr As StreamReader = New StreamReader(objResponseText)
                 Dim response As String = sr.ReadToEnd()
+                sr.Close()
                 intProg = 160
                 WriteLog("Reply from PayPal on DoExpressCheckoutPayment: " & response)
                 Dim objColl As NameValueCollection = System.Web.HttpUtility.ParseQueryString(response)

@@ -130,7 +130,7 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (1054, 'Shopping cart'),
 (1055, 'Visa kundvagn'),
 (1056, 'Webshop checkout assistance first'),
-(1057, 'Your credit balance'),
+(1057, 'Your credit balance: %%credit%%'),
 (1058, 'January'),
 (1059, 'February'),
 (1060, 'March'),
@@ -231,5 +231,7 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Text webshop 13'), (14, 'Text webshop 14'), (15, 'Text webshop 15'), (16, 'Text webshop 16'), (17, 'Text webshop 17'), (55, 'Text webshop 55'), (62, 'Text webshop 62'), (63, 'Text webshop 63'), (146, 'Text webshop 146'), (218, 'Text webshop 218'), (219, 'Text webshop 219'), (296, 'Text webshop 296'), (301, 'Text webshop 301'), (302, 'Text webshop 302'), (306, 'Text webshop 306'), (309, 'Text webshop 309'), (310, 'Text webshop 310'), (314, 'Text webshop 314'), (317, 'Text webshop 317'), (365, 'Text webshop 365'), (369, 'Text webshop 369'), (370, 'Text webshop 370'), (152, 'Text webshop 152'), (216, 'Text webshop 216') ON CONFLICT (id) DO NOTHING;
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (18, 'Text 18'), (76, 'Text 76'), (77, 'Text 77'), (246, 'Text 246'), (284, 'Text 284'), (353, 'Filter'), (360, 'Text 360');
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (38, 'User name'), (39, 'Password'), (44, 'Your login'), (55, 'Text webshop 55'), (189, 'First name'), (190, 'Last name'), (323, 'New registration'), (324, 'A new member has registered.'), (325, 'A new member has registered and awaits verification.') ON CONFLICT (id) DO NOTHING;
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (240, 'Write a new topic'), (245, 'This thread is locked'), (249, 'New forum post'), (250, 'A new post was written in a forum you follow:');
 -- The text the Handelsbanken start and return pages name by number (their button and link).
 INSERT INTO tbl_Texts_Standard (id, English) VALUES (315, 'Continue') ON CONFLICT (id) DO NOTHING;

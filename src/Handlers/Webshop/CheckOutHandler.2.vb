@@ -197,6 +197,9 @@ Namespace Handlers.Webshop
                                             Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.iZettle_Checkout
                                                 icnt = 287
                                                 oControl.Controls.Add(PaymentInline)
+                                            Case DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.Klarna, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaAccount, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.NetsEasyCheckout, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaPayments, DataTypes.Webshop.PaymenttypesCustomer.Settings.tPaymentType.KlarnaPaymentsPartPayment
+                                                icnt = 288
+                                                oControl.Controls.Add(PaymentInline)
                                             Case Else
                                                 'Bank/Faktura
                                                 icnt = 290

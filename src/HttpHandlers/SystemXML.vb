@@ -22,8 +22,8 @@ Namespace HttpHandlers
         End Property
 
         Public Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
-            ' RawUrl still holds any query string here, and the dot cut below removes it.
-            Dim process As String = context.Request.RawUrl.ToString.Substring(context.Request.RawUrl.LastIndexOf("/") + 1)
+            ' The path, not RawUrl: a query may hold slashes (a provider's Base64 MAC).
+            Dim process As String = context.Request.Path.Substring(context.Request.Path.LastIndexOf("/") + 1)
             ' The name is cut at its first dot, so "klarna-co.xml" and "klarna-co.json" both
             ' select "klarna-co". A segment without a dot makes IndexOf return -1, and Substring
             ' then throws ArgumentOutOfRangeException.

@@ -9,6 +9,7 @@ Public Class CartTests
 
     ''' <summary>Switches on (idempotently) what the checkout needs: Sweden as default country, campaign codes, one parcel delivery (49, free from 1000) and the payments invoice (4, fee 20) and bank (1).</summary>
     Shared Function Setup() As Boolean
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(CatalogueTests).TypeHandle) ' the shop page and settings
         Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET CountryDefault = 43 WHERE CountryDefault = 0")
         Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET AllowedContinents = '0' WHERE AllowedContinents = ''")
         Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET FunctionsAllowed = FunctionsAllowed || ';5' WHERE FunctionsAllowed NOT LIKE '%;5' AND FunctionsAllowed NOT LIKE '%;5;%' AND FunctionsAllowed NOT LIKE '5;%'")

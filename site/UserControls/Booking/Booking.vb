@@ -13,12 +13,6 @@ Namespace BookingControls
         Public Property LanguageId As Integer
         Public Property IsMobile As Boolean
 
-        ''' <summary>The handler that loaded the control is a Page of its own; the control belongs to the page that runs.</summary>
-        Protected Overrides Sub OnInit(e As EventArgs)
-            Page = CType(HttpContext.Current.Handler, System.Web.UI.Page)
-            MyBase.OnInit(e)
-        End Sub
-
         Protected Sub Html(Text As String)
             Controls.Add(New LiteralControl(Text))
         End Sub

@@ -3,7 +3,7 @@
 ''' are handed to SaveComment, then the page is shown again with the new comment.
 ''' </summary>
 Public MustInherit Class CommentForm
-    Inherits SiteControl
+    Inherits UserControl
     Protected CommentName As New TextBox With {.ID = "CommentName"}, CommentMail As New TextBox With {.ID = "CommentMail"},
         CommentTitle As New TextBox With {.ID = "CommentTitle"}, CommentText As New TextBox With {.ID = "CommentText", .TextMode = TextBoxMode.MultiLine}
     Protected WithEvents CommentSend As New Button With {.ID = "CommentSend", .Text = "Send"}

@@ -8,7 +8,7 @@ Imports DT = QuasaDex.DataTypes.SiteFunctions
 ''' </summary>
 Namespace SiteFunctions2
     Public MustInherit Class Base
-        Inherits SiteControl
+        Inherits UserControl
         Public Property LanguageId As Integer
         Public Property IsMobile As Boolean
         Protected ReadOnly Reply As New Label With {.ID = "Reply", .CssClass = "obs"}

@@ -1,6 +1,6 @@
 ''' <summary>Search box that opens Google limited to this site's host (site:DomainSearch).</summary>
 Public Class GoogleSearch01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property LanguageId As Integer
     Public Property ButtonShow As Boolean
     Public Property WatermarkShow As Boolean

@@ -1,6 +1,6 @@
 ''' <summary>Share-by-mail form: the visitor's name/mail, the friend's name/mail and a message, sent through MailSender.Send.</summary>
 Public Class MailSender01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property LanguageId As Integer
     Public Property InfoText As String
     Public Property FromMail As String

@@ -1,6 +1,6 @@
 ''' <summary>One news/blog post: header link, published text, category, text, comment count, permalink and share buttons.</summary>
 Public Class NewsBlogPost01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property Post As QuasaDex.Handlers.SiteFunctions.Controls.NewsBlog
     Protected Body, ShareHolder As PlaceHolder
 

@@ -3,7 +3,7 @@ Imports ActivityPost = QuasaDex.DataTypes.SiteFunctions.Activity.Post
 ''' <summary>Month calendar (month from ?cm=yyyy-MM, else this month) with each day's activities linking their post
 ''' pages; weekend columns only with ShowWeekend, previous/next month links with MonthSelect.</summary>
 Public Class Calendar01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property LanguageId As Integer
     Public Property IsMobile As Boolean
     Public Property ShowWeekend As Boolean

@@ -2,7 +2,7 @@ Imports ActivityPost = QuasaDex.DataTypes.SiteFunctions.Activity.Post
 
 ''' <summary>Activity list as a table: start, stop, title linking the post page, and the category when ShowCategory.</summary>
 Public Class ListTable01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property LanguageId As Integer
     Public Property IsMobile As Boolean
     Public Property ShowCategory As Boolean

@@ -1,6 +1,6 @@
 ''' <summary>An activity's page: title, dates, category (when Category) and the expanded text.</summary>
 Public Class Page01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property LanguageId As Integer
     Public Property Category As Boolean
     Public Property Activity As QuasaDex.DataTypes.SiteFunctions.Activity.Post

@@ -3,7 +3,7 @@ Imports GalleryItem = QuasaDex.DataTypes.SiteFunctions.Gallery
 ''' <summary>FancyBox gallery: a table of Columns x Rows thumbs linking the full images (rel/class imagegallery);
 ''' with AllowPage further pages by ?gp=, with Filter category links by ?gc=.</summary>
 Public Class FancyBox01
-    Inherits SiteControl
+    Inherits UserControl
     Public Property Columns As Integer
     Public Property Rows As Integer
     Public Property AllowPage As Boolean

@@ -31,6 +31,13 @@ Public Class CatalogueRuleTests
         Return New ProductHandler With {.ProductId = Id, .LanguageId = 6}
     End Function
 
+''' <summary>The currency the visitor chose, in the site's cookie as CurrencySelector keeps it.</summary>
+    Shared Sub ChooseCurrency(Currency As String)
+        Dim chosen As New HttpCookie("QuasaDex")
+        chosen.Values("Currency") = Currency
+        HttpContext.Current.Request.Cookies.Add(chosen)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         HttpRuntime.Cache.Remove("DataTypes.Webshop.Settings")
     End Sub
@@ -82,17 +89,23 @@ Public Class CatalogueRuleTests
         Assert.Equal(75.0, Handler(category.Id, shown)(1), 6)
     End Sub
 
-    ''' <summary>Per amount, the lowest price of the tiers reached and the base price counts, with VAT as shown.</summary>
+    ''' <summary>Per amount, the lowest price of the tiers reached and the base price counts, with VAT as shown; each tier is
+    ''' listed in the chosen currency with and without VAT.</summary>
     <Fact>
     Public Sub Rules_PriceTiers()
         Dim p = AddProduct(100)
         For Each tier In {(5, 120), (10, 90), (50, 80)}
             Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Price_Stafflade (ProductId, ProductsNo, Price) VALUES (@p0, @p1, @p2)", p.Id, tier.Item1, tier.Item2)
         Next
-        Dim h = Handler(p.Id, Sub(s) s.PriceIncludeVAT = True)
+        Dim h = Handler(p.Id, Sub(s)
+                                  s.PriceIncludeVAT = True
+                                  s.PriceIncludeVAT_ExcludeVAT = True
+                              End Sub)
         Assert.Equal(1125.0, h(9), 6)
         Assert.Equal(2250.0, h(20), 6)
         Assert.Equal(6000.0, h(60), 6)
+        ChooseCurrency("EUR")
+        Assert.Contains(">10, € 10,23 including (€ 8,18 excluding)/<", h.PriceControl.Text)
     End Sub
 
     ''' <summary>Amounts are rounded half away from zero with the currency's sign after or before; from the shop's
@@ -102,9 +115,7 @@ Public Class CatalogueRuleTests
         Dim h = Handler(AddProduct(100).Id)
         Assert.Equal("0,13 kr", h.CurrencyCalculate(0.125))
         Assert.Equal("110 kr", h.CurrencyCalculate(10, "EUR"))
-        Dim chosen As New HttpCookie("QuasaDex")
-        chosen.Values("Currency") = "EUR"
-        HttpContext.Current.Request.Cookies.Add(chosen)
+        ChooseCurrency("EUR")
         Assert.Equal("€ 10", h.CurrencyCalculate(110))
     End Sub
 

@@ -175,9 +175,9 @@ Partial Public Class ProductHandler
                     Dim tsStandard As New DataTypes.TextsStandard
                     tsStandard.LanguageId = _LanguageId
                     If VAT = tVAT.Include Then
-                        _ProductPriceStafflade.Temp = CurrencyCalculate(_Price) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Including)) & " (" & CurrencyCalculate(VATremove(_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Excluding)) & ")"
+                        _ProductPriceStafflade.Temp = CurrencyCalculate((_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Including)) & " (" & CurrencyCalculate(VATremove(_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Excluding)) & ")"
                     Else
-                        _ProductPriceStafflade.Temp = CurrencyCalculate(_Price) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Excluding)) & " (" & CurrencyCalculate(VATadd(_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Including)) & ")"
+                        _ProductPriceStafflade.Temp = CurrencyCalculate((_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Excluding)) & " (" & CurrencyCalculate(VATadd(_Price)) & " " & LCase(tsStandard.Text(Functions3DG.TextsStandardEnum.Standard.Webshop, Functions3DG.TextsStandardEnum.Webshop.Including)) & ")"
                     End If
                 Else
                     _ProductPriceStafflade.Temp = CurrencyCalculate(_Price)

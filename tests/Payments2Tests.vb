@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout) and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
+''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout, Klarna Payments) and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
 Public Class Payments2Tests
     Const Shop As String = "/en/shop/"
     Shared ReadOnly Stand As String = If(Environment.GetEnvironmentVariable("PAYMENTS_URL"), "http://127.0.0.1:8090")
@@ -102,6 +102,23 @@ Public Class Payments2Tests
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "given_name=Ann&family_name=Berg&street_address=Street+1&postal_code=12345&city=Town&country=se&email=" & mail)
         Assert.Contains("step=finished&klarna_order_id=", r.Location)
         Assert.Equal("17 1 301", OrderRow(jar))
+        Assert.True(MailTo(mail))
+    End Sub
+
+    <Fact>
+    Public Sub Job73_76_KlarnaPayments_AuthorizedSessionBecomesTheOrder()
+        Dim mail = Unique("kp") & "@example.com"
+        Dim jar = Checkout(19, 100, mail)
+        Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
+        Dim session = CStr(Sql(SiteDb, "SELECT TransactCardtype FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", CartTests.CartGuid(jar)))
+        Assert.StartsWith("sessionid:", session)
+        Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar)
+        Dim page = Request("/startklarnapayments.system.htm?ismobile=false", Cookies:=jar).Body
+        Dim token = Regex.Match(page, "client_token: '([^']+)'").Groups(1).Value
+        Dim auth = Newtonsoft.Json.Linq.JObject.Parse(PayAt(Stand & "/klarnapayments/authorize", session.Substring(10), "client_token=" & WebUtility.UrlEncode(token)).Body)
+        Dim back = Request("/returnklarnapayments.system.htm?og=" & CartTests.CartGuid(jar) & "&status=success&authorization_token=" & CStr(auth("authorization_token")), "x=1")
+        Assert.Contains("step=finished&og=", back.Body)
+        Assert.Equal("19 1 4", OrderRow(jar))
         Assert.True(MailTo(mail))
     End Sub
 

@@ -80,10 +80,13 @@ Partial Public Class CheckOutHandler
                     ' A Klarna payment session is created only when the order has none yet. Its id
                     ' is kept in TransactCardtype with the "sessionid:" prefix and saved, so later
                     ' requests reuse it. This runs before the payment check, and only when
-                    ' delivery is valid.
+                    ' delivery is valid. The order is priced (rows and freight) first, as the
+                    ' order created at Klarna later must carry the amounts authorized for it.
                     If tOrder.Payment = 19 Or tOrder.Payment = 20 Then
                         Dim tKlarnaCheckout As New KlarnaPayments With {.IsMobile = _IsMobile, .LanguageId = _LanguageId}
                         If String.IsNullOrWhiteSpace(tOrder.KlarnaPaymentsSessionId) Then
+                            PrepareOrder()
+                            tOrder.FreightCost = tDeliveryTypesHandler.Price
                             If Not tKlarnaCheckout.CreatePaymentSession(tOrder) Then
                                 ' The outer catch wraps this failure with step 200 in the message.
                                 Throw New Exception("Could not create Klarna payment session")

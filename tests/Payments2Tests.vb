@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout) and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
+''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout), Payson Checkout 2 and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
 Public Class Payments2Tests
     Const Shop As String = "/en/shop/"
     Shared ReadOnly Stand As String = If(Environment.GetEnvironmentVariable("PAYMENTS_URL"), "http://127.0.0.1:8090")
@@ -102,6 +102,20 @@ Public Class Payments2Tests
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "given_name=Ann&family_name=Berg&street_address=Street+1&postal_code=12345&city=Town&country=se&email=" & mail)
         Assert.Contains("step=finished&klarna_order_id=", r.Location)
         Assert.Equal("17 1 301", OrderRow(jar))
+        Assert.True(MailTo(mail))
+    End Sub
+
+    <Fact>
+    Public Sub Job75_76_PaysonCheckout2_SnippetFeedsAndNotificationCreateTheOrder()
+        Dim mail = Unique("pco") & "@example.com"
+        Dim jar = Checkout(16, 100, mail)
+        ChangeDelivery(jar, "payson")
+        Dim xml = Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body
+        Assert.Contains("<pco2 p=""load"">", xml)
+        Dim pay = Iframe(WebUtility.HtmlDecode(xml))
+        Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "firstName=Ann&lastName=Berg&street=Street+1&postalCode=12345&city=Town&countryCode=SE&email=" & mail)
+        Assert.Contains("step=finished&og=" & CartTests.CartGuid(jar), r.Location)
+        Assert.Equal("16 1 201", OrderRow(jar))
         Assert.True(MailTo(mail))
     End Sub
 

@@ -952,6 +952,7 @@ Namespace DataTypes.Webshop
 				tData.objConn.Close()
 				' Output parameter values stay readable after the connection is closed.
 				_OrderNo = objCommand.Parameters("@OrderNo").Value
+				HttpContext.Current.Cache.Remove("DataTypes.Webshop.Order.Temp")
 			Catch ex As Exception
 				Throw New Exception("Unable to save data to database (DataTypes.Webshop.Order.SaveTemp) " & ex.Message, ex)
 			Finally

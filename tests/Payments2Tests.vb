@@ -161,4 +161,20 @@ Public Class Payments2Tests
         Assert.Null(OrderRow(jar))
         Assert.Contains("r=true", page)
     End Sub
+
+    ''' <summary>The shop believes the provider's own record, not the caller: a Klarna Payments return that was cancelled or
+    ''' carries a token never authorized, and a Payson notification for a checkout still unpaid, leave no order.</summary>
+    <Fact>
+    Public Sub Rules_UnconfirmedReturnsAndNotificationsLeaveNoOrder()
+        Dim jar = Checkout(19, 100, "kpforged@example.com")
+        Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
+        Dim back = "/returnklarnapayments.system.htm?og=" & CartTests.CartGuid(jar)
+        Assert.Contains("/check-out.htm", Request(back & "&status=cancel", "x=1").Body)
+        Request(back & "&status=success&authorization_token=forged", "x=1")
+        Assert.Null(OrderRow(jar))
+        jar = Checkout(16, 100, "pcounpaid@example.com")
+        Dim pay = Iframe(WebUtility.HtmlDecode(Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body))
+        Request("/pco2-notify.system.htm?checkout=" & pay.Substring(pay.LastIndexOf("/"c) + 1), "x=1")
+        Assert.Null(OrderRow(jar))
+    End Sub
 End Class

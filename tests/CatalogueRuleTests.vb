@@ -27,7 +27,7 @@ Public Class CatalogueRuleTests
             HttpRuntime.Cache.Remove(key)
         Next
         Dim loaded As New Webshop.Settings(True)
-        If Setup IsNot Nothing Then Setup(DirectCast(HttpRuntime.Cache("DataTypes.Webshop.Settings"), Webshop.Settings))
+        If Setup IsNot Nothing Then Setup(loaded) : HttpRuntime.Cache.Insert("DataTypes.Webshop.Settings", loaded)
         Return New ProductHandler With {.ProductId = Id, .LanguageId = 6}
     End Function
 

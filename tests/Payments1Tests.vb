@@ -7,7 +7,7 @@ Imports Xunit
 ''' stand-in (stubs/Payments on 127.0.0.1:8090, merchant keys as in stubs/Payments/merchants.txt); then
 ''' the signature and amount rules.</summary>
 Public Class Payments1Tests
-    Const Stand As String = "http://127.0.0.1:8090"
+    Friend Shared ReadOnly Stand As String = If(Environment.GetEnvironmentVariable("PAYMENTS_URL"), "http://127.0.0.1:8090")
     Const HbKey As String = "9b:4a:81:aa:00:9d:c5:ea:8b:cb:c6:e7:b5:15:36:33:94:e2:80:4e:4f:1a:9e:6c:79:e5:13:42:d3:f5:a3:f1"
     Friend Const DibsKey As String = "448baa6b3b1262f778fa54d976641e06b76778dc32200ed3c1fd665524ad1fe8"
 
@@ -21,36 +21,16 @@ Public Class Payments1Tests
         If done.Any(Function(x) x IsNot Nothing) Then Changed("DataTypes.Webshop.CustomerPayment.Settings", "DataTypes.Webshop.PaymenttypesCustomer", "DataTypes.Webshop.Paymenttypes", "DataTypes.TextsStandard")
     End Sub
 
-    ''' <summary>A browser's POST (or GET) to any address, not following redirects.</summary>
-    Shared Function Browse(Url As String, Optional Form As String = Nothing) As Reply
-        Dim req = DirectCast(WebRequest.Create(Url), HttpWebRequest)
-        req.AllowAutoRedirect = False
-        If Form IsNot Nothing Then
-            req.Method = "POST" : req.ContentType = "application/x-www-form-urlencoded"
-            Dim bytes = Text.Encoding.UTF8.GetBytes(Form)
-            Using s = req.GetRequestStream() : s.Write(bytes, 0, bytes.Length) : End Using
-        End If
-        Dim resp As HttpWebResponse
-        Try
-            resp = DirectCast(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            resp = DirectCast(ex.Response, HttpWebResponse)
-        End Try
-        Using r As New IO.StreamReader(resp.GetResponseStream())
-            Return New Reply With {.Status = CInt(resp.StatusCode), .Location = resp.Headers("Location"), .Body = r.ReadToEnd()}
-        End Using
-    End Function
-
     ''' <summary>Submits the page's auto-posting form as the browser's script does.</summary>
     Shared Function SubmitForm(Page As String) As Reply
         Dim action = WebUtility.HtmlDecode(Regex.Match(Page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
         Dim fields = Regex.Matches(Page, "<input type=""hidden"" name=""([^""]+)"" value=""([^""]*)""").Cast(Of Match)().
             Select(Function(m) m.Groups(1).Value & "=" & WebUtility.UrlEncode(WebUtility.HtmlDecode(m.Groups(2).Value)))
-        Return Browse(action, String.Join("&", fields))
+        Return Request(action, String.Join("&", fields))
     End Function
 
     Shared Sub Approve(Key As String)
-        Browse(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
+        Request(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
     End Sub
 
     Shared Function Field(Page As String, Name As String) As String
@@ -110,7 +90,7 @@ Public Class Payments1Tests
         Dim start = CheckOut(8, "90003|5b1e2c7a-0d4f-4c1b-9a33-2f6e8d1c7b40|shop@example.com|Shop|Owner", name, guid, jar).Location
         Approve(guid)
         Assert.StartsWith(Stand & "/payson/paySecure/?token=", start)
-        Confirmation(Browse(start).Location, jar, guid)
+        Confirmation(Request(start).Location, jar, guid)
         Assert.Equal("1 2 true " & start.Split("="c).Last() & " mailed", Paid(guid, name))
     End Sub
 
@@ -120,7 +100,7 @@ Public Class Payments1Tests
         Dim start = CheckOut(14, "shop90004_api1.example.com|6QX4K8TLM2R9WZ7B|SIG|true", name, guid, jar)
         Assert.StartsWith(Stand & "/paypal/cgi-bin/webscr?cmd=_express-checkout&token=", start.Location)
         Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
-        Dim back = Browse(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com&PAYMENTREQUEST_0_SHIPTOSTREET=Street+1" &
+        Dim back = Request(start.Location & "&FIRSTNAME=Ann&LASTNAME=" & name & "&EMAIL=" & name & "@example.com&PAYMENTREQUEST_0_SHIPTOSTREET=Street+1" &
             "&PAYMENTREQUEST_0_SHIPTOZIP=12345&PAYMENTREQUEST_0_SHIPTOCITY=Town&PAYMENTREQUEST_0_SHIPTOCOUNTRYCODE=SE")
         Assert.Contains("formaction=""?step=valid""", Follow(back.Location, jar).Body)
         Confirmation(Shop & "check-out.htm?step=valid", jar, guid, "x=1")

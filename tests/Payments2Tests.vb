@@ -5,7 +5,7 @@ Imports Xunit
 ''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout, Klarna Payments), Payson Checkout 2 and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
 Public Class Payments2Tests
     Const Shop As String = "/en/shop/"
-    Shared ReadOnly Stand As String = If(Environment.GetEnvironmentVariable("PAYMENTS_URL"), "http://127.0.0.1:8090")
+    Shared ReadOnly Stand As String = Payments1Tests.Stand
     Shared ReadOnly Ready As Boolean = Setup()
 
     ''' <summary>Switches on (idempotently) two delivery types of their own (20 free, 21 at 99) that allow these payments,
@@ -52,8 +52,8 @@ Public Class Payments2Tests
 
     ''' <summary>The provider's page the snippet or redirect points at, read and posted (the buyer paying) after the test approved Key.</summary>
     Shared Function PayAt(Url As String, Key As String, Optional Form As String = "x=1") As Reply
-        Approve(Key)
-        Return Payments1Tests.Browse(Url, Form)
+        Payments1Tests.Approve(Key)
+        Return Request(Url, Form)
     End Function
 
     ''' <summary>The embedded checkout's feeds: delivery 21 chosen, its freight (99 incl. VAT) comes back in the price.</summary>
@@ -61,10 +61,6 @@ Public Class Payments2Tests
         Assert.Contains("result=""ok""", Request(Shop & Prefix & "-deliverytype-set.system.xml?d=21", "x=1", Cookies:=Jar).Body)
         Dim price = Request(Shop & Prefix & "-price.system.xml", "x=1", Cookies:=Jar).Body
         Assert.Contains("<FreightName>Express</FreightName><FreightAmount>&lt;span class=""PriceExclVAT""&gt;&lt;span class=""PriceText""&gt;79,2 kr", price)
-    End Sub
-
-    Shared Sub Approve(Key As String)
-        Payments1Tests.Browse(Stand & "/control/approve", "key=" & WebUtility.UrlEncode(Key))
     End Sub
 
     Shared Function Iframe(Html As String) As String
@@ -85,7 +81,7 @@ Public Class Payments2Tests
         Dim mail = Unique("ki") & "@example.com", pno = New Random().Next(100000000, 999999999).ToString & "1"
         Dim jar = Checkout(5, 100, mail, pno)
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
-        Approve(pno)
+        Payments1Tests.Approve(pno)
         Assert.Equal(200, Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Status)
         Assert.Equal("5 0 4", OrderRow(jar))
         Assert.True(MailTo(mail))
@@ -156,7 +152,7 @@ Public Class Payments2Tests
         Dim jar = Checkout(18, 100, "unpaid@example.com")
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
         Dim hosted = Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Location
-        Assert.Contains("Payment declined", Payments1Tests.Browse(hosted, "paymentId=" & Regex.Match(hosted, "paymentId=(\w+)").Groups(1).Value).Body)
+        Assert.Contains("Payment declined", Request(hosted, "paymentId=" & Regex.Match(hosted, "paymentId=(\w+)").Groups(1).Value).Body)
         Dim page = Request(Shop & "check-out.htm?step=finished&og=" & CartTests.CartGuid(jar), Cookies:=jar).Body
         Assert.Null(OrderRow(jar))
         Assert.Contains("r=true", page)

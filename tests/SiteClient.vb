@@ -22,10 +22,10 @@ Public Module SiteClient
         Public Cookies As CookieCollection
     End Class
 
-    ''' <summary>GET (or POST when Form is given) of a path on the site.</summary>
+    ''' <summary>GET (or POST when Form is given) of a path on the site, or of any address.</summary>
     Public Function Request(Path As String, Optional Form As String = Nothing, Optional Host As String = Nothing,
                             Optional Cookies As CookieContainer = Nothing, Optional UserAgent As String = Nothing) As Reply
-        Dim req = DirectCast(WebRequest.Create(BaseUrl & Path), HttpWebRequest)
+        Dim req = DirectCast(WebRequest.Create(New Uri(New Uri(BaseUrl), Path)), HttpWebRequest)
         req.AllowAutoRedirect = False
         req.Timeout = 180000
         req.CookieContainer = If(Cookies, New CookieContainer)

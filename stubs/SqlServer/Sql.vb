@@ -13,7 +13,7 @@ Partial Class Session
         Public Names As List(Of String), Types As List(Of Type), Rows As New List(Of Object()), Count As Long
     End Class
 
-    ' The login's database is the PostgreSQL database of the same (lower-cased) name; compat.sql once per database.
+    ' The login's database is the PostgreSQL database of the same (lower-cased) name; compat.sql once per database, then the types it adds (citext) are loaded anew.
     Sub OpenDb(db As String)
         pg = New NpgsqlConnection(PgBase & ";Database=" & db)
         pg.Open()
@@ -22,6 +22,7 @@ Partial Class Session
                 Using c As New NpgsqlCommand(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "compat.sql")), pg)
                     c.ExecuteNonQuery()
                 End Using
+                pg.ReloadTypes()
                 Prepared.Add(db)
             End If
         End SyncLock

@@ -1,7 +1,8 @@
 /* Stands in for Jssor Slider (jssor.slider.mini.js; jssor.js and jssor.slider.js of the debug flag are served as this
    file). The pages call the API of Jssor 19 ($JssorCaptionSlider$, $JssorEasing$), which no registry serves (npm's
    jssor-slider starts at 23). Written from SliderV2.vb's markup and options: it shows one slide of the container's
-   data-u="slides" box at a time and switches with $AutoPlay, the arrows and the bullets; the scale calls size the box. */
+   data-u="slides" box at a time and switches with $AutoPlay, a drag, the arrows and the bullets; the scale calls size
+   the box. */
 (function (w, $) {
   if (w.$JssorSlider$) return;
   w.$JssorArrowNavigator$ = w.$JssorBulletNavigator$ = w.$JssorThumbnailNavigator$ = w.$JssorSlideshowRunner$ = w.$JssorCaptionSlider$ = function () {};
@@ -26,6 +27,9 @@
     this.$ScaleHeight = function (v) { box.css('zoom', v / height); };
     box.children('[data-u=arrowleft]').click(this.$Prev);
     box.children('[data-u=arrowright]').click(this.$Next);
+    var x = 0;
+    slides.parent().mousedown(function (e) { x = e.pageX; return false; })
+      .mouseup(function (e) { if (Math.abs(e.pageX - x) > 20) (e.pageX < x ? self.$Next : self.$Prev)(); });
     this.$PlayTo((o && o.$StartIndex) || 0);
     if (o && o.$AutoPlay) setInterval(this.$Next, o.$AutoPlayInterval || 3000);
   };

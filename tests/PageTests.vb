@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Jobs 1, 2, 9, 10 and 17: friendly URLs, the site root, a CMS page with its menu and tags.</summary>
+''' <summary>Jobs 1, 2, 9, 10 and 17: friendly URLs, the site root, a CMS page with its menu and tags; the browser files the pages link under /external/.</summary>
 Public Class PageTests
     ''' <summary>Adds a visible page with an English text; returns its friendly URL.</summary>
     Friend Shared Function AddPage(Name As String, Description As String, Optional Title As String = "",
@@ -34,5 +34,23 @@ Public Class PageTests
     <Fact>
     Public Sub UnknownUrl_IsNotFound()
         Assert.Equal(404, Request("/en/" & Unique("none") & ".htm").Status)
+    End Sub
+
+    <Fact>
+    Public Sub ExternalFiles_AreServed()
+        Dim files = ("Obout/ShowStyles/Style1/style.css checkout/klarna/klarna-co.js checkout/payson/payson-co2.js checkout/payson/payson-co2.min.js " &
+            "css/cookie-info-bar.css datejs/date-sv-SE.js fancybox_1.3.4/jquery.fancybox-1.3.4.css fancybox_1.3.4/jquery.fancybox-1.3.4.pack.js " &
+            "fancybox_1.3.4/jquery.mousewheel-3.0.4.pack.js font-awesome/css/font-awesome.min.css jquery.cookie/jquery.cookie.js " &
+            "jquery.easing-1.3/jquery.easing-1.3.pack.js jquery.elevatezoom/jquery.elevatezoom.js jquery.fluidbar-vertical/fluid.thumbs-vertical.css " &
+            "jquery.fluidbar-vertical/fluid.thumbs-vertical.js jquery.fluidbar/fluid.thumbs.css jquery.fluidbar/fluid.thumbs.js " &
+            "jquery.history/jquery.history.min.js jquery.instagram/insta-3dg.js jquery.jcarousel/jquery.jcarousel.min.js jquery.jnotify/jquery.jnotify.css " &
+            "jquery.jnotify/jquery.jnotify.min.js jquery.meanmenu/jquery.meanmenu.js jquery.meanmenu/meanmenu.css jquery.pImage/jquery.pImage.js " &
+            "jquery.pImage/pImage.css jquery.pikachoose/jquery.pikachoose.js jquery.pikachoose/theme/basic/style.css jquery.spin/jquery.spin.js " &
+            "jquery.spin/spin.min.js jquery.superfish/hoverIntent.js jquery.superfish/megafish.css jquery.superfish/superfish.css " &
+            "jquery.superfish/superfish.js jquery.swipe/jquery.swipe.min.css jquery.swipe/jquery.swipe.min.js jquery.touchwipe/jquery.touchwipe.min.js " &
+            "jssor.slider/jssor.js jssor.slider/jssor.slider.js jssor.slider/jssor.slider.mini.js jssor.slider/skin/arrow/a01.css " &
+            "jssor.slider/skin/bullet/b05.css jssor.slider/skin/img/loading.gif jssor.slider/skin/thumbnail/t03.css share.icons/share-icons.css " &
+            "vertical-timeline/main.js vertical-timeline/modernizr.js vertical-timeline/style.css").Split(" "c)
+        Assert.Empty(files.Where(Function(f) Request("/external/" & f).Status <> 200))
     End Sub
 End Class

@@ -17,7 +17,7 @@
         var id = $(this).find('DeliveryId').text();
         $('<div class="checkout-freight-item"></div>').append($('<label></label>')
           .append($('<input type="radio" name="checkout-freight" />').val(id).prop('checked', id == selected))
-          .append($('<span class="checkout-freight-name"></span>').text($(this).find('Name').text()))
+          .append($('<span class="checkout-freight-name"></span>').text($(this).find('Name').text() + ' '))
           .append($('<span class="checkout-freight-price"></span>').html($(this).find('PriceShow').text()))).appendTo(list);
       });
     });
@@ -27,7 +27,7 @@
       var p = $(x).find('price'), box = $('.checkout-price').empty();
       $.each(['Freight', 'Payment', 'Discount', 'PriceTotal'], function (i, n) {
         if (p.find(n + 'Name').text()) $('<div class="checkout-price-row checkout-price-' + n.toLowerCase() + '"></div>')
-          .append($('<span class="checkout-price-name"></span>').text(p.find(n + 'Name').text()))
+          .append($('<span class="checkout-price-name"></span>').text(p.find(n + 'Name').text() + ' '))
           .append($('<span class="checkout-price-amount"></span>').html(p.find(n + 'Amount').text())).appendTo(box);
       });
     });

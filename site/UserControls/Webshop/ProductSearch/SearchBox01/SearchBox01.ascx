@@ -16,5 +16,5 @@
     End Property
 </script>
 <span class="SearchBox"><input type="text" id="SearchBox01q" <%= If(WatermarkShow, "placeholder=""" & HttpUtility.HtmlAttributeEncode(WatermarkText) & """", "") %> onkeydown="if(event.keyCode==13){<%= Go %>;return false;}"
-<% If Autosuggest Then %> onkeyup="if(this.value.length>2)$.post('/productsearch.system.xml',{q:this.value,lang:<%= LanguageId %>},function(d){$('#SearchBox01s').html($(d).find('name').map(function(){return '<div>'+$(this).text()+'</div>';}).get().join(''));})"<% End If %> />
+<% If Autosuggest Then %> onkeyup="if(this.value.length>2)$.get('/productsearch.system.xml',{q:this.value,lang:<%= LanguageId %>},function(d){$('#SearchBox01s').html($(d).find('name').map(function(){return '<div>'+$(this).text()+'</div>';}).get().join(''));})"<% End If %> />
 <% If ButtonShow Then %><input type="button" value="Search" onclick="<%= Go %>" /><% End If %><span id="SearchBox01s"></span></span>

@@ -8,15 +8,16 @@ Namespace Shop
 
         Protected Overrides Sub CreateChildControls()
             Dim h = ProductHandler
-            Add("<div class=""Product""><h1>{0}</h1><div class=""ArtNo"">{1}</div><div class=""Manufacturer"">{2}</div><div id=""productGallery""><img src=""{3}"" alt="""" /></div>",
+            Add("<div class=""Product""><h1 class=""ProductName"">{0}</h1><div class=""ArtNo""><span class=""lblArtNo"">{1}</span></div><div class=""Manufacturer"">{2}</div><div id=""productGallery""><img src=""{3}"" alt="""" /></div><div class=""Price piPrice"">",
                 HttpUtility.HtmlEncode(h.Name), h.ArtNo, HttpUtility.HtmlEncode(h.Manufacturer), h.ImageMain())
-            Controls.Add(h.DescriptionShort)
-            Add("<div class=""Price"">{0}</div><div class=""PriceOld"">{1}</div><div class=""Discount"">{2}</div>", h.PriceWithCurrencySign, h.PriceOldWithCurrencySign, h.DiscountPercentString)
+            Controls.Add(h.PriceControl)
+            Add("</div><div class=""piAvailability"">")
             Controls.Add(h.Availability)
+            Add("</div>")
             Controls.Add(h.Attribute)
             Controls.Add(h.ProductAlternative)
             If h.AvailableForPurchase AndAlso Not h.OnlyShow Then
-                Add("<script type=""text/javascript"">{0}</script><a class=""BuyButton"" href=""javascript:AddToCart({1},1,'')"">+</a>", h.AttributeJavascript, h.ProductId)
+                Add("<script type=""text/javascript"">{0}</script><div class=""piBuy""><a class=""BuyButton"" href=""javascript:AddToCart({1},1,'')"">+</a></div>", h.AttributeJavascript, h.ProductId)
             End If
             For Each c In {h.ExtraFieldsControl, h.ProductDescription, h.CategoryLinksControl, h.Review(True), h.AskUsControl,
                            h.InterestNotificationControl, h.WishlistControl, h.ShareControl, h.OthersHavePurchased, h.WeRecommend, h.Extradiv7}

@@ -60,6 +60,10 @@ Public Class CatalogueTests
         Dim filtered = Request(url & "?filter=" & Uri.EscapeDataString("a=|m=Bx" & c)).Body
         Assert.Contains(a, filtered)
         Assert.DoesNotContain(b, filtered)
+        Sql(SiteDb, "UPDATE tbl_Webshop_Category SET ListType = 1 WHERE id = @p0", CInt(Id(url)))
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Image (Product, Image) SELECT id, @p1 FROM tbl_Webshop_Products WHERE ArtNo = @p0", "A" & a, a & ".jpg")
+        Changed("DataTypes.Webshop.Category", "DataTypes.Webshop.ProductImage")
+        Assert.Contains("<img src=""/files/webshop/products/" & a & ".jpg_tn.jpg""", Request(url & "?sort=10&page=2").Body)
     End Sub
 
     <Fact>
@@ -72,13 +76,19 @@ Public Class CatalogueTests
     End Sub
 
     <Fact>
-    Public Sub ProductPage_ShowsNamePriceAndCategoryLink()
+    Public Sub ProductPage_ShowsNamePriceTiersAndCategoryLink()
         Dim c = Unique("cat"), p = {Unique("prod"), 80, "M"}
         Dim cat = AddCategory(c, 10, p)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Price_Stafflade (ProductId, ProductsNo, Price) VALUES (@p0, 10, 70)", CInt(Id(p(0))))
+        Changed("DataTypes.Webshop.ProductPriceStafflade")
         Dim r = Request(p(0))
         Assert.Equal(200, r.Status)
-        Assert.Contains("<h1>" & p(0).Split("/"c)(4).Split("-"c)(0) & "</h1>", r.Body)
-        Assert.Contains("80 kr", r.Body)
+        ' the class names the variant script (ProductHandler.ProductAlternative) fills
+        Assert.Contains("<h1 class=""ProductName"">" & p(0).Split("/"c)(4).Split("-"c)(0) & "</h1>", r.Body)
+        Assert.Contains("<span class=""lblArtNo"">", r.Body)
+        Assert.Matches("<div class=""Price piPrice""><div id=""PriceMain"">.*?<span class=""PriceMain""><span class=""Price(In|Ex)clVAT""><span class=""PriceText"">80 kr</span>", r.Body)
+        Assert.Contains("class=""price-tier-row"">10, 70 kr", r.Body)
+        Assert.Contains("<div class=""piAvailability"">", r.Body)
         Assert.Contains("href=""" & cat & """", r.Body)
     End Sub
 
@@ -121,6 +131,15 @@ Public Class CatalogueTests
         Assert.Contains("<option selected=""selected"">Sm" & a, body)
         Assert.Contains(a & "-pid", body)
         Assert.DoesNotContain(b & "-pid", body)
+        Dim e = Sql(SiteDb, "INSERT INTO tbl_Webshop_Category_Extrafields (SearchType) VALUES (1) RETURNING id")
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Category_Extrafields_Text (ExtrafieldsId, LanguageId, Text) VALUES (@p0, 6, @p1)", e, "F" & a)
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Extrafields (ProductId, ExtrafieldsId, LanguageId, Text) SELECT id, @p0, 6, CASE WHEN ArtNo = @p1 THEN 'Gloss' ELSE 'Matt' END FROM tbl_Webshop_Products WHERE ArtNo IN (@p1, @p2)", e, "A" & a, "A" & b)
+        Changed("DataTypes.Webshop.Category.Extrafields", "DataTypes.Webshop.Category.Extrafields.ExtrafieldsText", "DataTypes.Webshop.Product.Extrafields")
+        ' what SearchForm01's PerformSearch sends for the extra-field select
+        body = Request("/en/shop/search-product.htm?extf=" & Uri.EscapeDataString("extf-" & e & "=Gloss")).Body
+        Assert.Contains("class=""extf-" & e & """", body)
+        Assert.Contains(a & "-pid", body)
+        Assert.DoesNotContain(b & "-pid", body)
     End Sub
 
     <Fact>
@@ -151,7 +170,7 @@ Public Class CatalogueTests
         Assert.Equal(302, r.Status)
         Assert.Contains("<option selected=""selected"">EUR</option>", Request(page, Cookies:=jar).Body)
         ' stubs/Ecb/rates.txt: 11 SEK to the euro
-        Assert.Contains("10", System.Text.RegularExpressions.Regex.Match(Request(p(0), Cookies:=jar).Body, "class=""Price"">[^<]*").Value)
+        Assert.Contains("10", System.Text.RegularExpressions.Regex.Match(Request(p(0), Cookies:=jar).Body, "class=""PriceMain"">.*?class=""PriceText"">[^<]*").Value)
     End Sub
 
     <Fact>

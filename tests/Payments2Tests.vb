@@ -126,6 +126,15 @@ Public Class Payments2Tests
         Dim xml = Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body
         Assert.Contains("<pco2 p=""load"">", xml)
         Dim pay = Iframe(WebUtility.HtmlDecode(xml))
+        Dim rows = Function()
+                       Using w As New WebClient
+                           w.Headers("Authorization") = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("90006:3f8c1e52-7d4a-4b9e-a1c6-5e2d9b0f7a31"))
+                           Return Newtonsoft.Json.Linq.JObject.Parse(w.DownloadString(pay.Replace("/pay/", "/checkouts/")))("order")("items").Count()
+                       End Using
+                   End Function
+        Dim loaded = rows()
+        Assert.Contains("<pco2 p=""update"">", Request(Shop & "payson-co2.system.xml", "x=1", Cookies:=jar).Body)
+        Assert.Equal(loaded, rows())
         Dim r = PayAt(pay, pay.Substring(pay.LastIndexOf("/"c) + 1), "firstName=Ann&lastName=Berg&street=Street+1&postalCode=12345&city=Town&countryCode=SE&email=" & mail)
         Assert.Contains("step=finished&og=" & CartTests.CartGuid(jar), r.Location)
         Assert.Equal("16 1 201", OrderRow(jar))

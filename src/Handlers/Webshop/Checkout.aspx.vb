@@ -422,7 +422,7 @@ Partial Public Class CheckOutHandler
                             stp = 430
                             Dim nItms As List(Of PaysonIntegrationCO2.Models.Item) = New CheckOutHandler.PaysonCheckout2(CO).OrderToItems()
                             stp = 440
-                            Dim aItms As List(Of PaysonIntegrationCO2.Models.Item) = cItms.FindAll(Function(x) Not nItms.Exists(Function(y) y.Reference = x.Reference))
+                            Dim aItms As List(Of PaysonIntegrationCO2.Models.Item) = nItms.FindAll(Function(x) Not cItms.Exists(Function(y) y.Reference = x.Reference))
                             stp = 450
                             ' Matching between the stored checkout items and the fresh order items
                             ' is done only by Reference, so each item's Reference has to be unique
@@ -432,7 +432,7 @@ Partial Public Class CheckOutHandler
                             ' Drops checkout rows whose Reference no longer exists in the order.
                             cItms.RemoveAll(Function(x) Not nItms.Exists(Function(y) y.Reference = x.Reference))
                             stp = 470
-                            cItms.AddRange(bItms)
+                            cItms.AddRange(aItms)
                             stp = 480
                             ' After the removal above, every remaining row has a Reference in
                             ' nItms, so Find returns a match. When references repeat, the first

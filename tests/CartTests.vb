@@ -159,13 +159,14 @@ Public Class CartTests
         Assert.True(CInt(Sql(SiteDb, "SELECT Points FROM tbl_Webshop_Bonus_Member WHERE LoginGUID = @p0", member.Guid)) < 1500)
     End Sub
 
-    ''' <summary>Rules: the review prices the cart without VAT plus freight and invoice fee without VAT; a percent campaign code takes its share off; free freight from 1000.</summary>
+    ''' <summary>Rules: the review prices the cart without VAT plus freight and invoice fee without VAT; a percent campaign code takes its share off; free freight from 1000, the hint (text 317) saying how much is left.</summary>
     <Fact>
     Public Sub Rules_TotalsFreightFeeCampaignAndFreeFreight()
         Dim jar = FilledCheckout(Unique("ru"), 100, 2)
         Dim r = Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
         ' 200 + 49 / 1.25 + 20 / 1.25
         Assert.Contains("<span>Total</span> <span class=""PriceExclVAT""><span class=""PriceText"">255,2 kr", r.Body)
+        Assert.Contains("CheckOutPrices"">" & CStr(Sql(AdminDb, "SELECT English FROM tbl_Texts_Standard WHERE id = 317")).Replace("%%AMOUNT%%", "800 kr"), Request(Shop & "check-out.htm", Cookies:=jar).Body)
         Dim code = Unique("C")
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Campain (Name, Code, Discount, Type, DateStart) VALUES (@p0, @p0, 10, 0, '2000-01-01')", code)
         Changed("DataTypes.Webshop.Campain")

@@ -245,7 +245,7 @@ Namespace Handlers.Webshop
                     If tPricePayment > 0 Then
                         ' Payment names containing "klarna" in any case get standard text 331 as
                         ' title instead of their own name.
-                        tControl.GetType.GetProperty("PricePaymentTitle").SetValue(tControl, If(tPricepaymentName.ToLower.IndexOf("klarna") >= 0, tTextsStandard.Text(Standard.Checkout, 331), tPricepaymentName), Nothing)
+                        tControl.GetType.GetProperty("PricePaymentTitle").SetValue(tControl, If(tPricepaymentName.ToLower.IndexOf("klarna") >= 0, tTextsStandard.Text(0, 331), tPricepaymentName), Nothing)
                         tControl.GetType.GetProperty("PricePayment").SetValue(tControl, tProduct.PriceDisplay(If(tpPayment IsNot Nothing, tpPayment.PriceNoVat, 0), If(tpPayment IsNot Nothing, tpPayment.PriceVatOnly, 0), True, "PriceInclVAT", "PriceExclVAT"), Nothing)
                     Else
                         tControl.GetType.GetProperty("PricePaymentTitle").SetValue(tControl, "", Nothing)
@@ -270,7 +270,7 @@ Namespace Handlers.Webshop
                     tlastStep = 550
                     ' %%AMOUNT%% is replaced with the formatted amount left until free delivery.
                     ' The message is only shown when that amount is above zero.
-                    tControl.GetType.GetProperty("InfoShoppingcart").SetValue(tControl, If(tDeliveryInfo > 0, tTextsStandard.Text(Standard.Checkout, 317).Replace("%%AMOUNT%%", tProduct.CurrencyCalculate(tDeliveryInfo, "", -1)), ""), Nothing)
+                    tControl.GetType.GetProperty("InfoShoppingcart").SetValue(tControl, If(tDeliveryInfo > 0, tTextsStandard.Text(0, 317).Replace("%%AMOUNT%%", tProduct.CurrencyCalculate(tDeliveryInfo, "", -1)), ""), Nothing)
 
                     'Deliveryaddress
                     tlastStep = 600

@@ -53,7 +53,9 @@ Public Class BookingTests
 
     ''' <summary>A one-off event at Day 10:00 with 5 places; returns schema and service ids.</summary>
     Shared Function AddEvent(Name As String) As Integer()
-        Dim service = Id("INSERT INTO tbl_Booking_Place_Service (CategoryId, Time, Addons, Price, BookMin, BookMax, CancelMin, Active) VALUES (0, 90, '', 200, 0, 0, 60, true)")
+        Dim cat = Id("INSERT INTO tbl_Booking_Category (Type, Sort, Active) VALUES (3, 0, true)")
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Category_Texts (CategoryId, LanguageId, Name, Description) VALUES (@p0, 6, @p1, '')", cat, Name)
+        Dim service = Id("INSERT INTO tbl_Booking_Place_Service (CategoryId, Time, Addons, Price, BookMin, BookMax, CancelMin, Active) VALUES (@p0, 90, '', 200, 0, 0, 60, true)", cat)
         Sql(SiteDb, "INSERT INTO tbl_Booking_Place_Service_Texts (ServiceId, LanguageId, Name, Description) VALUES (@p0, 6, @p1, '')", service, Name)
         Dim schema = Id("INSERT INTO tbl_Booking_Place_Schema (ServiceId, Places, Mail, TimeFrom, TimeTo, WeekDay, Active) VALUES (@p0, 5, '', @p1, @p2, -1, true)",
                         service, Day.AddHours(10), Day.AddHours(11.5))
@@ -133,6 +135,7 @@ Public Class BookingTests
         Dim name = Unique("course"), mail = name & "@customer.example.com"
         Dim ids = AddEvent(name)
         Dim url = AddBookingPage("bookingplace")
+        Assert.Contains(name, Request(url).Body)
         Dim feed = Request("/en/place.cal?lang=6&s=" & ids(1) & "&d=" & Day.ToString("yyyy-MM-dd")).Body
         Assert.Contains("<id>" & ids(0) & "</id>", feed)
         Assert.Contains("<places>5</places>", feed)

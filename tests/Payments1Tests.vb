@@ -143,7 +143,8 @@ Public Class Payments1Tests
         Dim obj = BookingTests.AddObject(name)
         Dim url = BookingTests.AddBookingPage("bookingobject")
         Dim checkout = Request(url & BookingTests.ObjectQuery(obj, "obook")).Body
-        Dim fields = BookingTests.Customer(mail) : fields("Payment") = "7"
+        ' Clicking the choice: the page's onclick copies the radio button's value, the first one written, into the hidden field.
+        Dim fields = BookingTests.Customer(mail) : fields("Payment") = Regex.Match(checkout, "optPaymentTypeItems"" value=""([^""]*)""").Groups(1).Value
         Dim start = BookingTests.PostBack(url & BookingTests.ObjectQuery(obj, "obook"), checkout, "Book", fields)
         Assert.Contains("/obstartdibs.system.htm?", start.Location)
         Dim window = Request(start.Location.Substring(start.Location.IndexOf("/obstartdibs"))).Body

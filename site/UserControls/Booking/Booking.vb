@@ -110,7 +110,10 @@ Namespace BookingControls
         End Property
         Protected ReadOnly Property PaymentId As Integer
             Get
-                Return If(IsNumeric(Payment.Value), CInt(Payment.Value), 0)
+                ' Mono writes a payment RadioButton's own id as its first value, so a browser sends that id.
+                Dim Chosen = TryCast(FindControl(Payment.Value), RadioButton)
+                Dim Value = If(Chosen Is Nothing, Payment.Value, Chosen.Attributes("value"))
+                Return If(IsNumeric(Value), CInt(Value), 0)
             End Get
         End Property
 

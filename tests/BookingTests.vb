@@ -12,11 +12,12 @@ Public Class BookingTests
         "DataTypes.Booking.Person.Schema", "DataTypes.Booking.Person.Schema.Worktime", "DataTypes.Booking.Person.Service", "DataTypes.Booking.Person.Service.Texts",
         "DataTypes.Booking.Place.Schema", "DataTypes.Booking.Place.Service", "DataTypes.Booking.Place.Service.Texts"}
 
-    ''' <summary>Switches on the three booking functions, SEK and Sweden in the one settings row (only ever adding).</summary>
+    ''' <summary>Switches on the three booking functions, SEK and Sweden in the one settings row (only ever adding); prices stored with VAT, as the class has it.</summary>
     Shared Sub New()
         Sql(SiteDb, "INSERT INTO tbl_Booking_Settings (FunctionsAllowed, Currency_Standard, AllowedContinents) SELECT '1;2;3', 'SEK', '0' WHERE NOT EXISTS (SELECT 1 FROM tbl_Booking_Settings)")
         Sql(SiteDb, "UPDATE tbl_Booking_Settings SET Currency_Standard = 'SEK' WHERE Currency_Standard = ''")
         Sql(SiteDb, "UPDATE tbl_Booking_Settings SET AllowedContinents = '0' WHERE AllowedContinents = ''")
+        Sql(SiteDb, "UPDATE tbl_Booking_Settings SET PriceIncludeVAT_DB = true WHERE NOT PriceIncludeVAT_DB")
         For Each f In {"1", "2", "3"}
             Sql(SiteDb, "UPDATE tbl_Booking_Settings SET FunctionsAllowed = FunctionsAllowed || CASE WHEN FunctionsAllowed = '' THEN '' ELSE ';' END || @p0 WHERE ';' || FunctionsAllowed || ';' NOT LIKE '%;' || @p0 || ';%'", f)
         Next
@@ -103,7 +104,7 @@ Public Class BookingTests
         Assert.Contains(name, Request(url).Body)
         Dim found = Request(url & ObjectQuery(obj, "otime")).Body
         Assert.Contains("<h2>" & name & "</h2>", found)
-        Assert.Contains("<price>250 kr</price>", Request("/en/objectprice.cal", "start=" & Day.ToString("yyyy-MM-dd") & " 10:00&end=" & Day.ToString("yyyy-MM-dd") & " 12:00&objectid=" & obj(0) & "&addons=&language=6").Body)
+        Assert.Contains("<price>200 kr</price>", Request("/en/objectprice.cal", "start=" & Day.ToString("yyyy-MM-dd") & " 10:00&end=" & Day.ToString("yyyy-MM-dd") & " 12:00&objectid=" & obj(0) & "&addons=&language=6").Body)
         Dim checkout = Request(url & ObjectQuery(obj, "obook")).Body
         Dim done = PostBack(url & ObjectQuery(obj, "obook"), checkout, "Book", Customer(mail)).Body
         Assert.Contains("Booking confirmed", done)
@@ -180,8 +181,8 @@ Public Class BookingTests
         Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Addon (ObjectId, AddonId, PriceType) VALUES (@p0, @p1, 0)", obj(0), addon)
         Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Price (ObjectId, TypeId, Price, CountFrom, CountTo, UseDateLimits, DateLimitStart, DateLimitEnd) VALUES (@p0, 2, 500, 1, 0, false, '2000-01-01', '2000-01-01')", obj(0))
         Changed(Caches)
-        Assert.Contains("<price>300 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(12), addon.ToString))
-        Assert.Contains("<price>875 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(36)))
+        Assert.Contains("<price>240 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(12), addon.ToString))
+        Assert.Contains("<price>700 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(36)))
     End Sub
 
     <Fact>

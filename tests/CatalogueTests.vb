@@ -7,7 +7,7 @@ Public Class CatalogueTests
     Shared Sub New()
         Dim Add = "UPDATE {0} SET FunctionsAllowed = CONCAT(FunctionsAllowed, CASE WHEN FunctionsAllowed = '' THEN '' ELSE ';' END, CAST(@p0 AS varchar(9))) WHERE CONCAT(';', FunctionsAllowed, ';') NOT LIKE CONCAT('%;', CAST(@p0 AS varchar(9)), ';%')"
         Sql(AdminDb, String.Format(Add, "tbl_Company_Page_Settings"), "1")
-        Sql(SiteDb, "INSERT INTO tbl_Webshop_Settings (ProductShow) SELECT 1 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_Settings)")
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Settings (ProductShow, PriceIncludeVAT_DB) SELECT 1, false WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_Settings)")
         For Each f In {"2", "3", "6", "9", "10", "12", "19"}
             Sql(SiteDb, String.Format(Add, "tbl_Webshop_Settings"), f)
         Next

@@ -148,6 +148,7 @@ Public Class Payments1Tests
         Dim start = BookingTests.PostBack(url & BookingTests.ObjectQuery(obj, "obook"), checkout, "Book", fields)
         Assert.Contains("/obstartdibs.system.htm?", start.Location)
         Dim window = Request(start.Location.Substring(start.Location.IndexOf("/obstartdibs"))).Body
+        Assert.Equal(Regex.Match(checkout, "class=""BookingPrice"">(\d+) kr").Groups(1).Value & "00", Field(window, "amount"))
         Dim orderId = Field(window, "orderid")
         Approve(orderId)
         Dim accepted = SubmitForm(window)

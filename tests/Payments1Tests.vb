@@ -143,10 +143,12 @@ Public Class Payments1Tests
         Dim obj = BookingTests.AddObject(name)
         Dim url = BookingTests.AddBookingPage("bookingobject")
         Dim checkout = Request(url & BookingTests.ObjectQuery(obj, "obook")).Body
-        Dim fields = BookingTests.Customer(mail) : fields("Payment") = "7"
+        ' Clicking the choice: the page's onclick copies the radio button's value, the first one written, into the hidden field.
+        Dim fields = BookingTests.Customer(mail) : fields("Payment") = Regex.Match(checkout, "optPaymentTypeItems"" value=""([^""]*)""").Groups(1).Value
         Dim start = BookingTests.PostBack(url & BookingTests.ObjectQuery(obj, "obook"), checkout, "Book", fields)
         Assert.Contains("/obstartdibs.system.htm?", start.Location)
         Dim window = Request(start.Location.Substring(start.Location.IndexOf("/obstartdibs"))).Body
+        Assert.Equal(Regex.Match(checkout, "class=""BookingPrice"">(\d+) kr").Groups(1).Value & "00", Field(window, "amount"))
         Dim orderId = Field(window, "orderid")
         Approve(orderId)
         Dim accepted = SubmitForm(window)

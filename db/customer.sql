@@ -1570,23 +1570,32 @@ BEGIN
   return_value := 0;
 END $$;
 
--- Cart rows of the order: RowPrice/RowVat from PriceOut (with VAT) x Amount at the product VAT or overridevat.
+-- Cart rows of the order: RowPrice/RowVat from PriceOut x Amount at the product VAT or overridevat. PriceOut is in the
+-- convention the shop stores its prices in: with VAT when the settings' PriceIncludeVAT_DB is set, else without.
 -- CampainDiscount: campaign Type 0 = Discount percent of the cart, 1 = Discount as amount.
+-- FreightCost and PaymentCost are with VAT, as the checkout's handlers price them: freight at the order country's VAT
+-- (tbl_Webshop_VAT) or 25 %, the payment fee at the country's VAT or none.
 -- PriceTotal + VatTotal = cart - CampainDiscount - Discount + FreightCost + PaymentCost; VatTotal = row VAT reduced
--- in proportion to the discounts.
+-- in proportion to the discounts, plus the VAT of freight and fee.
 CREATE FUNCTION spwebshop_order_temp_price_full(orderguid text DEFAULT '', overridevat integer DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
-DECLARE cart numeric; vat numeric; cd numeric := 0; t record;
+DECLARE cart numeric; vat numeric; cd numeric := 0; t record; incl boolean; cv integer;
 BEGIN
-  UPDATE tbl_Webshop_ShoppingCart c SET RowPrice = round(c.PriceOut * c.Amount * 100 / (100 + coalesce(overridevat, webshop_product_vat(c.ProductId))), 4),
-    RowVat = c.PriceOut * c.Amount - round(c.PriceOut * c.Amount * 100 / (100 + coalesce(overridevat, webshop_product_vat(c.ProductId))), 4)
-  WHERE c.GUID = orderguid::citext;
+  SELECT s.PriceIncludeVAT_DB INTO incl FROM tbl_Webshop_Settings s LIMIT 1;
+  UPDATE tbl_Webshop_ShoppingCart c SET
+    RowPrice = CASE WHEN coalesce(incl, true) THEN round(c.PriceOut * c.Amount * 100 / (100 + x.v), 4) ELSE c.PriceOut * c.Amount END,
+    RowVat = CASE WHEN coalesce(incl, true) THEN c.PriceOut * c.Amount - round(c.PriceOut * c.Amount * 100 / (100 + x.v), 4)
+      ELSE round(c.PriceOut * c.Amount * x.v / 100, 4) END
+  FROM (SELECT r.id, coalesce(overridevat, webshop_product_vat(r.ProductId)) AS v FROM tbl_Webshop_ShoppingCart r WHERE r.GUID = orderguid::citext) x
+  WHERE c.id = x.id;
   SELECT coalesce(sum(c.RowPrice + c.RowVat), 0), coalesce(sum(c.RowVat), 0) INTO cart, vat FROM tbl_Webshop_ShoppingCart c WHERE c.GUID = orderguid::citext;
   SELECT * INTO t FROM tbl_Webshop_Order_Temp o WHERE o.OrderGuid = orderguid::citext;
   IF NOT FOUND THEN RETURN; END IF;
   SELECT CASE WHEN k.Type = 0 THEN round(cart * k.Discount / 100, 4) ELSE k.Discount END INTO cd FROM tbl_Webshop_Campain k WHERE k.id = t.Campain AND t.Campain > 0;
   cd := coalesce(cd, 0);
   IF cart > 0 THEN vat := round(vat * greatest(cart - cd - t.Discount, 0) / cart, 4); END IF;
+  SELECT v.VAT INTO cv FROM tbl_Webshop_VAT v WHERE v.Country = t.Country;
+  vat := vat + round(t.FreightCost * coalesce(cv, 25) / (100 + coalesce(cv, 25)), 4) + round(t.PaymentCost * coalesce(cv, 0) / (100 + coalesce(cv, 0)), 4);
   UPDATE tbl_Webshop_Order_Temp o SET CampainDiscount = cd, VatTotal = vat,
     PriceTotal = cart - cd - t.Discount + t.FreightCost + t.PaymentCost - vat
   WHERE o.OrderGuid = orderguid::citext;

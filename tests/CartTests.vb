@@ -178,4 +178,28 @@ Public Class CartTests
         r = Request(Shop & "check-out.htm", Cookies:=jar)
         Assert.DoesNotContain("<span>Freight</span>", r.Body)
     End Sub
+    ''' <summary>Rule: a placed order saves, as PriceTotal + VatTotal and in its mail, the review's total with VAT, whether the shop stores its prices with VAT or without.</summary>
+    <Fact>
+    Public Sub Rules_OrderTotalFollowsTheStoredVat()
+        Dim original = Sql(SiteDb, "SELECT PriceIncludeVAT_DB FROM tbl_Webshop_Settings")
+        Try
+            For Each stored In {False, True}
+                Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET PriceIncludeVAT_DB = @p0", stored)
+                Changed("DataTypes.Webshop.Settings")
+                Dim name = Unique("vat"), mail = name & "@example.com"
+                Dim jar = FilledCheckout(name, 100, 2, mail)
+                Dim review = Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar).Body
+                Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar)
+                ' 2 x 100 stored without VAT (250 with it) or with it (160 without), freight 49 (39,2 + 9,8 VAT) and invoice fee 16
+                Dim net = If(stored, 215.2D, 255.2D), total = If(stored, 265D, 315D)
+                Assert.Contains("<span>Total</span> <span class=""PriceExclVAT""><span class=""PriceText"">" & net.ToString(New Globalization.CultureInfo("sv-SE")) & " kr", review)
+                Assert.Equal(net, CDec(Sql(SiteDb, "SELECT PriceTotal FROM tbl_Webshop_Order WHERE OrderGuid = @p0", CartGuid(jar))))
+                Assert.Equal(total, CDec(Sql(SiteDb, "SELECT PriceTotal + VatTotal FROM tbl_Webshop_Order WHERE OrderGuid = @p0", CartGuid(jar))))
+                Assert.Contains("<td>" & total & ",00 kr</td>", CatalogueTests.MailWith(mail))
+            Next
+        Finally
+            Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET PriceIncludeVAT_DB = @p0", original)
+            Changed("DataTypes.Webshop.Settings")
+        End Try
+    End Sub
 End Class

@@ -35,7 +35,7 @@ Public Class CatalogueTests
     End Function
 
     ''' <summary>The decoded body of the one sent mail that contains Text.</summary>
-    Private Shared Function MailWith(Text As String) As String
+    Friend Shared Function MailWith(Text As String) As String
         For Each f In Directory.GetFiles(MailFolder, "*.eml")
             Dim raw = File.ReadAllText(f)
             Dim body = raw.Substring(raw.IndexOf(vbCrLf & vbCrLf) + 4).Trim

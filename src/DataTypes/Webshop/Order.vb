@@ -810,6 +810,7 @@ Namespace DataTypes.Webshop
 			Get
 				Try
 					If HttpContext.Current.Cache("DataTypes.Webshop.Order.Temp") Is Nothing Then
+						Dim tGeneration As Integer = TempGeneration
 						Call tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
 						tData.objConn.Open()
 						Dim strSQL = "SELECT OrderGuid, OrderNo, TempDate, IP, " &
@@ -870,7 +871,11 @@ Namespace DataTypes.Webshop
 							End With
 							ReturnList.Add(tClass)
 						Next
-						Call HttpContext.Current.Cache.Insert("DataTypes.Webshop.Order.Temp", ReturnList, Nothing, Caching.Cache.NoAbsoluteExpiration, New TimeSpan(0, 10, 0))
+						' A list read before a temp order was saved is not cached: it may hold the old copy.
+						SyncLock TempLock
+							If tGeneration = TempGeneration Then HttpContext.Current.Cache.Insert("DataTypes.Webshop.Order.Temp", ReturnList, Nothing, Caching.Cache.NoAbsoluteExpiration, New TimeSpan(0, 10, 0))
+						End SyncLock
+						Return ReturnList
 					End If
 					Return HttpContext.Current.Cache("DataTypes.Webshop.Order.Temp")
 				Catch ex As Exception
@@ -952,19 +957,30 @@ Namespace DataTypes.Webshop
 				tData.objConn.Close()
 				' Output parameter values stay readable after the connection is closed.
 				_OrderNo = objCommand.Parameters("@OrderNo").Value
-				HttpContext.Current.Cache.Remove("DataTypes.Webshop.Order.Temp")
+				TempDropCache()
 			Catch ex As Exception
 				Throw New Exception("Unable to save data to database (DataTypes.Webshop.Order.SaveTemp) " & ex.Message, ex)
 			Finally
 				tData.objConn.Close()
 			End Try
 		End Sub
+		Private Shared TempGeneration As Integer = 0
+		Private Shared ReadOnly TempLock As New Object
+		''' <summary>
+		''' Drops the cached temp-order list; a list being read from the database meanwhile is not cached.
+		''' </summary>
+		Private Shared Sub TempDropCache()
+			SyncLock TempLock
+				TempGeneration += 1
+				HttpContext.Current.Cache.Remove("DataTypes.Webshop.Order.Temp")
+			End SyncLock
+		End Sub
 		''' <summary>
 		''' The temp order cache and the shopping cart cache are dropped together, because the
 		''' pending lines in TempOrderDetailList are cart rows with the same guid.
 		''' </summary>
 		Protected Friend Sub TempClearCache()
-			HttpContext.Current.Cache.Remove("DataTypes.Webshop.Order.Temp")
+			TempDropCache()
 			Dim DataShoppingCart As New ShoppingCart
 			DataShoppingCart.ClearCache()
 		End Sub

@@ -13,29 +13,29 @@ INSERT INTO tbl_Continent_Country (id, Country, Active, EU, CountryCode, Contine
 INSERT INTO tbl_Currency (Short, Name, Land, CurrencySign, SignIsPrefix, ISO4217Number) VALUES
 ('SEK', 'Swedish krona', 'Sweden', 'kr', false, 752), ('EUR', 'Euro', 'European Union', '€', true, 978);
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
-(8, 'Text 8'),
-(9, 'Text 9'),
+(8, 'Art. no'),
+(9, 'Name'),
 (10, 'Price'),
-(11, 'Text 11'),
-(12, 'Text 12'),
-(21, 'Text 21'),
-(22, 'Text 22'),
-(31, 'Text 31'),
-(34, 'Text general 34'),
-(35, 'Text 35'),
-(36, 'Text general 36'),
-(67, 'Text 67'),
-(68, 'Text 68'),
-(69, 'Text 69'),
-(70, 'Text 70'),
-(71, 'Text 71'),
-(72, 'Text 72'),
-(73, 'Text 73'),
-(74, 'Text 74'),
-(95, 'Text 95'),
-(96, 'Text 96'),
-(97, 'Text 97'),
-(98, 'Text 98'),
+(11, 'Rating'),
+(12, 'Default'),
+(21, 'Question about a product'),
+(22, 'A customer has a question about this product:'),
+(31, 'Back in stock request'),
+(34, 'Tell a friend about'),
+(35, 'Please tell me when this product is back in stock:'),
+(36, 'Have a look at'),
+(67, 'In stock'),
+(68, 'Out of stock'),
+(69, 'Available to order'),
+(70, 'Delivery in 1-3 days'),
+(71, 'Delivery in 2-4 days'),
+(72, 'Delivery in 7 days'),
+(73, 'Advance booking'),
+(74, 'Discontinued'),
+(95, 'Others who bought'),
+(96, 'Also bought'),
+(97, 'We recommend'),
+(98, 'Availability:'),
 (103, 'User name'),
 (104, 'Company'),
 (105, 'Org no'),
@@ -50,16 +50,16 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (129, 'Paid'),
 (131, 'Notpaid'),
 (138, 'Comment'),
-(147, 'Klarna lang 147'),
+(147, 'Shipping'),
 (162, 'Permalink'),
 (165, 'Latest posts'),
 (167, 'Categories'),
 (191, 'Mobile phone'),
-(204, 'Klarna lang 204'),
-(205, 'Klarna lang 205'),
-(206, 'Klarna lang 206'),
-(215, 'Text 215'),
-(217, 'Text 217'),
+(204, 'Account'),
+(205, 'Interest'),
+(206, '%%PRICE%%/month'),
+(215, 'Bonus points used:'),
+(217, 'Back in stock:'),
 (226, 'At'),
 (256, 'Time'),
 (264, 'Service'),
@@ -68,12 +68,12 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (268, 'Book confirmation header'),
 (269, 'Book cancel header'),
 (273, 'Book cancel message'),
-(287, 'Text 287 webshop'),
-(288, 'Text 288 webshop'),
-(318, 'Text 318'),
-(329, 'Text 329'),
-(330, 'Text 330'),
-(331, 'Klarna lang 331'),
+(287, 'Terms and conditions for paying by invoice.'),
+(288, 'Terms and conditions for part payment.'),
+(318, 'Description'),
+(329, 'Sort by'),
+(330, 'Out of stock until further notice'),
+(331, 'Invoice fee'),
 (1001, 'Account catalog'),
 (1002, 'Activity category'),
 (1003, 'Activity start date'),
@@ -221,17 +221,17 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (3003, 'Cookie info link read about cookies'),
 (3004, 'Cookie info text'),
 (3005, 'Cookie info text klarna'),
-(3006, 'W terms and conditions');
+(3006, 'Terms and conditions');
 -- The ids the booking handlers write as literals.
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (251, 'Hide information'), (252, 'Show information'), (253, 'Search times'), (254, 'Minutes'), (258, 'Addons'),
 (262, 'Book'), (270, 'The time to cancel the booking has passed.'), (271, 'Please call'), (275, 'Previous'), (276, 'Next'),
 (277, 'Places'), (281, 'Object'), (322, 'Free places');
 -- Webshop texts the cart and checkout code names by number.
-INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Text webshop 13'), (14, 'Text webshop 14'), (15, 'Text webshop 15'), (16, 'Text webshop 16'), (17, 'Text webshop 17'), (55, 'Text webshop 55'), (62, 'Text webshop 62'), (63, 'Text webshop 63'), (146, 'Text webshop 146'), (218, 'Text webshop 218'), (219, 'Text webshop 219'), (296, 'Text webshop 296'), (301, 'Text webshop 301'), (302, 'Text webshop 302'), (306, 'Text webshop 306'), (309, 'Text webshop 309'), (310, 'Text webshop 310'), (314, 'Text webshop 314'), (317, 'Text webshop 317'), (365, 'Text webshop 365'), (369, 'Text webshop 369'), (370, 'Text webshop 370'), (152, 'Text webshop 152'), (216, 'Text webshop 216') ON CONFLICT (id) DO NOTHING;
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (13, 'Shopping cart'), (14, 'Your shopping cart is empty'), (15, 'Check out'), (16, 'Total'), (17, 'Products'), (55, 'Log in with your customer account to shop.'), (62, 'incl. VAT'), (63, 'excl. VAT'), (146, 'Not enough in stock for the chosen quantity.'), (218, 'Sold in packs of'), (219, 'The quantity must be a whole number of packs.'), (296, 'The product was added to your shopping cart'), (301, 'Interest'), (302, '%%PRICE%%/month'), (306, 'The quantity is below the minimum order.'), (309, 'months'), (310, 'Pay in one payment'), (314, 'Other payment plan'), (317, '%%AMOUNT%% left to free shipping'), (365, 'Payment fee'), (369, 'Remove'), (370, 'Continue shopping'), (152, 'You will receive our newsletter.'), (216, 'Thank you for your order!'), (137, 'Discount') ON CONFLICT (id) DO NOTHING;
 INSERT INTO tbl_Texts_Standard (id, English) VALUES
-(18, 'Text 18'), (76, 'Text 76'), (77, 'Text 77'), (246, 'Text 246'), (284, 'Text 284'), (353, 'Filter'), (360, 'Text 360');
-INSERT INTO tbl_Texts_Standard (id, English) VALUES (38, 'User name'), (39, 'Password'), (44, 'Your login'), (55, 'Text webshop 55'), (189, 'First name'), (190, 'Last name'), (323, 'New registration'), (324, 'A new member has registered.'), (325, 'A new member has registered and awaits verification.') ON CONFLICT (id) DO NOTHING;
-INSERT INTO tbl_Texts_Standard (id, English) VALUES (240, 'Write a new topic'), (245, 'This thread is locked'), (249, 'New forum post'), (250, 'A new post was written in a forum you follow:');
+(18, 'Choose'), (76, 'optional'), (77, 'required'), (246, 'Remove'), (284, 'Manufacturer'), (353, 'Filter'), (360, 'Active filters');
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (38, 'User name'), (39, 'Password'), (44, 'Your login'), (55, 'Log in with your customer account to shop.'), (189, 'First name'), (190, 'Last name'), (323, 'New registration'), (324, 'A new member has registered.'), (325, 'A new member has registered and awaits verification.') ON CONFLICT (id) DO NOTHING;
+INSERT INTO tbl_Texts_Standard (id, English) VALUES (240, 'Write a new topic'), (241, 'Write a reply'), (245, 'This thread is locked'), (249, 'New forum post'), (250, 'A new post was written in a forum you follow:');
 -- The text the Handelsbanken start and return pages name by number (their button and link).
 INSERT INTO tbl_Texts_Standard (id, English) VALUES (315, 'Continue') ON CONFLICT (id) DO NOTHING;

@@ -369,7 +369,7 @@ Namespace Handlers
                 ' strings survive. The key is matched in lower case, and the value keeps its own
                 ' case. "href" and "url" set the same field, and the later one wins.
                 If Input.ToLower.StartsWith("title=") Then
-                    Share.Title = Input.Substring("title=".Length)
+                    Share.ShareSettings.ShareTitle = Input.Substring("title=".Length)
                 ElseIf Input.ToLower.StartsWith("href=") Then
                     Share.ShareSettings.LinkURL = Input.Substring("href=".Length)
                 ElseIf Input.ToLower.StartsWith("url=") Then

@@ -884,7 +884,7 @@ Public Class Forum
                 Dim UserList As List(Of DataTypes.SiteFunctions.PasswordProtection) = New DataTypes.SiteFunctions.PasswordProtection().Users.FindAll(Function(n) n.Active = True AndAlso n.Mail.Length > 0 AndAlso n.LoginGUID <> tmpLoginGUID)
                 ' Matches subscriptions to the post's category or to the thread being replied to.
                 ' A user who holds both kinds appears twice in the join and gets two mails.
-                Dim SubscriberList As List(Of DataTypes.SiteFunctions.Forum.Subscription) = New DataTypes.SiteFunctions.Forum.Subscription().Subscriptions.FindAll(Function(n) n.CategoryId = tmpCategoryId Or n.PostId = tmpParentId)
+                Dim SubscriberList As List(Of DataTypes.SiteFunctions.Forum.Subscription) = New DataTypes.SiteFunctions.Forum.Subscription().Subscriptions.FindAll(Function(n) (n.PostId = 0 And n.CategoryId = tmpCategoryId) Or n.PostId = tmpParentId)
 
                 Dim joinUserSub = From tUsers In UserList
                                   Join tSubscribers In SubscriberList

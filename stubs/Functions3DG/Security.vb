@@ -9,7 +9,8 @@ Namespace Functions3DG
         End Sub
 
         ''' <summary>Removes markup that could run in a browser. Plain text comes back unchanged (no entity encoding).
-        ''' KeepLineBreaks turns CR/LF into &lt;br /&gt;; AllowHTML keeps tags but drops scripts, event handlers and javascript: links.</summary>
+        ''' KeepLineBreaks turns CR/LF into &lt;br /&gt;; AllowHTML keeps tags but drops scripts, event handlers and javascript: links;
+        ''' without it every tag goes but a bare &lt;br /&gt; or &lt;hr /&gt;.</summary>
         Public Shared Function SafeHTML(ByVal Text As String, Optional ByVal KeepLineBreaks As Boolean = False, Optional ByVal AllowHTML As Boolean = False) As String
             If String.IsNullOrEmpty(Text) Then Return ""
             Dim s As String = Regex.Replace(Text, "<(script|style|iframe|object|embed)\b.*?</\1\s*>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -18,7 +19,7 @@ Namespace Functions3DG
                 s = Regex.Replace(s, "\son\w+\s*=\s*(""[^""]*""|'[^']*'|[^\s>]+)", "", RegexOptions.IgnoreCase)
                 s = Regex.Replace(s, "(href|src)\s*=\s*([""']?)\s*javascript:", "$1=$2#", RegexOptions.IgnoreCase)
             Else
-                s = Regex.Replace(s, "<[a-zA-Z/!?][^>]*>?", "")
+                s = Regex.Replace(s, "<(?!(br|hr)\s*/?>)[a-zA-Z/!?][^>]*>?", "", RegexOptions.IgnoreCase)
             End If
             If KeepLineBreaks Then s = s.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, "<br />")
             Return s

@@ -76,7 +76,7 @@ Public Class SiteFunctions1Tests
     Public Sub Share_ShowsButtonsWithPageLink()
         Dim body = PageWith("|share;title=Look;href=http://x.test/p;pinterestimageurl=http://x.test/i.jpg;facebook;pinterest|")
         Assert.Contains("ShareFacebook", body)
-        Assert.Contains("pinterest.com/pin/create/button/?url=http%3a%2f%2fx.test%2fp&media=http%3a%2f%2fx.test%2fi.jpg", body)
+        Assert.Contains("pinterest.com/pin/create/button/?url=http%3a%2f%2fx.test%2fp&media=http%3a%2f%2fx.test%2fi.jpg&description=Look""", body)
     End Sub
 
     <Fact>

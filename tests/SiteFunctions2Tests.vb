@@ -172,6 +172,9 @@ Public Class SiteFunctions2Tests
         Dim body = Request(TopicUrl(name)).Body
         Assert.InRange(body.IndexOf("First words"), 0, body.IndexOf("A reply here"))
         Assert.Contains("ForumEditor", body)
+        Dim closed = Unique("f")
+        AddForum(closed, "RequireLogin = true")
+        Assert.Contains(">Write a reply</a>", Request(TopicUrl(closed)).Body)
     End Sub
 
     <Fact>
@@ -181,11 +184,16 @@ Public Class SiteFunctions2Tests
         Dim member = Guid.NewGuid.ToString
         Sql(SiteDb, "INSERT INTO tbl_Login_Users (LoginGUID, Mail, Active) VALUES (@p0, @p1, true)", member, name & "@member.test")
         Sql(SiteDb, "INSERT INTO tbl_Forum_Subscribe (CategoryId, PostId, LoginGUID) VALUES (@p0, 0, @p1)", ids(1), member)
+        Dim other = Guid.NewGuid.ToString
+        Sql(SiteDb, "INSERT INTO tbl_Login_Users (LoginGUID, Mail, Active) VALUES (@p0, @p1, true)", other, name & "@other.test")
+        Dim topic2 = Sql(SiteDb, "INSERT INTO tbl_Forum_Posts (ForumId, CategoryId, Title, Post, Active) VALUES (@p0, @p1, 'Other', 'Other words', true) RETURNING id", ids(0), ids(1))
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Subscribe (CategoryId, PostId, LoginGUID) VALUES (@p0, @p1, @p2)", ids(1), topic2, other)
         Changed("DataTypes.Users", "DataTypes.SiteFunctions.Forum.Subscription")
         Dim r = Submit(TopicUrl(name), "btnSend", "Name", "Stina", "Mail", "stina@mail.test", "Text", "My reply " & name)
         Assert.Equal(302, r.Status)
         Assert.Equal("Stina", Sql(SiteDb, "SELECT Name FROM tbl_Forum_Posts WHERE ParentId = @p0 AND Post = @p1", ids(3), "My reply " & name))
         Assert.Contains("Subject: New forum post", MailTo(name & "@member.test"))
+        Assert.Null(MailTo(name & "@other.test"))
     End Sub
 
     ''' <summary>A forum member (moderator or not) logged in; returns the cookies and the member's GUID.</summary>

@@ -14,7 +14,7 @@ Public Class ForumSettings
     End Sub
 
     Private Sub Forum_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
-        Avatar.ImageUrl = New QuasaDex.Functions.Files().Folder_ForumAvatar & Member.Avatar
+        Avatar.ImageUrl = New QuasaDex.Functions.Files().Folder_ForumAvatar.Replace("~", "") & Member.Avatar
         Avatar.Visible = Member.Avatar.Length > 0
     End Sub
 End Class

@@ -173,6 +173,7 @@ Public Class CartTests
         r = Request(Shop & "check-out.htm", Cookies:=jar)
         Assert.Contains("value=""" & code & """", r.Body)
         Assert.Contains("<span>Discount</span>", r.Body)
+        Assert.Contains("<DiscountName>Discount</DiscountName>", Request(Shop & "klarnaco-price.system.xml", Cookies:=jar).Body)
         jar = FilledCheckout(Unique("ru"), 600, 2)
         r = Request(Shop & "check-out.htm", Cookies:=jar)
         Assert.DoesNotContain("<span>Freight</span>", r.Body)

@@ -133,6 +133,30 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub ForumAvatar_IsSavedAndShown()
+        Dim user = NewUser(FromFunction:=3)
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Member (LoginGUID) VALUES (@p0)", user.Guid)
+        Sql(SiteDb, "INSERT INTO tbl_Forum_Settings (Name, Active, Avatar, AvatarWidth, AvatarHeight) VALUES (@p0, true, true, 40, 40)", user.Name)
+        Changed("DataTypes.SiteFunctions.Forum", "DataTypes.SiteFunctions.Forum.Member")
+        Dim cookies As New CookieContainer
+        Assert.Equal(302, LogIn(Account & "settings-menu.htm", user.Name, Pass, cookies).Status)
+        Dim page = Request(Account & "settings-menu.htm", Cookies:=cookies).Body
+        Using client As New Http.HttpClient(New Http.HttpClientHandler With {.CookieContainer = cookies}), form As New Http.MultipartFormDataContent
+            For Each input As Match In Regex.Matches(page, "<input[^>]*type=""hidden""[^>]*>")
+                form.Add(New Http.StringContent(WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value)), Regex.Match(input.Value, "name=""([^""]*)""").Groups(1).Value)
+            Next
+            form.Add(New Http.StringContent("Save avatar"), Regex.Match(page, "name=""([^""]*\$UploadButton)""").Groups(1).Value)
+            form.Add(New Http.ByteArrayContent(Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAIAAAACCAIAAAD91JpzAAAAEElEQVR42mM4IScHRAwQCgAfJgQRSo6NIAAAAABJRU5ErkJggg==")),
+                     Regex.Match(page, "name=""([^""]*\$AvatarFile)""").Groups(1).Value, "a.png")
+            Dim action = WebUtility.HtmlDecode(Regex.Match(page, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
+            Assert.Contains("Your avatar has been saved.", client.PostAsync(New Uri(New Uri(BaseUrl), action), form).Result.Content.ReadAsStringAsync().Result)
+        End Using
+        Dim src = Regex.Match(Request(Account & "settings-menu.htm", Cookies:=cookies).Body, "src=""(/files/avatars/[^""]+)""").Groups(1).Value
+        Assert.Equal("/files/avatars/" & Sql(SiteDb, "SELECT Avatar FROM tbl_Forum_Member WHERE LoginGUID = @p0", user.Guid).ToString, src)
+        Assert.Equal(200, Request(src).Status)
+    End Sub
+
+    <Fact>
     Public Sub MyOrders_ListsMembersOrders()
         Dim user = NewUser(FromFunction:=1)
         Dim orderNo = CLng(Date.Now.Ticks Mod 1000000000000L), orderGuid = Guid.NewGuid.ToString

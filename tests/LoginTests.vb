@@ -135,7 +135,6 @@ Public Class LoginTests
     <Fact>
     Public Sub ForumAvatar_IsSavedAndShown()
         Dim user = NewUser(FromFunction:=3)
-        Sql(SiteDb, "INSERT INTO tbl_Forum_Member (LoginGUID) VALUES (@p0)", user.Guid)
         Sql(SiteDb, "INSERT INTO tbl_Forum_Settings (Name, Active, Avatar, AvatarWidth, AvatarHeight) VALUES (@p0, true, true, 40, 40)", user.Name)
         Changed("DataTypes.SiteFunctions.Forum", "DataTypes.SiteFunctions.Forum.Member")
         Dim cookies As New CookieContainer

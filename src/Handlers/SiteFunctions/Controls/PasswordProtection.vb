@@ -374,7 +374,8 @@ Namespace Handlers.SiteFunctions.Controls
                                 SettingsBox.Controls.Add(SettingsControl)
 
                                 If LoginHandler(DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum, 0) = True Then
-                                    If MyUser.ForumData.LoginGUID.Length = 0 Then MyUser.ForumData.LoginGUID = MyUser.LoginGUID
+                                    Dim MyForumData = MyUser.ForumData
+                                    If MyForumData.LoginGUID.Length = 0 Then MyForumData.LoginGUID = MyUser.LoginGUID
                                     Dim _ForumId As Integer = 0
                                     Dim _Forums As New DataTypes.SiteFunctions.Forum : For Each UserForum In (New Forum).GetUserForum(MyUser.LoginGUID)
                                         If _Forums.ForumList.Exists(Function(n) n.ForumId = UserForum And n.Avatar) Then _ForumId = UserForum : Exit For
@@ -385,7 +386,7 @@ Namespace Handlers.SiteFunctions.Controls
                                         FroumControl = Me.LoadControl("~/UserControls/Login/User/Settings/Forum01/Forum01.ascx")
                                         FroumControl.GetType.GetProperty("LanguageId").SetValue(FroumControl, _LanguageId, Nothing)
                                         FroumControl.GetType.GetProperty("IsMobile").SetValue(FroumControl, _IsMobile, Nothing)
-                                        FroumControl.GetType.GetProperty("Member").SetValue(FroumControl, MyUser.ForumData, Nothing)
+                                        FroumControl.GetType.GetProperty("Member").SetValue(FroumControl, MyForumData, Nothing)
                                         SettingsBox.Controls.Add(FroumControl)
                                     End If
                                 End If

@@ -90,6 +90,7 @@ Public Class CatalogueTests
         Assert.Contains("class=""price-tier-row"">10, 70 kr", r.Body)
         Assert.Contains("<div class=""piAvailability"">", r.Body)
         Assert.Contains("href=""" & cat & """", r.Body)
+        Assert.Matches("var __CartProductId = " & Id(p(0)) & ",.*AddToCart\(__CartProductId,", r.Body)
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ Namespace Shop
                 Next
                 Controls.Add(h.Availability)
                 If ButtonType <> Category.tButtonType.None AndAlso ButtonType <> Category.tButtonType.MoreInfo AndAlso h.AvailableForPurchase Then
-                    Controls.Add(New LiteralControl(String.Format("<a class=""BuyButton"" href=""javascript:AddToCart({0},1,'')"">+</a>", p.ProductId)))
+                    Controls.Add(New LiteralControl(String.Format("<a class=""BuyButton"" href=""javascript:AddToCart({0},{1},'')"">+</a>", p.ProductId, h.MinOrder)))
                 End If
                 Controls.Add(New LiteralControl("</div>"))
             Next

@@ -17,7 +17,7 @@ Namespace Shop
             Controls.Add(h.Attribute)
             Controls.Add(h.ProductAlternative)
             If h.AvailableForPurchase AndAlso Not h.OnlyShow Then
-                Add("<script type=""text/javascript"">{0}</script><div class=""piBuy""><a class=""BuyButton"" href=""javascript:AddToCart({1},1,'')"">+</a></div>", h.AttributeJavascript, h.ProductId)
+                Add("<script type=""text/javascript"">var __CartProductId = {1}, __CartMinOrder = {2};function BuyProduct(){{var sReturn = '';{0}if(sReturn != 'false'){{AddToCart(__CartProductId,__CartMinOrder,sReturn);}}}}</script><div class=""piBuy""><a class=""BuyButton"" href=""javascript:BuyProduct()"">+</a></div>", h.AttributeJavascript, h.ProductId, h.MinOrder)
             End If
             For Each c In {h.ExtraFieldsControl, h.ProductDescription, h.CategoryLinksControl, h.Review(True), h.AskUsControl,
                            h.InterestNotificationControl, h.WishlistControl, h.ShareControl, h.OthersHavePurchased, h.WeRecommend, h.Extradiv7}

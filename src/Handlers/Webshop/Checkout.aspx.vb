@@ -422,17 +422,17 @@ Partial Public Class CheckOutHandler
                             stp = 430
                             Dim nItms As List(Of PaysonIntegrationCO2.Models.Item) = New CheckOutHandler.PaysonCheckout2(CO).OrderToItems()
                             stp = 440
-                            Dim aItms As List(Of PaysonIntegrationCO2.Models.Item) = nItms.FindAll(Function(x) Not cItms.Exists(Function(y) y.Reference = x.Reference))
+                            Dim aItms As List(Of PaysonIntegrationCO2.Models.Item) = cItms.FindAll(Function(x) Not nItms.Exists(Function(y) y.Reference = x.Reference))
                             stp = 450
                             ' Matching between the stored checkout items and the fresh order items
                             ' is done only by Reference, so each item's Reference has to be unique
                             ' within the order.
-                            Dim bItms As List(Of PaysonIntegrationCO2.Models.Item) = nItms.FindAll(Function(x) cItms.Exists(Function(y) y.Reference = x.Reference))
+                            Dim bItms As List(Of PaysonIntegrationCO2.Models.Item) = nItms.FindAll(Function(x) Not cItms.Exists(Function(y) y.Reference = x.Reference))
                             stp = 460
                             ' Drops checkout rows whose Reference no longer exists in the order.
                             cItms.RemoveAll(Function(x) Not nItms.Exists(Function(y) y.Reference = x.Reference))
                             stp = 470
-                            cItms.AddRange(aItms)
+                            cItms.AddRange(bItms)
                             stp = 480
                             ' After the removal above, every remaining row has a Reference in
                             ' nItms, so Find returns a match. When references repeat, the first

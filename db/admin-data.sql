@@ -128,7 +128,7 @@ INSERT INTO tbl_Texts_Standard (id, English) VALUES
 (1052, 'Settings menu'),
 (1053, 'Shop manufacturer'),
 (1054, 'Shopping cart'),
-(1055, 'Visa kundvagn'),
+(1055, 'Show shopping cart'),
 (1056, 'Webshop checkout assistance first'),
 (1057, 'Your credit balance: %%credit%%'),
 (1058, 'January'),

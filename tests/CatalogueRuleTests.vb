@@ -78,6 +78,7 @@ Public Class CatalogueRuleTests
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Resellers_Discount (LoginGUID, ProductId, PriceFixed) VALUES (@p0, @p1, 50)", user.LoginGUID, fixedPrice.Id)
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Resellers_Discount (LoginGUID, CategoryId, DiscountPercent) VALUES (@p0, @p1, 40)", user.LoginGUID, category.Cat)
         Dim shown As Action(Of Webshop.Settings) = Sub(s)
+                                                       s.PriceIncludeVAT_DB = False
                                                        s.PriceIncludeVAT = False
                                                        s.PriceIncludeVAT_Resellers = True
                                                    End Sub
@@ -98,6 +99,7 @@ Public Class CatalogueRuleTests
             Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Price_Stafflade (ProductId, ProductsNo, Price) VALUES (@p0, @p1, @p2)", p.Id, tier.Item1, tier.Item2)
         Next
         Dim h = Handler(p.Id, Sub(s)
+                                  s.PriceIncludeVAT_DB = False
                                   s.PriceIncludeVAT = True
                                   s.PriceIncludeVAT_ExcludeVAT = True
                               End Sub)

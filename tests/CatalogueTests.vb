@@ -91,6 +91,9 @@ Public Class CatalogueTests
         Assert.Contains("<div class=""piAvailability"">", r.Body)
         Assert.Contains("href=""" & cat & """", r.Body)
         Assert.Matches("var __CartProductId = " & Id(p(0)) & ",.*AddToCart\(__CartProductId,", r.Body)
+        Assert.Contains("<div id=""shopcart_products"">", r.Body) ' the menu's cart, with the container AddToCart refills
+        Assert.Contains("src=""/files/webshop/no_image.jpg""", r.Body)
+        Assert.Equal(200, Request("/files/webshop/no_image.jpg").Status)
     End Sub
 
     <Fact>

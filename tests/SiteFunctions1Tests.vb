@@ -105,6 +105,7 @@ Public Class SiteFunctions1Tests
         Assert.Contains("new $JssorSlider$('slider" & v2 & "_container'", body)
         Assert.Contains("slide" & v2, body)
         Assert.Contains("<ul id=""pikame" & iv & """><li><img src=""/files/gallery/view" & iv, body)
+        Assert.Contains("transition: [1], ", body) ' a viewer saved with the schema's defaults
     End Sub
 
     <Fact>

@@ -1535,7 +1535,7 @@ XYZ:            Dim TmpParentId = tCategory.Categories.Find(Function(n) n.Catego
     ''' flag and GlobalData.
     ''' </summary>
     Private Function wCartHTML() As String
-        Return New Handlers.Webshop.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile, .GlobalData = _GlobalData}.ShoppingcartEmbedded
+        Return New Handlers.Webshop.ShoppingCartHandler() With {.LanguageId = _LanguageId, .IsMobile = _IsMobile, .GlobalData = _GlobalData}.ShoppingcartEmbedded(True)
     End Function
 
 #End Region

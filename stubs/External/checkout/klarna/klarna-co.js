@@ -3,8 +3,9 @@
    .checkout-p2 with Klarna's snippet) and the klarnaco-* / klarna-co-* feeds of SystemXML.vb: it lists the deliveries
    (klarnaco-deliverytypes) in a .checkout-freight block it adds, shows the prices (klarnaco-price) in .checkout-price;
    a delivery picked here or in Klarna's checkout (shipping_option_change), a campaign code or a bonus goes to its feed,
-   then klarna-co sends the new order lines to Klarna and the checkout reloads (Klarna's suspend/resume where the
-   snippet offers its API, else the iframe); a changed billing address goes to klarna-co-addresschange. */
+   the prices are asked (klarnaco-price stores the freight on the order), then klarna-co sends the new order lines to
+   Klarna and the checkout reloads (Klarna's suspend/resume where the snippet offers its API, else the iframe); a
+   changed billing address goes to klarna-co-addresschange. */
 (function ($) {
   function feed(name, data) {
     return $.ajax({ url: '/' + name + '.system.xml', data: data, dataType: /^klarnaco-/.test(name) ? 'xml' : 'json', cache: false });
@@ -34,7 +35,7 @@
   }
   function update(step) {
     klarna(function (api) { api.suspend(); });
-    return step.then(function () { return feed('klarna-co'); }).then(prices).always(function () {
+    return step.then(prices).then(function () { return feed('klarna-co'); }).always(function () {
       var frame = $('.checkout-p2 iframe')[0];
       if (window._klarnaCheckout) klarna(function (api) { api.resume(); });
       else if (frame) frame.src = frame.src;

@@ -183,6 +183,11 @@ Public Class BookingTests
         Changed(Caches)
         Assert.Contains("<price>240 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(12), addon.ToString))
         Assert.Contains("<price>700 kr</price>", Price(obj(0), Day.AddHours(10), Day.AddHours(36)))
+        ' a Mon–Thu day rate from two days leaves a single weekday to the hourly rate, not free
+        Dim weekday = AddObject(Unique("car")), monday = Day.AddDays((8 - CInt(Day.DayOfWeek)) Mod 7)
+        Sql(SiteDb, "INSERT INTO tbl_Booking_Objects_Price (ObjectId, TypeId, Price, CountFrom, CountTo, UseDateLimits, DateLimitStart, DateLimitEnd) VALUES (@p0, 3, 300, 2, 0, false, '2000-01-01', '2000-01-01')", weekday(0))
+        Changed(Caches)
+        Assert.Matches("<price>2\D?400 kr</price>", Price(weekday(0), monday.AddHours(10), monday.AddHours(34)))
     End Sub
 
     <Fact>

@@ -553,8 +553,7 @@ Namespace DataTypes.Booking.Objects
         Public ReadOnly Property Price() As Double
             Get
                 ' The price is calculated only while the stored result is not positive. A result
-                ' of 0 is recalculated on every read, starting from the already advanced
-                ' _TimeFrom.
+                ' of 0 is recalculated on every read.
                 If _Price <= 0 Then
                     Calculator()
                 End If
@@ -595,6 +594,7 @@ Namespace DataTypes.Booking.Objects
         ''' never priced.
         ''' </summary>
         Private Sub Calculator()
+            Dim StartTime As Date = _TimeFrom
             Dim Hours As TimeSpan = _TimeTo - _TimeFrom
             Dim Price As Double = 0
             Dim AddonsPrice As Double = 0
@@ -659,9 +659,9 @@ Namespace DataTypes.Booking.Objects
                         tmpTotalMonths -= PricePerCount
                     End If
                 Next
-                ' _TimeFrom is changed on the instance itself. After Price has been read, TimeFrom
-                ' holds the start of the part not yet priced, not the original start.
-                _TimeFrom = _TimeFrom.AddMonths(Months)
+                ' _TimeFrom is moved forward while the price is calculated and is set back to the
+                ' original start afterwards.
+                _TimeFrom = _TimeFrom.AddMonths(Months - tmpTotalMonths)
                 ' What remains after whole months. For example, 1 Jan 10:00 to 15 Feb 12:00 leaves
                 ' 14 days 2 hours for weeks and smaller units.
                 Hours = _TimeTo - _TimeFrom
@@ -686,8 +686,8 @@ Namespace DataTypes.Booking.Objects
                 Next
                 ' Moves the start past the priced weeks, so the day step classes weekdays from the
                 ' correct date.
-                _TimeFrom = _TimeFrom.AddDays(System.Math.Floor(Hours.TotalHours / (7 * 24)) * 7)
-                Hours = Hours.Subtract(New TimeSpan(System.Math.Floor(Hours.TotalHours / (7 * 24)) * (7 * 24), 0, 0))
+                _TimeFrom = _TimeFrom.AddDays((System.Math.Floor(Hours.TotalHours / (7 * 24)) - TotalWeeks) * 7)
+                Hours = Hours.Subtract(New TimeSpan((System.Math.Floor(Hours.TotalHours / (7 * 24)) - TotalWeeks) * (7 * 24), 0, 0))
             End If
 
             'DAYS
@@ -793,9 +793,9 @@ Namespace DataTypes.Booking.Objects
                     Next
                 End If
 
-                ' Removes only the days that got a class above; the other days remain for hourly
+                ' Removes only the days that were charged above; the other days remain for hourly
                 ' pricing.
-                Hours = Hours.Subtract(New TimeSpan(((TotalAdays + TotalACountDays + TotalBCountDays + TotalCCountDays) * 24), 0, 0))
+                Hours = Hours.Subtract(New TimeSpan(((TotalAdays + TotalACountDays + TotalBCountDays + TotalCCountDays - DaysFilterSearch.Count) * 24), 0, 0))
             End If
 
             'HOURS
@@ -846,6 +846,7 @@ Namespace DataTypes.Booking.Objects
 
             ' Rounds down to the nearest half unit. For example, 123.74 becomes 123.5.
             _Price = System.Math.Floor((Price + AddonsPrice) * 2) / 2
+            _TimeFrom = StartTime
         End Sub
 #End Region
     End Class

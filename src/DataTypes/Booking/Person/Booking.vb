@@ -117,9 +117,9 @@ Namespace DataTypes.Booking.Person
             _ReservedTimeTo = _TimeTo
 
             ' Each matching service counts once, even if its id appears twice in Services. Every
-            ' entry must convert with CInt. An empty Services string splits into one empty entry,
-            ' which fails the conversion as soon as any service exists.
-            For Each S As Service In New Service().ServiceList.FindAll(Function(n) ServicesList.Exists(Function(x) CInt(x) = n.ServiceId))
+            ' non-empty entry must convert with CInt. Empty entries, such as the one an empty
+            ' Services string splits into, are skipped.
+            For Each S As Service In New Service().ServiceList.FindAll(Function(n) ServicesList.Exists(Function(x) x.Length > 0 AndAlso CInt(x) = n.ServiceId))
                 _ReservedTimeFrom = _ReservedTimeFrom.AddMinutes(-S.ReservationBefore)
                 _ReservedTimeTo = _ReservedTimeTo.AddMinutes(S.ReservationAfter)
             Next

@@ -136,7 +136,8 @@ Namespace DataTypes.Booking.Person
             ' throw.
             Dim iStep As Integer = 0
             Try
-                If HttpContext.Current.Cache("DataTypes.Booking.Person.Person") Is Nothing Then
+                Dim tCached As List(Of Person) = CType(HttpContext.Current.Cache("DataTypes.Booking.Person.Person"), List(Of Person))
+                If tCached Is Nothing Then
                     iStep = 1
 
                     tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -172,8 +173,9 @@ Namespace DataTypes.Booking.Person
                     iStep = 4
 
                     HttpContext.Current.Cache.Insert("DataTypes.Booking.Person.Person", tList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                    tCached = tList
                 End If
-                PersonList = CType(HttpContext.Current.Cache("DataTypes.Booking.Person.Person"), List(Of Person))
+                PersonList = tCached
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Person.Person.PersonList) [" & iStep & "] " & ex.Message, ex)
             Finally

@@ -62,7 +62,8 @@ Namespace DataTypes.Booking.Person
 
                     ' This needs a current HTTP request. Without one, HttpContext.Current is
                     ' Nothing and the failure is reported as stage 0.
-                    If Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Schema") Is Nothing Then
+                    Dim cachedList As Object = Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Schema")
+                    If cachedList Is Nothing Then
                         intProgress = 1
 
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -99,11 +100,12 @@ Namespace DataTypes.Booking.Person
                         ' gets the same instance. Changing it changes what all requests see until
                         ' it expires.
                         Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Person.Schema", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cachedList = list
                     End If
 
-                    ' The result is read back from the cache by key. This key must only ever hold
-                    ' a List(Of Schema), or the cast fails.
-                    Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Schema"), List(Of DataTypes.Booking.Person.Schema))
+                    ' The result is the list found in the cache or the one just loaded. This key
+                    ' must only ever hold a List(Of Schema), or the cast fails.
+                    Return CType(cachedList, List(Of DataTypes.Booking.Person.Schema))
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Person.Schema.SchemaList) [" & intProgress & "] " & ex.Message, ex)

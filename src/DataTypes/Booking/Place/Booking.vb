@@ -347,7 +347,8 @@ Namespace DataTypes.Booking.Place
                 Try
                     ' OverridePaymentCheck only matters on a cache miss. On a hit the cached list
                     ' is returned and RemoveUnpaied is not called.
-                    If HttpContext.Current.Cache("DataTypes.Booking.Place.Booking") Is Nothing Then
+                    Dim tCachedList As List(Of Booking) = CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Booking"), List(Of Booking))
+                    If tCachedList Is Nothing Then
                         iStep = 10
 
                         If Not OverridePaymentCheck Then
@@ -419,10 +420,11 @@ Namespace DataTypes.Booking.Place
                         ' Sliding expiry only, with no absolute expiry and no dependency. The list
                         ' stays cached for as long as it is read within the CacheExpire span.
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Place.Booking", tBookingList, objDependency, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        tCachedList = tBookingList
                     End If
                     ' The cached list object is shared by all requests, so changes made to it by a
                     ' caller are seen everywhere until the entry is reloaded.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Booking"), List(Of Booking))
+                    Return tCachedList
                 Catch ex As Exception
                     ' The inner exception is kept, and the step number is added to the message.
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Place.Booking.BookingList) [" & iStep & "] " & ex.Message, ex)

@@ -158,10 +158,11 @@ Namespace DataTypes.Booking.Place
                 Dim tmp As Integer = 0
 
                 Try
-                    ' The same key string must be used in this check, in the Insert and in the
-                    ' Return below, or the list is reloaded on every call. HttpContext.Current
+                    ' The same key string must be used in this read and in the Insert below, or
+                    ' the list is reloaded on every call. HttpContext.Current
                     ' must be set, so this getter only works on a request thread.
-                    If HttpContext.Current.Cache("DataTypes.Booking.Place.Service") Is Nothing Then
+                    Dim tCached As List(Of Service) = CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Service"), List(Of Service))
+                    If tCached Is Nothing Then
 
                         'Set connectionstring
                         tmp = 1
@@ -210,11 +211,12 @@ Namespace DataTypes.Booking.Place
                         ' returned to every caller, so a change a caller makes to it shows up in
                         ' all later reads.
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Place.Service", tUserList, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        tCached = tUserList
 
                     End If
 
                     'Return all services from the cache
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Service"), List(Of Service))
+                    Return tCached
 
                 Catch ex As Exception
                     ' The number in brackets is the last stage reached. 0 is the cache check, 1 is
@@ -309,7 +311,8 @@ Namespace DataTypes.Booking.Place
                     Dim tmp As Integer = 0
 
                     Try
-                        If HttpContext.Current.Cache("DataTypes.Booking.Place.Service.Texts") Is Nothing Then
+                        Dim tCached As List(Of Texts) = CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Service.Texts"), List(Of Texts))
+                        If tCached Is Nothing Then
 
                             'Set connectionstring
                             tmp = 1
@@ -354,10 +357,11 @@ Namespace DataTypes.Booking.Place
                             'Insert data in cache
                             tmp = 4
                             HttpContext.Current.Cache.Insert("DataTypes.Booking.Place.Service.Texts", tUserList, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tCached = tUserList
                         End If
 
                         'Return list from cache
-                        Return CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Service.Texts"), List(Of Texts))
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Place.Service.Texts.TextsList) [" & tmp & "] " & ex.Message, ex)

@@ -178,7 +178,7 @@ Namespace DataTypes
                             tSingle.CountryId = Row.Item("id")
                             tSingle.Name = Row.Item("Country")
                             tSingle.ContinentId = Row.Item("ContinentId")
-                            tSingle.ContinentName = Row.Item("ContinentName")
+                            tSingle.ContinentName = If(IsDBNull(Row.Item("ContinentName")), "", Row.Item("ContinentName").ToString())
                             tSingle.EU = Row.Item("EU")
                             tSingle.CountryCode = Row.Item("CountryCode")
                             tSingle.Active = Row.Item("Active")

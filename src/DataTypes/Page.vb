@@ -203,7 +203,7 @@ Public Class Page
                         Dim oPage As New Page() With {
                             .PageId = dr("id"),
                             ._DateChange = dr("Date"),
-                            .ParentId = dr("ParentId"),
+                            .ParentId = If(IsDBNull(dr("ParentId")), New Nullable(Of Integer), CType(dr("ParentId"), Nullable(Of Integer))),
                             .NodeLevel = dr("NodeLevel"),
                             .NodePosition = dr("NodePosition"),
                             .TypeID = dr("TypeID"),

@@ -126,9 +126,9 @@ Namespace DataTypes
                             ' Builds "~/" + culture + one segment per ancestor, from the root down
                             ' to this page. Example: culture "en-GB", page "team" whose parent
                             ' "about" has ParentId 0 gives "~/en-GB/about/team".
-                            _Url = "~/"
+                            Dim sUrl As String = "~/"
                             Dim Pages As String = ""
-                            _Url += LanguageCulture
+                            sUrl += LanguageCulture
                             Dim PageLoop As Int32 = _PageId
                             ' The walk ends when a ParentId of 0 is reached. Segments are
                             ' prepended, so the root segment ends up first.
@@ -146,7 +146,7 @@ Namespace DataTypes
                                     Pages = "/" & xx & Pages
                                 End If
                             Loop
-                            _Url += Pages
+                            _Url = sUrl & Pages
                             oP = Nothing
                         End If
                     End If

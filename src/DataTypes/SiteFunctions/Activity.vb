@@ -484,9 +484,10 @@ Namespace DataTypes.SiteFunctions
                     ' cache, so it does not query again.
                     If Not objActivity.ActivityList.Exists(Function(n) n.ActivityId = _ActivityId And n.Active) Then Return ""
 
-                    objActivity = objActivity.ActivityList.Find(Function(n) n.ActivityId = _ActivityId And n.Active)
-                    ' This sets LanguageId on the activity object held in the shared cached list,
-                    ' not on a copy. The value set here decides which page text the next line
+                    Dim objFound As Activity = objActivity.ActivityList.Find(Function(n) n.ActivityId = _ActivityId And n.Active)
+                    objActivity = New Activity With {.ActivityId = objFound.ActivityId, .ShowOnPage = objFound.ShowOnPage, .ShowOnPageMobile = objFound.ShowOnPageMobile, .Active = objFound.Active}
+                    ' This sets LanguageId on a copy of the activity, not on the object held in the
+                    ' shared cached list. The value set here decides which page text the next line
                     ' reads. The category's language therefore picks the address language.
                     objActivity.LanguageId = Category.Language
                     returnUrl = objActivity.Url(IsMobile)

@@ -37,9 +37,9 @@ Namespace DataTypes.SiteFunctions
                 If _CategoriesList Is Nothing Then
                     _CategoriesList = New List(Of UserCategories)
                     ' Entries are separated by "|" and parts by ";", as "categoryId;selection".
-                    ' Both parts must be integers. An empty Categories string still gives one
-                    ' empty entry, and CInt cannot convert it.
-                    For Each sRow As String In _Categories.Split("|")
+                    ' Both parts must be integers. Empty entries are skipped, so an empty
+                    ' Categories string gives an empty list.
+                    For Each sRow As String In _Categories.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                         ' UserCategories is a Structure, so Nothing gives a zeroed value rather
                         ' than a null reference, and the property sets below work on it.
                         Dim usCategory As UserCategories = Nothing
@@ -69,7 +69,7 @@ Namespace DataTypes.SiteFunctions
                     _ImagesList = New List(Of UserImages)
                     ' Each image entry needs at least four ";" parts. Parts 0, 2 and 3 are read
                     ' and part 1 is skipped. Parts 2 and 3 must be integers.
-                    For Each sRow As String In _Images.Split("|")
+                    For Each sRow As String In _Images.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                         Dim usImage As UserImages = Nothing
                         usImage.ImageGuid = sRow.Split(";")(0)
                         usImage.HasThumb = Functions3DG.Conversion.IntToBoolean(CInt(sRow.Split(";")(2)))
@@ -96,9 +96,9 @@ Namespace DataTypes.SiteFunctions
             Get
                 If _FielddataList Is Nothing Then
                     _FielddataList = New List(Of UserFields)
-                    ' Parsed once on first read, like CategoriesList. An empty Fielddata string
-                    ' gives one empty entry, which CInt cannot convert.
-                    For Each sRow As String In _Fielddata.Split("|")
+                    ' Parsed once on first read, like CategoriesList. Empty entries are skipped,
+                    ' so an empty Fielddata string gives an empty list.
+                    For Each sRow As String In _Fielddata.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                         Dim usFields As UserFields = Nothing
                         usFields.FieldId = CInt(sRow.Split(";")(0))
                         ' Only the text between the first and second ";" is kept. For "5;a;b",

@@ -388,7 +388,7 @@ Namespace DataTypes.SiteFunctions
                 paramLoginGUID.Direction = ParameterDirection.InputOutput
                 paramLoginGUID.Value = ""
                 cmd.Parameters.Add("@Username", SqlDbType.NVarChar).Value = Security.SafeHTML(_UserName, False, False)
-                cmd.Parameters.Add("@Password", SqlDbType.NVarChar).Value = Security.Encrypt(Security.SafeHTML(_Password, False, False))
+                cmd.Parameters.Add("@Password", SqlDbType.NVarChar).Value = Security.Encrypt(_Password)
                 cmd.Parameters.Add("@IP", SqlDbType.NVarChar).Value = HttpContext.Current.Request.UserHostAddress
 
                 PnId = 30

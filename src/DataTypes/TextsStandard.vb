@@ -44,9 +44,9 @@ Namespace DataTypes
                 iStep = 30
 
                 For Each [oR] As DataRow In dsAdmin.Tables(0).Rows
-                    For Each Value As Object In [oR].ItemArray
-                        If Value.ToString.Length = 0 Then
-                            Dim oInsert = [oR]("English")
+                    For i As Integer = 0 To [oR].ItemArray.Length - 1
+                        If [oR](i).ToString.Length = 0 Then
+                            [oR](i) = [oR]("English")
                         End If
                     Next
                 Next
@@ -104,6 +104,10 @@ Namespace DataTypes
             If nStandard < 1 Then nStandard = tWebshop
 
             Dim oData As DataTable = System.Web.HttpContext.Current.Cache.Item("DataTypes.TextsStandard")
+            If oData Is Nothing Then
+                LoadText()
+                oData = System.Web.HttpContext.Current.Cache.Item("DataTypes.TextsStandard")
+            End If
             Dim sReturn As String = oData.Select("id = " & nStandard)(0).Item(LanguageId)
             ' An empty translation falls back to column 6, English.
             If sReturn.Length < 1 Then sReturn = oData.Select("id = " & nStandard)(0).Item(6)

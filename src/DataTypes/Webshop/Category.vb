@@ -166,6 +166,7 @@ Namespace DataTypes.Webshop
             DebugNo = 10
             ' Nothing means not built yet. An empty string is a finished result, so an empty URL
             ' is not rebuilt on later calls.
+            SyncLock Me
             If _Url Is Nothing Or _UrlMobile Is Nothing Then
               DebugNo = 20
               Dim PageTexts As New PageText
@@ -252,6 +253,7 @@ Namespace DataTypes.Webshop
               DebugNo = 400
               Categorys = Nothing
             End If
+            End SyncLock
 
             DebugNo = 500
             ' An empty base gives "" even when NoIdInString is False, so a bare "-cid42" is never
@@ -265,6 +267,8 @@ Namespace DataTypes.Webshop
               Return RowUrl & "-cid" & _CategoryId
             End If
           Catch ex As Exception
+            _Url = Nothing
+            _UrlMobile = Nothing
             Throw New Exception("Unable to calculate URL (DataTypes.Webshop.CategoryText.URL) [" & DebugNo & "] " & ex.Message, ex)
           End Try
         End Get
@@ -1025,7 +1029,7 @@ Namespace DataTypes.Webshop
         ' 0 means not computed yet. The result is kept on the instance, and that instance is
         ' shared through the category cache.
         If _MainParent = 0 Then
-          _MainParent = _CategoryId
+          Dim LocalMainParent As Integer = _CategoryId
 
           ' A null ParentId does not compare as greater than 0, so such a category is its own main
           ' parent.
@@ -1038,11 +1042,12 @@ Namespace DataTypes.Webshop
               If LocalCategory Is Nothing Then
                 Exit While
               End If
-              _MainParent = LocalCategory.CategoryId
+              LocalMainParent = LocalCategory.CategoryId
               LocalCategoryId = LocalCategory.ParentId
               LocalCategory = Nothing
             End While
           End If
+          _MainParent = LocalMainParent
         End If
         Return _MainParent
       End Get

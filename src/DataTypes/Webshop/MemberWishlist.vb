@@ -28,7 +28,8 @@ Namespace DataTypes.Webshop
                 Dim Stage As Integer = 0
                 Try
 
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.MemberWishlist.Wishlist") Is Nothing Then
+                    Dim cWishlist As List(Of MemberWishlist) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.MemberWishlist.Wishlist"), List(Of MemberWishlist))
+                    If cWishlist Is Nothing Then
                         Stage = 1
                         tData.SetConnection(ConnectionType.Customer)
 
@@ -55,9 +56,10 @@ Namespace DataTypes.Webshop
                         Next
                         Stage = 4
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.MemberWishlist.Wishlist", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        cWishlist = cList
                     End If
 
-                    Return CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.MemberWishlist.Wishlist"), List(Of MemberWishlist))
+                    Return cWishlist
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.MemberWishlist.Wishlist) [" & Stage & "] " & ex.Message, ex)
                 Finally

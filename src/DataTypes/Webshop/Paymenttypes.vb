@@ -139,11 +139,12 @@ Namespace DataTypes.Webshop
   Public ReadOnly Property FullName() As String
     Get
       Dim tValue As String = _Name
+      Dim tLangId As Integer
       ' Nothing compares equal to "" in VB, so a missing lang parameter keeps the stored name. A
-      ' non-numeric lang makes CInt throw.
-      If HttpContext.Current.Request.QueryString("lang") <> "" Then
+      ' non-numeric lang also keeps the stored name.
+      If HttpContext.Current.Request.QueryString("lang") <> "" AndAlso Integer.TryParse(HttpContext.Current.Request.QueryString("lang"), tLangId) Then
         Dim tTextStandard As New TextsStandard
-        tTextStandard.LanguageId = CInt(HttpContext.Current.Request.QueryString("lang"))
+        tTextStandard.LanguageId = tLangId
         ' With a language given, the translated text replaces the name completely rather than
         ' being added to it.
         tValue = tTextStandard.Text(TextsStandardEnum.Standard.Webshop, _TextId)

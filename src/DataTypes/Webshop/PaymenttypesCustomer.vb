@@ -161,7 +161,8 @@ Namespace DataTypes.Webshop
                     ' The list is loaded once into the shared ASP.NET cache and served to every
                     ' request from there. Changes in the database are not seen while the entry
                     ' lives.
-                    If HttpContext.Current.Cache("DataTypes.Webshop.PaymenttypesCustomer") Is Nothing Then
+                    Dim cachedList As List(Of PaymenttypesCustomer) = CType(HttpContext.Current.Cache("DataTypes.Webshop.PaymenttypesCustomer"), List(Of PaymenttypesCustomer))
+                    If cachedList Is Nothing Then
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
 
@@ -201,12 +202,13 @@ Namespace DataTypes.Webshop
                         ' QuasaDex.Functions.Control.CacheExpire period, so a site that keeps
                         ' reading the list keeps the same entry.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.PaymenttypesCustomer", newList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        cachedList = newList
                     End If
                     ' FindAll returns a new list but the same item objects that sit in the cache,
                     ' so changing a returned item changes it for every later request. Webshop and
                     ' Booking rows share one cache entry, and the UseFor filter is applied on each
                     ' read.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.PaymenttypesCustomer"), List(Of PaymenttypesCustomer)).FindAll(Function(p) p.UseFor = ListFor)
+                    Return cachedList.FindAll(Function(p) p.UseFor = ListFor)
                 Catch ex As Exception
                     ' Any failure, including a cast error on a single row, is rethrown with the
                     ' property name and the original exception attached.

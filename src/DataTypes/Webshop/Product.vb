@@ -352,17 +352,16 @@ Namespace DataTypes.Webshop
                                 "GROUP BY o.ProductId, p.DateIn, p.DateOut, p.ArtNo, p.ArtNoSupplier, p.Manufacturer, p.PriceIn, p.PriceOut, p.PriceGroup1, p.PriceGroup2, p.PriceGroup3, p.PriceGroup4, p.PriceGroup5, p.Discount, p.DiscountType, p.Stock, p.StockStatus, p.BackInStock, p.ParentProduct, p.VAT, p.Weight, p.Unit, p.BonusPoints, p.SizeRetailPackage, p.Freight, p.Volume, p.MinOrder, p.MailExtra, p.Sort, p.MinOrderReseller, p.New, p.Offer, p.Bulky, p.Hidden, p.Active " &
                                 "ORDER BY AmountSum DESC"
                             If filterCategoryId > 0 Or (filterCategoriesId IsNot Nothing AndAlso filterCategoriesId.Count > 0) Then
-                                ' The category table is joined with LEFT OUTER JOIN here, but the
-                                ' c.CategoryId test in WHERE drops rows without a matching link.
-                                ' Only products in the given categories remain.
+                                ' The category table is tested with EXISTS here, so each order row
+                                ' is counted once even when the product is linked to several of the
+                                ' given categories. Only products in the given categories remain.
                                 strSQL = "SELECT " & If(RandomCount > 0, "TOP (" & RandomCount & ") ", "") &
                                 "o.ProductId, SUM(o.Amount) AS AmountSum, p.DateIn, p.DateOut, p.ArtNo, p.ArtNoSupplier, p.Manufacturer, p.PriceIn, p.PriceOut, p.PriceGroup1, p.PriceGroup2, p.PriceGroup3, p.PriceGroup4, p.PriceGroup5, p.Discount, p.DiscountType, p.New, p.Offer, p.Stock, p.StockStatus, p.BackInStock, p.ParentProduct, p.VAT, p.Weight, p.Unit, p.BonusPoints, p.SizeRetailPackage, p.Freight, p.Volume, p.Bulky, p.MinOrder, p.MailExtra, p.Sort, p.Hidden, p.Active, p.MinOrderReseller " &
                                     "FROM " &
                                     "tbl_Webshop_Order_Detail AS o " &
                                         "INNER JOIN tbl_Webshop_Products AS p ON o.ProductId = p.id " &
-                                        "LEFT OUTER JOIN (SELECT ProductId, CategoryId, MainCategory FROM tbl_Webshop_Products_Category) AS c ON p.id = c.ProductId " &
                                         "LEFT OUTER JOIN tbl_Webshop_Products_InFocus AS f ON p.id = f.Product " &
-                                    "WHERE ((f.Bestseller IS NULL OR f.Bestseller = 1)) AND (p.Active = 1) " & filterQuery &
+                                    "WHERE ((f.Bestseller IS NULL OR f.Bestseller = 1)) AND (p.Active = 1) AND EXISTS (SELECT c.ProductId FROM tbl_Webshop_Products_Category AS c WHERE (c.ProductId = p.id) " & filterQuery & ") " &
                                         "GROUP BY o.ProductId, p.DateIn, p.DateOut, p.ArtNo, p.ArtNoSupplier, p.Manufacturer, p.PriceIn, p.PriceOut, p.PriceGroup1, p.PriceGroup2, p.PriceGroup3, p.PriceGroup4, p.PriceGroup5, p.Discount, p.DiscountType, p.Stock, p.StockStatus, p.BackInStock, p.ParentProduct, p.VAT, p.Weight, p.Unit, p.BonusPoints, p.SizeRetailPackage, p.Freight, p.Volume, p.MinOrder, p.MailExtra, p.Sort, p.MinOrderReseller, p.New, p.Offer, p.Bulky, p.Hidden, p.Active " &
                                         "ORDER BY AmountSum DESC"
                             End If

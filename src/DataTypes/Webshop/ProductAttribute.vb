@@ -151,7 +151,8 @@ Namespace DataTypes.Webshop
             Get
                 Dim iProcessStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ProductAttribute") Is Nothing Then
+                    Dim oCached As List(Of ProductAttribute) = CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductAttribute"), List(Of ProductAttribute))
+                    If oCached Is Nothing Then
                         iProcessStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -195,9 +196,10 @@ Namespace DataTypes.Webshop
                         ' The same list instance is shared by all callers until the cache entry
                         ' expires.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ProductAttribute", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        oCached = oList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductAttribute"), List(Of ProductAttribute))
+                    Return oCached
                 Catch ex As Exception
                     ' Steps: 1 connect, 2 query, 3 row mapping, 4 caching.
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductAttribute.Attributes) [" & iProcessStep & "] " & ex.Message, ex)

@@ -181,6 +181,8 @@ Namespace DataTypes.Webshop
                     Return New ProductCategory With {.ProductId = CType(objRow("id"), Integer), .MainCategory = True, .CategoryId = CType(If(Not IsDBNull(objRow("ParentCategoryId")), objRow("ParentCategoryId"), If(Not IsDBNull(objRow("CategoryId")), objRow("CategoryId"), 0)), Integer)}
                 Catch ex As Exception
                     Throw New Exception("Unable to retrive maincategory (DataTypes.Webshop.ProductCategory.ProductMainCategory) [P: " & _ProductId & "] [" & iStep & "] " & ex.Message, ex)
+                Finally
+                    tData.objConn.Close()
                 End Try
             End Get
         End Property

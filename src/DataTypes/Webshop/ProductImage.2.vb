@@ -156,8 +156,8 @@ Namespace DataTypes.Webshop
         Public ReadOnly Property Thumbnail As String
             Get
                 If _ImageFile.ToLower.EndsWith(".mp4") Then
-                    If My.Computer.FileSystem.FileExists(HttpContext.Current.Request.PhysicalApplicationPath & _ImageFile.Replace(".mp4", "_thumb.png").Replace("/", "\")) Then
-                        Return _ImageFile.Replace(".mp4", "_thumb.png")
+                    If My.Computer.FileSystem.FileExists(HttpContext.Current.Request.PhysicalApplicationPath & (_ImageFile.Substring(0, _ImageFile.Length - 4) & "_thumb.png").Replace("/", "\")) Then
+                        Return _ImageFile.Substring(0, _ImageFile.Length - 4) & "_thumb.png"
                     Else
                         Return "images/webshop/film.png"
                     End If
@@ -173,7 +173,7 @@ Namespace DataTypes.Webshop
                     Dim tFunction As Functions.Tikthok = New Functions.Tikthok
                     ' The .mp4 path is passed together with the same path ending in .png, for
                     ' example "media/clip.png".
-                    Dim sVideoResult As String = tFunction.CreatePlayVideo(_ImageFile.Replace(".mp4", ".png"), _ImageFile, TikthokLanguage)
+                    Dim sVideoResult As String = tFunction.CreatePlayVideo(_ImageFile.Substring(0, _ImageFile.Length - 4) & ".png", _ImageFile, TikthokLanguage)
 
                     Return sVideoResult
                 Else

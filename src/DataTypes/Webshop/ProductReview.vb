@@ -108,7 +108,8 @@ Namespace DataTypes.Webshop
             Get
                 Dim iProcessStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ProductReview") Is Nothing Then
+                    Dim oCached As List(Of ProductReview) = CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductReview"), List(Of ProductReview))
+                    If oCached Is Nothing Then
                         iProcessStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -150,9 +151,10 @@ Namespace DataTypes.Webshop
                         iProcessStep = 4
 
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ProductReview", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        oCached = oList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductReview"), List(Of ProductReview))
+                    Return oCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductReview.ProductReviews) [" & iProcessStep & "] " & ex.Message, ex)
                 Finally

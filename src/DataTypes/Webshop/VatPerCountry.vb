@@ -66,7 +66,8 @@ Namespace DataTypes.Webshop
                     ' The database is queried only on a cache miss. This literal key must match
                     ' the key recorded through Cache.Save, or change-driven removal will not hit
                     ' it.
-                    If HttpContext.Current.Cache.Item("DataTypes.Webshop.VatPerCountry") Is Nothing Then
+                    Dim tCached As Object = HttpContext.Current.Cache.Item("DataTypes.Webshop.VatPerCountry")
+                    If tCached Is Nothing Then
                         iStep = 100
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -86,10 +87,11 @@ Namespace DataTypes.Webshop
                         ' Sliding expiry: the list stays while it is read at least every
                         ' CacheExpire.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.VatPerCountry", tList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        tCached = tList
                     End If
                     ' All callers get the same list and items, so changing one item changes it for
                     ' every reader until the entry is dropped.
-                    Return HttpContext.Current.Cache.Item("DataTypes.Webshop.VatPerCountry")
+                    Return tCached
                 Catch ex As Exception
                     Throw New Exception("Unable to get data from database (DataTypes.Webshop.VatPerCountry.VatList) [" & iStep & "] " & ex.Message, ex)
                 Finally

@@ -721,9 +721,10 @@ Public Class Objects
                         EndTime.TimeTo = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, 0, 0, 0)
 
                         For Each tt As DataTypes.Booking.Objects.Schema.SchemaTime _
-                            In ObjectSchema.TimeList.FindAll(Function(n) n.WeekDay = CInt(ObjectDatesItem.DateStart.DayOfWeek) _
-                                                          And CDate(n.RecurrentStart) <= ObjectDatesItem.DateStart _
-                                                          And CDate(n.RecurrentEnd) >= ObjectDatesItem.DateStart)
+                            In ObjectSchema.TimeList.FindAll(Function(n) n.SchemaId = _item.SchemaId _
+                                                          And n.WeekDay = CInt(ObjectDatesItem.DateEnd.DayOfWeek) _
+                                                          And CDate(n.RecurrentStart) <= ObjectDatesItem.DateEnd _
+                                                          And CDate(n.RecurrentEnd) >= ObjectDatesItem.DateEnd)
 
                             If New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, EndTime.TimeTo.Hour, EndTime.TimeTo.Minute, EndTime.TimeTo.Second) _
                                 < New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, tt.TimeTo.Hour, tt.TimeTo.Minute, tt.TimeTo.Second) Then
@@ -741,6 +742,7 @@ Public Class Objects
                                             And CDate(n.TimeFrom.ToShortTimeString) <= CDate(ObjectDatesItem.DateEnd.ToShortTimeString) _
                                             And CDate(n.TimeTo.ToShortTimeString) >= CDate(ObjectDatesItem.DateEnd.ToShortTimeString)) Then
                         iError = 680
+                        DayIsTime = False
                     End If
 
                     iError = 700
@@ -863,7 +865,7 @@ Public Class Objects
                     iError = 300
                     Dim X As Integer = 0
                     Dim _iLoop As Integer = 0
-                    Do While _iLoop < 100 _
+                    Do While _iLoop < 100 AndAlso X < ExceptionsTmp2.Count _
                         AndAlso (ExceptionsTmp2.Exists(Function(n) (CDate(_TimeCheck.ToShortTimeString) > CDate(n.TimeFrom.ToShortTimeString) _
                                         And CDate(_TimeCheck.ToShortTimeString) < CDate(n.TimeTo.ToShortTimeString)) _
                                         Or (CDate(_TimeCheck.ToShortTimeString) = CDate(n.TimeFrom.ToShortTimeString) _

@@ -129,7 +129,7 @@ Namespace Handlers.Booking
                             i = 50 : ' Set some values that will be used later
                             ' Even when the amount fits, a method is left out if its provider
                             ' settings are incomplete.
-                            If CheckSettings(CurrentPaymentId) Then
+                            If (CurrentPaymentType IsNot Nothing OrElse CurrentPaymentTypeOwnDefinition IsNot Nothing) AndAlso CheckSettings(CurrentPaymentId) Then
                                 i = 100 : ' Add paymenttype
                                 Dim dAddPaymenttype As Boolean = True
 

@@ -1277,7 +1277,7 @@ Namespace Handlers.Booking.Person
 
                 If tAvailableTime1.TimeFrom < Date.Now.AddMinutes(tBookMin + 5) Then tAvailableTime1.TimeFrom = Date.Now.AddMinutes(tBookMin + 5)
 
-                Do While tAvailableTime1.TimeFrom.AddMinutes(tServiceTime + tReservationBefore + tReservationAfter) <= tAvailableTime1.TimeTo
+                Do While tServiceTime + tReservationBefore + tReservationAfter > 0 AndAlso tAvailableTime1.TimeFrom.AddMinutes(tServiceTime + tReservationBefore + tReservationAfter) <= tAvailableTime1.TimeTo
 
                     'Do fitting
                     Select Case tStartInterval

@@ -143,6 +143,9 @@ Public Class BookingTests
         Dim final = url & "?d=bookingfinal&e=" & ids(0) & "&t=" & Uri.EscapeDataString(Day.ToString("yyyy-MM-dd") & " 10:00")
         Dim checkout = Request(final).Body
         Assert.Contains(name, checkout)
+        ' the event's day at another hour is no time of the event, so it can't be booked
+        Assert.Contains("$Book""", checkout)
+        Assert.DoesNotContain("$Book""", Request(final.Replace("%2010%3A00", "%2011%3A00")).Body)
         Assert.Contains("Booking confirmed", PostBack(final, checkout, "Book", Customer(mail)).Body)
         Assert.Equal(1, CInt(Sql(SiteDb, "SELECT count(*) FROM tbl_Booking_Place_Booking WHERE SchemaId = @p0 AND Mail = @p1", ids(0), mail)))
         Assert.Contains("<places>4</places>", Request("/en/place.cal?lang=6&s=" & ids(1) & "&d=" & Day.ToString("yyyy-MM-dd")).Body)

@@ -698,7 +698,7 @@ Public Class Place
                 If Date.Now.AddMinutes(mySchema.ServiceData.BookMin) > MyTime OrElse (mySchema.ServiceData.BookMax > 0 AndAlso Date.Now.AddMinutes(mySchema.ServiceData.BookMax) < MyTime) Then
                     StepNr = 250
                     MyWarning = Handlers.Booking.Person.Person.WarningMessage.TimeNoLongerAvailable
-                ElseIf Not ((mySchema.WeekDay = MyTime.DayOfWeek And mySchema.RecurrentEnd > MyTime) Or (mySchema.WeekDay = -1 And mySchema.TimeFrom.ToShortDateString = MyTime.ToShortDateString)) Then
+                ElseIf Not (((mySchema.WeekDay = MyTime.DayOfWeek And mySchema.RecurrentEnd > MyTime) Or (mySchema.WeekDay = -1 And mySchema.TimeFrom.ToShortDateString = MyTime.ToShortDateString)) And mySchema.TimeFrom.ToShortTimeString = MyTime.ToShortTimeString) Then
                     StepNr = 275
                     MyWarning = Handlers.Booking.Person.Person.WarningMessage.TimeNoLongerAvailable
                 ElseIf mySchema.Places - MyPlaceCount < 1 Then
@@ -874,7 +874,7 @@ Public Class Place
             End If
 
             StepNr = 400
-            SendConfirmation(MyBooking.BookingGUID)
+            If Not SendConfirmation(MyBooking.BookingGUID) Then ErrorString = New ErrorHandler().MailSendError
 
             StepNr = 500
             Return True
@@ -1010,6 +1010,7 @@ Public Class Place
                 End If
                 MyMailText &= "</div>"
             Catch ex As Exception
+                Throw New Exception("Unable to create mail text (Handlers.Booking.Place.Place.SendConfirmation) [" & StepNr.ToString & "] " & ex.Message, ex)
             End Try
 
             Dim myMail As New Functions3DG.Mail.Sender
@@ -1286,7 +1287,7 @@ Public Class Place
                 For Each tempService In mySourceIds.Split(";")
                     If tempService.Length > 0 AndAlso IsNumeric(tempService) Then myServiceList.Add(CInt(tempService))
                 Next
-                For Each MySchema In EventList(myServiceList, MyDate, MyTmpDate, False)
+                For Each MySchema In If(EventList(myServiceList, MyDate, MyTmpDate, False), New List(Of structEventList))
                     'Skriv element event
                     MyXML.WriteStartElement("event")
                     MyXML.WriteElementString("id", MySchema.SchemaId)

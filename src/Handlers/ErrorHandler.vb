@@ -101,9 +101,9 @@ Public Class ErrorHandler
             strError += "Spårning: " + ex.StackTrace + vbNewLine
             ' The separator line marks where one entry ends in the day's file.
             strError &= "####################################" & vbNewLine
-            ' One file per day, for example "error_" plus the short date plus ".txt", so entries
-            ' from the same day are added to the same file.
-            Dim ErrFilePath As String = Current.Server.MapPath(FilePath + "/error_" + Date.Now.ToShortDateString + ".txt")
+            ' One file per day, for example "error_" plus the short date (any "/" written as "-")
+            ' plus ".txt", so entries from the same day are added to the same file.
+            Dim ErrFilePath As String = Current.Server.MapPath(FilePath + "/error_" + Date.Now.ToShortDateString.Replace("/", "-") + ".txt")
             ' A new file is created on the first error of the day, and later errors are appended
             ' to it.
             If Not IO.File.Exists(ErrFilePath) Then

@@ -86,6 +86,7 @@ Public Class LoginHandler
                 If thisUser.LoginGroup > 0 Then
                     Dim thisGroup As New DataTypes.SiteFunctions.PasswordProtection.Groups
                     thisGroup = thisGroup.GroupsList.Find(Function(n) n.GroupId = thisUser.LoginGroup)
+                    If thisGroup Is Nothing Then Return False
                     Select Case LoginType
                         Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember
                             If thisGroup.WebshopUsers Then Return True

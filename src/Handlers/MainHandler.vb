@@ -79,11 +79,11 @@ Public Class MainHandler
 
     Private Function ThisPage() As DataTypes.Page
         ' The cache counts as empty while the held page has PageId 0. A failed Find leaves
-        ' Nothing, which is retried on the next call. With no id, the default empty Page is
+        ' an empty Page, which is retried on the next call. With no id, the default empty Page is
         ' returned.
         If IsNothing(_ThisPage) OrElse _ThisPage.PageId = 0 Then
             If PageId <> 0 Then
-                _ThisPage = tPage.Pages.Find(Function(n) n.PageId = PageId)
+                _ThisPage = If(tPage.Pages.Find(Function(n) n.PageId = PageId), New DataTypes.Page)
             End If
         End If
         Return _ThisPage
@@ -93,7 +93,7 @@ Public Class MainHandler
         ' Same caching as ThisPage, matched on the request language.
         If IsNothing(_ThisText) OrElse _ThisText.PageId = 0 Then
             If PageId <> 0 Then
-                _ThisText = ThisPage.PageTexts.Find(Function(n) n.Language = LanguageId)
+                _ThisText = If(ThisPage.PageTexts.Find(Function(n) n.Language = LanguageId), New PageText)
             End If
         End If
         Return _ThisText
@@ -460,7 +460,7 @@ Public Class MainHandler
             If ThisPage.TypeID = DataTypes.Page.tType.Webshop AndAlso CategoryId = 0 AndAlso Type = PageType.Standard Then DivClass &= "ContentShopMain "
             ' For example, category 15 whose MainParent is 3 adds "ContentShopCategory
             ' ContentShopCategoryMainParent3 ContentShopCategory15 ".
-            If ThisPage.TypeID = DataTypes.Page.tType.Webshop AndAlso CategoryId > 0 AndAlso Type = PageType.WebshopCategory Then DivClass &= "ContentShopCategory ContentShopCategoryMainParent" & (New Category).Categories.Find(Function(n) n.CategoryId = CategoryId).MainParent & " ContentShopCategory" & CategoryId & " "
+            If ThisPage.TypeID = DataTypes.Page.tType.Webshop AndAlso CategoryId > 0 AndAlso Type = PageType.WebshopCategory AndAlso (New Category).Categories.Exists(Function(n) n.CategoryId = CategoryId) Then DivClass &= "ContentShopCategory ContentShopCategoryMainParent" & (New Category).Categories.Find(Function(n) n.CategoryId = CategoryId).MainParent & " ContentShopCategory" & CategoryId & " "
             If ThisPage.TypeID = DataTypes.Page.tType.Webshop AndAlso Type = PageType.WebshopProduct Then DivClass &= "ContentShopProduct "
             If ThisPage.TypeID = DataTypes.Page.tType.Webshop AndAlso Type = PageType.WebshopCheckOut Then DivClass &= "ContentShopCheckOut "
 
@@ -852,7 +852,7 @@ Public Class MainHandler
                     & "var w = $(sender).width(); " _
                     & "var posleft = pos.left + w; " _
                     & "var postop = (pos.top + (h/2)) - ($(popout).height() / 2); " _
-                    & "$('body').append($('<div></div>').attr('class', 'popout' + $(sender).attr('id')).css({ left: posleft, top: postop, position: 'absolute', zindex: '500' }).append($(popout).clone().fadeIn('slow'))); " _
+                    & "$('body').append($('<div></div>').attr('class', 'popout' + $(sender).attr('id')).css({ left: posleft, top: postop, position: 'absolute', zIndex: '500' }).append($(popout).clone().fadeIn('slow'))); " _
                     & "} else { " _
                     & "$('.popout' + $(sender).attr('id')).hide(); " _
                     & "} " _

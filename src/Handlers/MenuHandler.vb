@@ -758,8 +758,10 @@ XYZ:            Dim TmpParentId = tCategory.Categories.Find(Function(n) n.Catego
 
             _h = 3
             For Each Item As DataTypes.Page In PageItems.FindAll(Function(n) n.ParentId = 0)
-                menu1.AddParent(Item.PageId, Item.PageTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.PageTexts.Find(Function(n) n.Language = _LanguageId).URL))
-                menuSlideItems(PageItems, Item.PageId, menu1)
+                If Item.PageTexts.Exists(Function(n) n.Language = _LanguageId And n.Name.Length > 0) Then
+                    menu1.AddParent(Item.PageId, Item.PageTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.PageTexts.Find(Function(n) n.Language = _LanguageId).URL, Item.TypeID))
+                    menuSlideItems(PageItems, Item.PageId, menu1)
+                End If
             Next
 
             _h = 4
@@ -995,10 +997,10 @@ XYZ:            Dim TmpParentId = tCategory.Categories.Find(Function(n) n.Catego
                 _e = 103
                 ' Children open under active categories and under "#" toggles, where the list
                 ' starts hidden. With SubcategoriesInContent the children go to the content area
-                ' instead of a nested list.
+                ' instead of a nested list, and only when the category is active.
                 If tIsActive OrElse tUrl = "#" Then
                     If Item.SubcategoriesInContent Then
-                        wmenuContent(CategoryItems, Item.CategoryId)
+                        If tIsActive Then wmenuContent(CategoryItems, Item.CategoryId)
                     Else
                         Dim ItemSub As String = wmenuNormalItems(CategoryItems, Item.CategoryId)
                         If ItemSub.Length > 0 Then
@@ -1308,7 +1310,7 @@ XYZ:            Dim TmpParentId = tCategory.Categories.Find(Function(n) n.Catego
 
             _h = 3
             For Each Item As DataTypes.Webshop.Category In CategoryItems.FindAll(Function(n) n.ParentId = 0)
-                menu1.AddParent(Item.CategoryId, Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId)(_IsMobile, False), 0, Item.TypeID), , , If(Item.OpenInNewWindow, " target=""_blank""", ""))
+                menu1.AddParent(Item.CategoryId, Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId)(_IsMobile, False), 0, Item.TypeID), , , If(Item.OpenInNewWindow, "_blank", ""))
                 wmenuSlideItems(CategoryItems, Item.CategoryId, menu1)
             Next
 
@@ -1329,7 +1331,7 @@ XYZ:            Dim TmpParentId = tCategory.Categories.Find(Function(n) n.Catego
         Try
             _h = 1
             For Each Item As DataTypes.Webshop.Category In CategoryItems.FindAll(Function(n) n.ParentId = ParentId)
-                menu1.AddChild(Item.CategoryId, Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId)(_IsMobile, False), 0, Item.TypeID), , , If(Item.OpenInNewWindow, " target=""_blank""", ""))
+                menu1.AddChild(Item.CategoryId, Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId).Name, UrlFix(Item.CategoryTexts.Find(Function(n) n.Language = _LanguageId)(_IsMobile, False), 0, Item.TypeID), , , If(Item.OpenInNewWindow, "_blank", ""))
                 ' A category with SubcategoriesInContent ends the slide menu at that level. Its
                 ' children go to the content area, and only when the category is active.
                 If Item.SubcategoriesInContent Then

@@ -87,8 +87,7 @@ Namespace OboutInc.SlideMenu
         ' Each parent ({id, inner HTML, href and other attributes}) with the children added after it.
         Private ReadOnly Parents As New List(Of Tuple(Of String(), List(Of String())))
 
-        ''' <summary>p4 and p5 are never passed by the callers. p6 is a target name ("_blank") or
-        ''' ready attributes (" target=""_blank""").</summary>
+        ''' <summary>p4 and p5 are never passed by the callers. p6 is a target name ("_blank").</summary>
         Public Sub AddParent(id As String, innerHtml As String, url As String, Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional p6 As String = "")
             Parents.Add(Tuple.Create(Item(id, innerHtml, url, p6), New List(Of String())))
         End Sub
@@ -98,7 +97,7 @@ Namespace OboutInc.SlideMenu
         End Sub
 
         Private Shared Function Item(id As String, innerHtml As String, url As String, p6 As String) As String()
-            Dim attrs As String = If(p6 Is Nothing OrElse p6.Trim = "", "", If(p6.Contains("="), " " & p6.Trim, " target=""" & HttpUtility.HtmlAttributeEncode(p6) & """"))
+            Dim attrs As String = If(p6 Is Nothing OrElse p6.Trim = "", "", " target=""" & HttpUtility.HtmlAttributeEncode(p6) & """")
             Return {id, innerHtml, " href=""" & HttpUtility.HtmlAttributeEncode(url) & """" & attrs}
         End Function
 

@@ -370,10 +370,10 @@ Public Class Activity
                 ' The format is name=value pairs separated by ";", for example
                 ' "flow=3;type=cal;showweekend=false". Names are case-insensitive and unknown
                 ' names are ignored. An entry without "=", such as the empty one left by a
-                ' trailing ";", throws an index error. Values that CInt or CBool cannot convert
-                ' also throw.
+                ' trailing ";", is skipped. Values that CInt or CBool cannot convert throw.
                 If A.SettingsForListOnPost.Length > 0 Then
                     For i As Integer = 0 To A.SettingsForListOnPost.Split(";").Length - 1
+                        If Not A.SettingsForListOnPost.Split(";")(i).Contains("=") Then Continue For
                         Dim Name As String = A.SettingsForListOnPost.Split(";")(i).Split("=")(0), Value As String = A.SettingsForListOnPost.Split(";")(i).Split("=")(1)
                         Select Case Name.ToLower
                             ' These settings overwrite this instance's fields, so the ShowControl

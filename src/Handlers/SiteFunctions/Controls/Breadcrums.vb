@@ -1,4 +1,5 @@
 Imports Microsoft.VisualBasic
+Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Namespace Handlers.SiteFunctions.Controls
@@ -158,7 +159,7 @@ Namespace Handlers.SiteFunctions.Controls
                     Dim intCount As Integer = 0
                     For Each lstItem In InfoList
                         intCount += 1
-                        Control.Controls.Add(New Literal With {.Text = "<span class=""BreadcrumsLink BreadcrumsLink" & intCount & """><a href=""" & lstItem.URL & """>" & lstItem.Name & "</a></span>"})
+                        Control.Controls.Add(New Literal With {.Text = "<span class=""BreadcrumsLink BreadcrumsLink" & intCount & """><a href=""" & HttpUtility.HtmlAttributeEncode(lstItem.URL) & """>" & HttpUtility.HtmlEncode(lstItem.Name) & "</a></span>"})
                         ' Separators go only between items. Three items get two separators, and a
                         ' single item gets none.
                         If intCount < InfoList.Count Then

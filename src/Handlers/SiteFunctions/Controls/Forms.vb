@@ -125,7 +125,7 @@ Namespace Handlers.SiteFunctions.Controls
 						Select Case MyField.FieldType
 							Case DataTypes.SiteFunctions.Forms.Fields.tFieldType.Hidden
 								errPos = 80
-								MyDivField.Controls.Add(New HiddenField With {.ID = "Field" & MyField.FieldsId, .Value = MyField.FieldValues(0).ReturnValue})
+								MyDivField.Controls.Add(New HiddenField With {.ID = "Field" & MyField.FieldsId, .Value = If(MyField.FieldValues.Count > 0, MyField.FieldValues(0).ReturnValue, "")})
 
 							Case DataTypes.SiteFunctions.Forms.Fields.tFieldType.Subject
 								errPos = 85
@@ -657,7 +657,7 @@ Namespace Handlers.SiteFunctions.Controls
 							Case GetType(FileUpload).ToString
 								Dim MyControl As FileUpload = CType(c, FileUpload)
 
-								If MyControl.HasFile Then
+								If MyControl.HasFile AndAlso Not IsServerScriptName(Path.GetFileName(MyControl.PostedFile.FileName)) Then
 									Dim PostedName As String = Path.GetFileName(MyControl.PostedFile.FileName)
 									Dim DotPos As Integer = PostedName.LastIndexOf(".")
 									If DotPos < 0 Then DotPos = PostedName.Length
@@ -694,6 +694,11 @@ Namespace Handlers.SiteFunctions.Controls
 				Throw New Exception("Unable to solve fields (Handlers.SiteFunctions.Controls.Forms.SolveForm) [" & errPos & "] " & Excep.Message, Excep)
 			End Try
 		End Sub
+
+		Private Function IsServerScriptName(FileName As String) As Boolean
+			Dim Suffix As String = Path.GetExtension(FileName.TrimEnd("."c, " "c)).ToLowerInvariant
+			Return Array.IndexOf(New String() {".aspx", ".asp", ".asa", ".ashx", ".asmx", ".ascx", ".axd", ".svc", ".soap", ".rem", ".cer", ".cdx", ".master", ".config", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".php", ".htm", ".html", ".xhtml", ".svg", ".js"}, Suffix) >= 0
+		End Function
 
 #End Region
 

@@ -155,6 +155,12 @@ Public Class SiteFunctions2Tests
         Dim category = Request(Link(forumPage, "Cars" & name))
         Assert.Equal(200, category.Status)
         Assert.Contains("Topic" & name, category.Body)
+        ' a forum without categories lists its own topics, not those of other forums
+        Dim flat = Unique("f")
+        AddForum(flat, "Categories = false")
+        Dim flatPage = Request("/en/" & flat & ".htm").Body
+        Assert.Contains("Topic" & flat, flatPage)
+        Assert.DoesNotContain("Topic" & name, flatPage)
     End Sub
 
     ''' <summary>The URL of the forum's topic, found as a visitor would: forum page, category, topic.</summary>

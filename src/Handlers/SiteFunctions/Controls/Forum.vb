@@ -443,9 +443,9 @@ Public Class Forum
                             ShowCategory = False
                             _GlobalData.Title = Category.CategoryList.Find(Function(n) n.CategoryId = _CategoryId).Name & " - "
                         ElseIf _AlwaysShow Then
-                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.Category.Active = True And n.Category.Language = _LanguageId))
+                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And n.Category.Active = True And n.Category.Language = _LanguageId))
                         Else
-                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.Category.Active = True And n.Category.Language = _LanguageId AndAlso (n.Category.AccessLevel = 0 OrElse n.Category.AccessLevel = CurAccessLevel.LoginGroup)))
+                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And n.Category.Active = True And n.Category.Language = _LanguageId AndAlso (n.Category.AccessLevel = 0 OrElse n.Category.AccessLevel = CurAccessLevel.LoginGroup)))
                         End If
 
                         ' Any other sort setting keeps the order of the source list.
@@ -582,6 +582,8 @@ Public Class Forum
                     Return New System.Web.UI.WebControls.Label With {.Text = "Error: Post is not found in collection (" & _PostId & ").", .CssClass = "obs"}
                 End If
                 Row = Row.Posts.Find(Function(n) n.Active = True And n.Hidden = False And n.PostId = _PostId)
+                _ForumId = Row.ForumId
+                _CategoryId = Row.CategoryId
 
                 ' The real PostId is passed, so the new-topic restriction does not block replies
                 ' to this thread.

@@ -267,7 +267,7 @@ Public Class Gallery
 
                     For Each image As DataTypes.SiteFunctions.Gallery In lstGallery
                         plcHolder.Controls.Add(New System.Web.UI.WebControls.Literal With {.Text = String.Format("<div class=""gallery-item"" data-category=""{0}"">", image.CategoryId)})
-                        plcHolder.Controls.Add(New System.Web.UI.WebControls.Literal With {.Text = String.Concat("<a href=""", image(DataTypes.SiteFunctions.Gallery.tImageUrl.Normal), """ rel=""imagegallery"" class=""imagegallery""", If(image.Imagetext.Length > 0, String.Concat(" title=""", image.Imagetext, """"), ""), "><img src=""", image(DataTypes.SiteFunctions.Gallery.tImageUrl.Thumb), """></a>")})
+                        plcHolder.Controls.Add(New System.Web.UI.WebControls.Literal With {.Text = String.Concat("<a href=""", System.Web.HttpUtility.HtmlAttributeEncode(image(DataTypes.SiteFunctions.Gallery.tImageUrl.Normal)), """ rel=""imagegallery"" class=""imagegallery""", If(image.Imagetext.Length > 0, String.Concat(" title=""", System.Web.HttpUtility.HtmlAttributeEncode(image.Imagetext), """"), ""), "><img src=""", System.Web.HttpUtility.HtmlAttributeEncode(image(DataTypes.SiteFunctions.Gallery.tImageUrl.Thumb)), """></a>")})
                         plcHolder.Controls.Add(New System.Web.UI.WebControls.Literal With {.Text = "</div>"})
                     Next
                     ' Closes gallery-list, then gallery-wrapper.

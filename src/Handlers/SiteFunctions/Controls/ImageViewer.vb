@@ -190,19 +190,19 @@ Namespace Handlers.SiteFunctions.Controls
                         ' link is only written when a URL is set, and links starting with "http"
                         ' open in a new window. The slide itself always uses FileName_m.jpg.
                         If tImageViewer.UseFancybox Then
-                            tUrl = tUrl & "<a href=""" & tI.ImageFolder & tI.FileName & ".jpg"" title=""" & tIT.Description & """>"
+                            tUrl = tUrl & "<a href=""" & tI.ImageFolder & tI.FileName & ".jpg"" title=""" & System.Web.HttpUtility.HtmlEncode(tIT.Description) & """>"
                         Else
-                            If tIT.URL.Length > 0 Then tUrl = tUrl & "<a href=""" & tIT.URL & """ target=""" & If(tIT.URL.StartsWith("http"), "_blank", "_self") & """>"
+                            If tIT.URL.Length > 0 Then tUrl = tUrl & "<a href=""" & System.Web.HttpUtility.HtmlEncode(tIT.URL) & """ target=""" & If(tIT.URL.StartsWith("http"), "_blank", "_self") & """>"
                         End If
 
                         tUrl = tUrl & "<img src=""" & tI.ImageFolder & tI.FileName & "_m.jpg"" />"
                         ' Closes the anchor under the same condition that opened it.
                         If tImageViewer.UseFancybox OrElse tIT.URL.Length > 0 Then tUrl = tUrl & "</a>"
 
-                        tUrl = tUrl & "<span>" & tIT.Description & "</span>"
+                        tUrl = tUrl & "<span>" & System.Web.HttpUtility.HtmlEncode(tIT.Description) & "</span>"
                         ' With TextOnThumbs the description appears twice: as the caption span and
                         ' in a div on the thumbnail.
-                        If _TextOnThumbs.GetValueOrDefault Then tUrl = tUrl & "<div><span>" & tIT.Description & "</span></div>"
+                        If _TextOnThumbs.GetValueOrDefault Then tUrl = tUrl & "<div><span>" & System.Web.HttpUtility.HtmlEncode(tIT.Description) & "</span></div>"
                         tUrl &= "</li>"
 
                         ReturnValue.Controls.Add(New Literal() With {.Text = tUrl})

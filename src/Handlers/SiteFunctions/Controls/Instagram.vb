@@ -120,6 +120,8 @@ Namespace Handlers.SiteFunctions.Controls
         ''' username in the temp folder.
         ''' </summary>
         Protected Friend Class Feeds
+            Private Shared ReadOnly _FileLock As New Object
+
             Protected Friend Sub InstagramData(ByRef context As HttpContext)
                 ' Without a username parameter, Trim on Nothing throws a NullReferenceException.
                 Dim tFilename As String = $"instagram.{context.Request.QueryString("username").Trim.ToLower}.json"
@@ -131,6 +133,7 @@ Namespace Handlers.SiteFunctions.Controls
 
                 ' The file is downloaded again when it is missing or older than 12 hours;
                 ' otherwise the cached copy is served.
+                SyncLock _FileLock
                 If tInFolder AndAlso (Not File.Exists(tFile) OrElse New FileInfo(tFile).LastWriteTime < Date.Now.AddHours(-12)) Then
                     ' Download errors are ignored. The old file has already been deleted, so the
                     ' read below fails and an error object is returned.
@@ -144,6 +147,7 @@ Namespace Handlers.SiteFunctions.Controls
 
                     End Try
                 End If
+                End SyncLock
 
                 ' The no-cache headers are set before the validity check, so error replies are not
                 ' cached either.
@@ -160,7 +164,9 @@ Namespace Handlers.SiteFunctions.Controls
                 End If
 
                 Try
-                    context.Response.Write(File.ReadAllText(tFile))
+                    SyncLock _FileLock
+                        context.Response.Write(File.ReadAllText(tFile))
+                    End SyncLock
                 Catch ex As Exception
                     context.Response.Write("{Error: 'Unable to read file: " & ex.Message & "'}")
                 End Try

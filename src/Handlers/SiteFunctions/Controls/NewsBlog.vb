@@ -326,11 +326,11 @@ Namespace Handlers.SiteFunctions.Controls
                     Dim NewsBlogPost As New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost
                     Dim ThisPostList As New List(Of DataTypes.SiteFunctions.NewsBlog.NewsBlogPost)
                     ErrorLine = 35
-                    If _PostId > 0 Then
-                        ' This throws if no post has this id. The trailing " - " is a separator
+                    If _PostId > 0 AndAlso NewsBlogPost.Posts.Exists(Function(n) n.PostId = _PostId) Then
+                        ' The title is set only if a post has this id. The trailing " - " is a separator
                         ' left for whatever follows in the title.
                         _GlobalData.Title = NewsBlogPost.Posts.Find(Function(n) n.PostId = _PostId).Title & " - "
-                    ElseIf _CategoryId > 0 Then
+                    ElseIf _CategoryId > 0 AndAlso (New DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory).NewsBlogCategoryList.Exists(Function(n) n.CategoryId = _CategoryId) Then
                         _GlobalData.Title = (New DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory).NewsBlogCategoryList.Find(Function(n) n.CategoryId = _CategoryId).Name & " - "
                     End If
                     Dim NewsBlogControl As New Web.UI.UserControl
@@ -639,10 +639,10 @@ Namespace Handlers.SiteFunctions.Controls
                     For Each Item In ByYearMonth
                         ArchiveSelect.Items.Add(New Web.UI.WebControls.ListItem(Texts.Text(Dates.MonthNameTextEnum(Item.Month), 0) & " " & Item.Year & " (" & Item.Count & ")", Item.Year & "/" & Functions3DG.Conversion.IntToString(Item.Month, 2)))
                     Next
-                    If _ShowYear > 0 AndAlso _ShowMonth > 0 Then
+                    If _ShowYear > 0 AndAlso _ShowMonth > 0 AndAlso ArchiveSelect.Items.FindByValue(_ShowYear & "/" & Functions3DG.Conversion.IntToString(_ShowMonth, 2)) IsNot Nothing Then
                         ' ListControl.SelectedValue throws ArgumentOutOfRangeException when the
                         ' value is not among the items. A requested month with no visible posts
-                        ' therefore fails here and is wrapped with marker 70. The value must be
+                        ' is therefore left unselected. The value must be
                         ' built exactly as in the item loop above.
                         ArchiveSelect.SelectedValue = _ShowYear & "/" & Functions3DG.Conversion.IntToString(_ShowMonth, 2)
                     End If

@@ -52,7 +52,7 @@ Public Class Newsletter
                 ElseIf Categories.Split(","c).Length > 1 Then
                     Debuginfo = 70
                     Category = New DropDownList() With {.ID = "cCategory"}
-                    For Each item As String In Categories.Split(","c)
+                    For Each item As String In Categories.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                         Debuginfo = 80
                         Dim ID As Integer = item
                         If Categorylist.CategoryList.Exists(Function(n As DataTypes.SiteFunctions.Newsletter.Category) (Not n.Hide And n.CategoryId = ID)) Then

@@ -151,7 +151,7 @@ Namespace Handlers.SiteFunctions.Controls
 
                     ' Without a q parameter the term stays empty and no search is run.
                     If HttpContext.Current.Request.QueryString("q") IsNot Nothing Then
-                        Me._SearchString = HttpContext.Current.Server.UrlDecode(HttpContext.Current.Request.QueryString("q"))
+                        Me._SearchString = HttpContext.Current.Request.QueryString("q")
                     End If
 
                     iErrLine = 50

@@ -63,11 +63,11 @@ Namespace Handlers.SiteFunctions.Controls
             ElseIf Categories.Split(",").Length > 1 Then
               vidx = 70
               sccategory = New DropDownList With {.ID = "cCategorySMS"}
-              For Each catid As Integer In Categories.Split(",")
+              For Each catid As Integer In Categories.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                 vidx = 80
                 If sccollection.CategoryList.Exists(Function(n) n.Hide = False And n.CategoryId = catid) Then
-                  sccollection = sccollection.CategoryList.Find(Function(n) n.CategoryId = catid)
-                  CType(sccategory, DropDownList).Items.Add(New ListItem(sccollection.Name, sccollection.CategoryId))
+                  Dim scfound As Category = sccollection.CategoryList.Find(Function(n) n.CategoryId = catid)
+                  CType(sccategory, DropDownList).Items.Add(New ListItem(scfound.Name, scfound.CategoryId))
                 End If
               Next
             Else

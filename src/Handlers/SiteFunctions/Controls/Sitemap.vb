@@ -236,11 +236,12 @@ Public Class Sitemap
         [Step] = 20
         If rowPage.PageTexts.Exists(Function(n) n.Language = _LanguageId And n.Name.Length > 0) Then
           [Step] = 40
+          Dim activeId As Integer
           html &= String.Format("<li{3}><a href=""{0}""{1}{3}>{2}</a>",
                                 MenuHandler.UrlFix(rowPage.PageTexts.Find(Function(n) n.Language = _LanguageId).URL, rowPage.TypeID, 0),
                                 If(rowPage.OpenInNewWindow = True, " target=""_blank""", ""),
                                 rowPage.PageTexts.Find(Function(n) n.Language = _LanguageId).Name,
-                                If(CInt(Web.HttpContext.Current.Request("id")) = rowPage.PageId, " class=""active""", "")
+                                If(Integer.TryParse(Web.HttpContext.Current.Request("id"), activeId) AndAlso activeId = rowPage.PageId, " class=""active""", "")
           )
           'Send in submenu items?
           [Step] = 50

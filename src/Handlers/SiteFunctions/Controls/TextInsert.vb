@@ -70,9 +70,16 @@ Namespace Handlers.SiteFunctions.Controls
             ' Might be hidden on current page
             Dim scpagerequests As List(Of String) = _PageRequest.Split(",").ToList
             vidx = 110
-            Dim scid As Integer = HttpContext.Current.Request("id")
+            Dim scidrequest As String = HttpContext.Current.Request("id")
+            Dim scid As Integer
+            If Not Integer.TryParse(scidrequest, scid) AndAlso scidrequest IsNot Nothing Then
+              Return New Web.UI.Control
+            End If
             vidx = 120
-            If Not scpagerequests.Exists(Function(n) CType(n, Integer) = scid) Then
+            If Not scpagerequests.Exists(Function(n)
+                                           Dim scpageid As Integer
+                                           Return Integer.TryParse(n, scpageid) AndAlso scpageid = scid
+                                         End Function) Then
               Return New Web.UI.Control
             End If
           End If

@@ -421,6 +421,7 @@ Public Class CategoryHandler
                         Dim tSubCatList As New List(Of Integer)
                         Dim tProductLists = New Controls.ProductLists()
                         tProductLists.SubCategoriesList(CategoryId, tSubCatList)
+                        tCatList.AddRange(tSubCatList)
                     Else
                         currentStep = 170
                         tCatList.Add(CategoryId)

@@ -177,6 +177,8 @@ Partial Public Class CheckOutHandler
                     context.Response.Write(Newtonsoft.Json.JsonConvert.SerializeObject(New Payment.KlarnaCheckout.Message With {.Text = "Ok"}))
                     context.Response.End()
 
+                Catch or_Abort As System.Threading.ThreadAbortException
+                    Throw
                 Catch or_Err As Exception
                     ' The place value names the last step reached, so the message shows where the
                     ' failure happened; the original exception is kept as the inner exception.

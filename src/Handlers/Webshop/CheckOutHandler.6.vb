@@ -56,7 +56,7 @@ Partial Public Class CheckOutHandler
                     ' The login group is assigned only when at least one group is both for webshop
                     ' users and auto-connect; otherwise the member is saved without a login group.
                     If groups.GroupsList.Exists(Function(n) n.WebshopUsers And n.AutoConnect) Then
-                        member.LoginGroup = groups.GroupsList.Find(Function(n) n.WebshopUsers).GroupId
+                        member.LoginGroup = groups.GroupsList.Find(Function(n) n.WebshopUsers And n.AutoConnect).GroupId
                     End If
                     groups = Nothing
 

@@ -281,10 +281,10 @@ Partial Public Class CheckOutHandler
                                                     End If
                                                 End If
 
-                                                ' This runs after every branch, including free
-                                                ' freight and fixed price. So for delivery 1 with
-                                                ' free freight, the result is 0 - FixedFreight.
-                                                If _DeliveryId = 1 Then
+                                                ' For delivery 1, FixedFreight is taken back out only
+                                                ' where it was added, so not with free freight or a
+                                                ' fixed price.
+                                                If _DeliveryId = 1 AndAlso oDeliveryInfo.FixedPrice = 0 AndAlso Not (oDeliveryInfo.FreeFreight > 0 AndAlso PriceTotal >= oDeliveryInfo.FreeFreight) Then
                                                     dPrice -= FixedFreight
                                                 End If
 

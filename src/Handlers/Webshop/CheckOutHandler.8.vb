@@ -127,6 +127,7 @@ Namespace Handlers.Webshop
                                 ' so 1003 maps to definition 3.
                                 Dim oPaymentType = If(iPaymentId < 1000, PaymentTypeList.PaymentTypes.Find(Function(n) n.PaymentId = iPaymentId), Nothing)
                                 Dim oPaymentTypeOwn = If(iPaymentId > 1000, PaymentTypeOwnDefinitionList.OwnDefinitionList.Find(Function(n) n.DefinitionId = iPaymentId - 1000), Nothing)
+                                If oPaymentType Is Nothing AndAlso oPaymentTypeOwn Is Nothing Then Continue For
 
                                 iStep = 30
                                 ' Country 43 is the only country treated as domestic. Own
@@ -282,7 +283,7 @@ Namespace Handlers.Webshop
                                                     .LanguageId = _LanguageId
                                                 }
                                                 nepPaymenttypes.Image = hbClass.GetLogoLink(Payment.Handelsbanken.tLogo.PartPayment)
-                                                Dim readMore As String = "<div id=""PaymentTypeHandelsbankenInvoice"">"
+                                                Dim readMore As String = "<div id=""PaymentTypeHandelsbankenAccount"">"
                                                 readMore = readMore & "<span id=""HandelsbankenAccountTextReadmore""><a id=""linkHandelsbankenTermsAccount"" href=""#HandelsbankenTermsAccount"">" _
                                                     & cText.Text(TextsStandardEnum.Standard.Read_more_about_Klarna_Payments, TextsStandardEnum.Webshop.Webshop) & "</a></span>"
                                                 readMore = readMore & "<div style=""display:none;""><div id=""HandelsbankenTermsAccount"">" _

@@ -230,7 +230,7 @@ Namespace Handlers.Webshop
                             .Reference = Product.ArtNoAlways,
                             .Name = Product.Name,
                             .Quantity = _Row.Amount,
-                            .TaxRate = ((_Row.RowPrice + _Row.RowVat) / _Row.RowPrice) - 1,
+                            .TaxRate = If(_Row.RowPrice <> 0, ((_Row.RowPrice + _Row.RowVat) / _Row.RowPrice) - 1, 0),
                             .UnitPrice = (_Row.RowPrice + _Row.RowVat) / _Row.Amount
                         })
 

@@ -112,6 +112,7 @@ Namespace Handlers.Webshop
 				Dim fCampainDiscount As Double = 0
 
 				tCampain = tCampain.CampainList.Find(Function(n) n.CampainId = tOrder.Campain)
+				If tCampain Is Nothing Then Return 0
 				err_position = 30
 				If tCampainLimit.CampainLimitsList.Exists(Function(n) n.CampainId = tOrder.Campain) Then
 					'Villkor för antal...

@@ -52,9 +52,9 @@ Partial Public Class CheckOutHandler
                     ' when no reward qualifies.
                     List.Add(New BonusHandler() With {.BonusId = 0, .Points = 0, .Discount = 0, .LanguageId = LanguageId})
                     [Step] = 30
-                    ' CInt rounds MaxBonus to the nearest whole number, with halves going to the
-                    ' even value. For example, 10.5 becomes 10 and 11.5 becomes 12.
-                    For Each objTBonusRewards As BonusRewards In tBonusRewards.Bonus.FindAll(Function(ByVal n As BonusRewards) n.Points <= MyPoints And n.Discount <= CInt(MaxBonus))
+                    ' MaxBonus is compared as is, without rounding. For example, with 10.5 a
+                    ' discount of 10 qualifies and a discount of 11 does not.
+                    For Each objTBonusRewards As BonusRewards In tBonusRewards.Bonus.FindAll(Function(ByVal n As BonusRewards) n.Points <= MyPoints And n.Discount <= MaxBonus)
                         [Step] = 40
                         List.Add(New BonusHandler() With {.BonusId = objTBonusRewards.Id, .Points = objTBonusRewards.Points, .Discount = objTBonusRewards.Discount, .LanguageId = LanguageId})
                     Next

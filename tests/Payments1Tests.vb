@@ -220,7 +220,7 @@ Public Class Payments1HookTests
             New QuasaDex.Handlers.Webshop.Payment.Dibs.structGenericWindowProducts With {.QUANTITY = 2, .DESCRIPTION = "Ticket", .AMOUNT = 80, .VATAMOUNT = 40, .ITEMID = "t1"}}
         Dim window = New QuasaDex.Hooks.Payment With {.LanguageId = 6}.DibsWindow("90001", Payments1Tests.DibsKey, True, True, orderId, items, BaseUrl & "/thanks", BaseUrl & "/",
             "Ann", "Berg", "Street 1", "", "12345", "Town", "ann@example.com", "0701234567", NotifyURL:="http://127.0.0.1:" & port & "/notify")
-        Assert.Equal("20000", Payments1Tests.Field(window, "amount"))
+        Assert.Equal("24000", Payments1Tests.Field(window, "amount"))
         Payments1Tests.Approve(orderId)
         Assert.Equal(BaseUrl & "/thanks", Payments1Tests.SubmitForm(window).Location)
         Assert.True(notified.Wait(30000))

@@ -92,7 +92,7 @@ Namespace Handlers.Webshop.Payment
                 Dim MyOrder As New QuasaDex.DataTypes.Webshop.Order()
                 Dim MyOrderGuid As String = New ShoppingCartHandler().CartGuid(False)
                 If MyOrder.TempOrderList.Exists(Function(n) n.OrderGuid = MyOrderGuid) Then
-                    MyLog &= "Shop Window creation for order : " & MyOrder.OrderGuid & vbNewLine
+                    MyLog &= "Shop Window creation for order : " & MyOrderGuid & vbNewLine
                     Step_ = 20
                     MyOrder = MyOrder.TempOrderList.Find(Function(n) n.OrderGuid = MyOrderGuid)
 
@@ -422,7 +422,7 @@ Namespace Handlers.Webshop.Payment
                 DibsFields.Add(New FieldsValues() With {.Name = "oiNames", .Value = MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.Quantity) & ";" & MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.Unit) & ";" & MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.Description) & ";" & MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.Price) & ";" & MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.Artnr) & ";" & MyTexts.Text(TextsStandardEnum.Standard.Webshop, TextsStandardEnum.Webshop.TotalVat)})
                 Dim RowNo As Integer = 1
 
-                DibsFields.Add(New FieldsValues() With {.Name = "oiRow" & RowNo, .Value = "1; ;Booking;" & Math.Ceiling(Amount * 0.8 * 100) & ";booking_1;" & Math.Ceiling(Amount * 0.2 * 100)})
+                DibsFields.Add(New FieldsValues() With {.Name = "oiRow" & RowNo, .Value = "1; ;Booking;" & (Math.Ceiling(Amount * 100) - Math.Ceiling(Amount * 0.2 * 100)) & ";booking_1;" & Math.Ceiling(Amount * 0.2 * 100)})
 
                 Step_ = 650
                 DibsFields.Sort(Function(a As FieldsValues, b As FieldsValues) a.Name.CompareTo(b.Name))
@@ -492,7 +492,7 @@ Namespace Handlers.Webshop.Payment
                 DibsFields.Add(New FieldsValues() With {.Name = "merchant", .Value = MerchantID})
 
                 Step_ = 150
-                Dim TotalValueExVat As Double = ItemList.Sum(Function(item) item.AMOUNT * item.QUANTITY + item.VATAMOUNT)
+                Dim TotalValueExVat As Double = ItemList.Sum(Function(item) (item.AMOUNT + item.VATAMOUNT) * item.QUANTITY)
 
                 Step_ = 200
                 Dim Currency As String = "SEK"
@@ -639,6 +639,8 @@ Namespace Handlers.Webshop.Payment
                     ElseIf MyOrder.OrderList.Exists(Function(n) n.OrderNo = orderId) Then
                         NewOrder = False
                         MyOrder = MyOrder.OrderList.Find(Function(n) n.OrderNo = orderId)
+                    Else
+                        Exit Sub
                     End If
 
                     MyOrder.PaymentStatus = DataTypes.Webshop.Order.tPaymentStatus.Payed

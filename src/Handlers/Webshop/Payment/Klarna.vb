@@ -56,6 +56,8 @@ Public Class Klarna
     Private _LanguageId As Integer
     Private _IsMobile As Boolean = False
     Private _PartPaymentList As List(Of tPartPayment) = Nothing
+    Private _PartPaymentCountryId As Integer
+    Private _PartPaymentPriceTotal As Double
 #End Region
 
 
@@ -256,9 +258,9 @@ Public Class Klarna
                 Dim Url As String = ""
                 Select Case Type
                     Case tTerms.Invoice
-                        ' The fee is turned into text with the current culture, so a fee with
-                        ' decimals may be written with a comma.
-                        Url = "https://cdn.klarna.com/1.0/shared/content/legal/terms/" & KlarnaSettings.Eid & "/%%COUNTRY%%/invoice?fee=" & InvoiceFee
+                        ' The fee is turned into text with the invariant culture, so decimals
+                        ' are always written with a point.
+                        Url = "https://cdn.klarna.com/1.0/shared/content/legal/terms/" & KlarnaSettings.Eid & "/%%COUNTRY%%/invoice?fee=" & InvoiceFee.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Case tTerms.Account
                         Url = "https://cdn.klarna.com/1.0/shared/content/legal/terms/" & KlarnaSettings.Eid & "/%%COUNTRY%%/account"
                     Case Else
@@ -436,9 +438,9 @@ Public Class Klarna
             Dim Step1 As Integer = 0
             Try
                 Step1 = 10
-                ' The list is built once per instance and then returned as it is, so later calls
-                ' with another CountryId or PriceTotal get the first result.
-                If _PartPaymentList Is Nothing Then
+                ' The list is built once per CountryId and PriceTotal and then returned as it is
+                ' while later calls pass the same values.
+                If _PartPaymentList Is Nothing OrElse CountryId <> _PartPaymentCountryId OrElse PriceTotal <> _PartPaymentPriceTotal Then
                     Step1 = 20
                     Dim myKlarna As New Global.Klarna.Core.API
 
@@ -447,9 +449,11 @@ Public Class Klarna
 
                     Step1 = 40
                     ' The list is stored before the country is checked. For an unknown CountryId
-                    ' the first call returns Nothing, and later calls on the same instance return
+                    ' the first call returns Nothing, and later calls with the same values return
                     ' this empty list.
                     _PartPaymentList = New List(Of tPartPayment)
+                    _PartPaymentCountryId = CountryId
+                    _PartPaymentPriceTotal = PriceTotal
                     ' This switches on the CountryId argument, not on UseCountry, and checks
                     ' neither Eid nor Key, so it runs even when IsInUse would be False.
                     Select Case CountryId

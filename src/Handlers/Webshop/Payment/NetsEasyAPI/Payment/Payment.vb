@@ -97,12 +97,14 @@ Namespace Handlers.Webshop.Payment.NetsEasyAPI.Payment
                     ' One file per local day, named with the yyyyMMdd pattern. Entries from the
                     ' same day are appended.
                     Dim logPathfile As String = logFolderPath & "NetsEasy_PaymentCreation_" & DateTime.Now.ToString("yyyyMMdd") & ".txt"
-                    Dim fs As IO.FileStream = New IO.FileStream(logPathfile, If(IO.File.Exists(logPathfile), IO.FileMode.Append, IO.FileMode.Create), IO.FileAccess.Write)
-                    Dim sw As IO.StreamWriter = New IO.StreamWriter(fs)
+                    Using fs As IO.FileStream = New IO.FileStream(logPathfile, If(IO.File.Exists(logPathfile), IO.FileMode.Append, IO.FileMode.Create), IO.FileAccess.Write)
+                        Using sw As IO.StreamWriter = New IO.StreamWriter(fs)
 
-                    sw.BaseStream.Seek(0, IO.SeekOrigin.End)
-                    sw.WriteLine(SBlog)
-                    sw.Close()
+                            sw.BaseStream.Seek(0, IO.SeekOrigin.End)
+                            sw.WriteLine(SBlog)
+                            sw.Close()
+                        End Using
+                    End Using
                 Catch ex As Exception
                     Dim SErrorlog As String = DateTime.Now & vbNewLine
                     resultLoggText = String.Format("Unable Create netseasy payment  {0} {1}", ex.Message, ex.StackTrace)
@@ -114,12 +116,18 @@ Namespace Handlers.Webshop.Payment.NetsEasyAPI.Payment
                     ' Same daily name with an _Error suffix. It holds only failures of the logging
                     ' itself.
                     Dim logPathfile As String = logFolderPath & "NetsEasy_PaymentCreation_" & DateTime.Now.ToString("yyyyMMdd") & "_Error.txt"
-                    Dim fs As IO.FileStream = New IO.FileStream(logPathfile, If(IO.File.Exists(logPathfile), IO.FileMode.Append, IO.FileMode.Create), IO.FileAccess.Write)
-                    Dim sw As IO.StreamWriter = New IO.StreamWriter(fs)
+                    Try
+                        Using fs As IO.FileStream = New IO.FileStream(logPathfile, If(IO.File.Exists(logPathfile), IO.FileMode.Append, IO.FileMode.Create), IO.FileAccess.Write)
+                            Using sw As IO.StreamWriter = New IO.StreamWriter(fs)
 
-                    sw.BaseStream.Seek(0, IO.SeekOrigin.End)
-                    sw.WriteLine(resultLoggText)
-                    sw.Close()
+                                sw.BaseStream.Seek(0, IO.SeekOrigin.End)
+                                sw.WriteLine(resultLoggText)
+                                sw.Close()
+                            End Using
+                        End Using
+                    Catch
+                        ' The _Error file could not be written either; the payment response is still returned.
+                    End Try
                 End Try
 
             End Try
@@ -143,10 +151,10 @@ Namespace Handlers.Webshop.Payment.NetsEasyAPI.Payment
                           .ContentType("application/json") _
                           .Response.APIResponseData(Of Response.GetPaymentResponse)()
             ' Success requires the returned payment id to equal the requested id exactly.
-            If Not paymentResponse Is Nothing And Not paymentResponse.Payment Is Nothing And paymentResponse.Payment.PaymentId = paymentId Then
+            If Not paymentResponse Is Nothing AndAlso Not paymentResponse.Payment Is Nothing AndAlso paymentResponse.Payment.PaymentId = paymentId Then
                 'Success
                 paymentResponse.Success = True
-            Else
+            ElseIf paymentResponse IsNot Nothing Then
                 paymentResponse.Success = False
             End If
             Return paymentResponse

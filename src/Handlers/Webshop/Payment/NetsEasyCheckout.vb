@@ -122,7 +122,7 @@ Namespace Handlers.Webshop.Payment
                 Case 7
                     locale = "de-DE"
                 Case Else
-                    locale = "sv_se"
+                    locale = "sv-SE"
 
             End Select
             Return locale
@@ -257,7 +257,7 @@ Namespace Handlers.Webshop.Payment
                         lineOrder.NetTotalAmount = dbRow.RowPrice.ToNetsZeroDecimalFormat
                         lineOrder.GrossTotalAmount = (dbRow.RowPrice + dbRow.RowVat).ToNetsZeroDecimalFormat
                         lineOrder.TaxAmount = (dbRow.RowVat).ToNetsZeroDecimalFormat
-                        lineOrder.TaxRate = ((dbRow.RowVat / CDbl(dbRow.RowPrice)) * 100).ToNetsZeroDecimalFormat
+                        lineOrder.TaxRate = (If(CDbl(dbRow.RowPrice) = 0, 0.0, (dbRow.RowVat / CDbl(dbRow.RowPrice)) * 100)).ToNetsZeroDecimalFormat
                         lineOrder.Unit = If(dbRow.Product.Unit.IsNullOrWhiteSpace, "PCS", dbRow.Product.Unit)
                         lineOrder.UnitPrice = (dbRow.RowPrice / dbRow.Amount).ToNetsZeroDecimalFormat
                         orderlist.Add(lineOrder)
@@ -509,7 +509,7 @@ Namespace Handlers.Webshop.Payment
                 ' can go on, then writes the call log.
                 Try
                     'We are done with processing, let's make sure that we can accept new calls
-                    If Not orderGuid.IsNullOrWhiteSpace And InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
+                    If Not orderGuid.IsNullOrWhiteSpace AndAlso InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
 
                     'Let's try log this call even in case of error
                     stepNo = 1000
@@ -728,7 +728,7 @@ Namespace Handlers.Webshop.Payment
 
                 Try
                     'We are done with processing, let's make sure that we can accept new calls
-                    If Not orderGuid.IsNullOrWhiteSpace And InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
+                    If Not orderGuid.IsNullOrWhiteSpace AndAlso InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
 
                     'Let's try log this call even in case of error
                     stepNo = 1000

@@ -257,6 +257,8 @@ Namespace Handlers.Webshop.Payment
                         ElseIf oOrder.OrderList.Exists(Function(n) n.OrderGuid = response.ProcessedIpnMessage.TrackingId) Then
                             bIsTemp = False
                             oOrder = oOrder.OrderList.Find(Function(n) n.OrderGuid = response.ProcessedIpnMessage.TrackingId)
+                        Else
+                            Exit Sub
                         End If
 
                         oOrder.PaymentStatus = DataTypes.Webshop.Order.tPaymentStatus.Payed
@@ -322,7 +324,7 @@ Namespace Handlers.Webshop.Payment
                     iStep = 1140
                     ' One log file per day. Each notice is appended as a separate entry ended by
                     ' the hash line.
-                    Dim sFile As String = sLogPath & "payson_call_" & System.DateTime.Now.ToShortDateString() & ".txt"
+                    Dim sFile As String = sLogPath & "payson_call_" & System.DateTime.Now.ToShortDateString().Replace("/", "-") & ".txt"
 
                     iStep = 1150
                     If Not File.Exists(sFile) Then

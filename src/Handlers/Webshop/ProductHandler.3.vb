@@ -228,8 +228,10 @@ Partial Public Class ProductHandler
 							' If reading the thumbnail file fails for any reason, width and height
 							' stay 0 and are written into the markup that way.
 							Try
-								ThumbWidth = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage)).Width
-								ThumbHeight = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage)).Height
+								Using ThumbImg = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage))
+									ThumbWidth = ThumbImg.Width
+									ThumbHeight = ThumbImg.Height
+								End Using
 							Catch ex As Exception
 							End Try
 							' Clicking a thumbnail fades out the visible base image and fades in
@@ -268,8 +270,10 @@ Partial Public Class ProductHandler
 							Dim ThumbWidth As Integer = 0
 							Dim ThumbHeight As Integer = 0
 							Try
-								ThumbWidth = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage)).Width
-								ThumbHeight = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage)).Height
+								Using ThumbImg = System.Drawing.Image.FromFile(System.Web.HttpContext.Current.Server.MapPath(ThumbImage))
+									ThumbWidth = ThumbImg.Width
+									ThumbHeight = ThumbImg.Height
+								End Using
 							Catch ex As Exception
 							End Try
 							ThumbImageControl.Controls.Add(New Literal With {.Text = "<li><img alt=""" & ImageAlt & """ id=""ProductImageTny" & ImageItem.Id & """ src=""" & ThumbImage & """ width=""" & ThumbWidth & """ height=""" & ThumbHeight &

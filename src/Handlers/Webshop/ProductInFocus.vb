@@ -161,7 +161,7 @@ Namespace Handlers.Webshop
                             For Each vExtraField In vExtraFields.ExtrafieldsList.FindAll(Function(n) n.GlobalValue AndAlso (Me.CategoryId = 0 OrElse n.CategoryId = Me.CategoryId))
                                 ' Of the fields sharing a text in the current language, only the
                                 ' first one is kept.
-                                If Not vProductLists.ShowExtrafields.Exists(Function(n) n.ExtrafieldsTextList.Exists(Function(y) y.LanguageId = Me.LanguageId AndAlso y.Text = (vExtraField.ExtrafieldsTextList.Find(Function(z) z.LanguageId = Me.LanguageId).Text))) Then vProductLists.ShowExtrafields.Add(vExtraField)
+                                If Not vExtraField.ExtrafieldsTextList.Exists(Function(z) z.LanguageId = Me.LanguageId) OrElse Not vProductLists.ShowExtrafields.Exists(Function(n) n.ExtrafieldsTextList.Exists(Function(y) y.LanguageId = Me.LanguageId AndAlso y.Text = (vExtraField.ExtrafieldsTextList.Find(Function(z) z.LanguageId = Me.LanguageId).Text))) Then vProductLists.ShowExtrafields.Add(vExtraField)
                             Next
                         End If
 

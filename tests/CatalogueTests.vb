@@ -135,6 +135,10 @@ Public Class CatalogueTests
         Assert.Contains("<option selected=""selected"">Sm" & a, body)
         Assert.Contains(a & "-pid", body)
         Assert.DoesNotContain(b & "-pid", body)
+        ' a name with a plus sign is searched for as typed
+        Dim plus As Object() = {Unique("srch") & "+1", 10, "Sp" & a}, typed = plus(0)
+        AddCategory(Unique("cat"), 10, plus)
+        Assert.Contains(Text.RegularExpressions.Regex.Match(plus(0), "-pid\d+\.").Value, Request("/en/shop/search-product.htm?q=" & Uri.EscapeDataString(typed)).Body)
         Dim e = Sql(SiteDb, "INSERT INTO tbl_Webshop_Category_Extrafields (SearchType) VALUES (1) RETURNING id")
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Category_Extrafields_Text (ExtrafieldsId, LanguageId, Text) VALUES (@p0, 6, @p1)", e, "F" & a)
         Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Extrafields (ProductId, ExtrafieldsId, LanguageId, Text) SELECT id, @p0, 6, CASE WHEN ArtNo = @p1 THEN 'Gloss' ELSE 'Matt' END FROM tbl_Webshop_Products WHERE ArtNo IN (@p1, @p2)", e, "A" & a, "A" & b)

@@ -283,14 +283,14 @@ Public Class ProductSearch
                 Dim bolUseDesc As Boolean = False
 
                 If System.Web.HttpContext.Current.Request.QueryString("q") IsNot Nothing Then
-                    QuestionString = System.Web.HttpContext.Current.Server.UrlDecode(System.Web.HttpContext.Current.Request.QueryString("q"))
+                    QuestionString = System.Web.HttpContext.Current.Request.QueryString("q")
                 End If
                 ' A missing, non-numeric or zero category searches all products.
                 If System.Web.HttpContext.Current.Request.QueryString("c") IsNot Nothing AndAlso IsNumeric(System.Web.HttpContext.Current.Request.QueryString("c")) Then
                     intCategory = System.Web.HttpContext.Current.Request.QueryString("c")
                 End If
                 If System.Web.HttpContext.Current.Request.QueryString("m") IsNot Nothing Then
-                    strManufacturer = System.Web.HttpContext.Current.Server.UrlDecode(System.Web.HttpContext.Current.Request.QueryString("m"))
+                    strManufacturer = System.Web.HttpContext.Current.Request.QueryString("m")
                 End If
                 If System.Web.HttpContext.Current.Request.QueryString("p1") IsNot Nothing AndAlso IsNumeric(System.Web.HttpContext.Current.Request.QueryString("p1")) Then
                     dblPrice1 = System.Web.HttpContext.Current.Request.QueryString("p1")

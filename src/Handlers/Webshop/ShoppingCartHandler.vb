@@ -286,7 +286,7 @@ Public Class ShoppingCartHandler
                             If rw.cart.Attribute.Length > 0 Then
                                 strData &= "("
                                 For Each attrSplit In rw.cart.Attribute.Split(",")
-                                    strData &= attrSplit.Split(";")(0) & ", "
+                                    strData &= System.Web.HttpUtility.HtmlEncode(attrSplit.Split(";")(0)) & ", "
                                 Next
                                 strData = strData.Substring(0, strData.Length - 2)
                                 strData &= ") "
@@ -855,7 +855,7 @@ Public Class ShoppingCartHandler
                     context.Response.Write(Newtonsoft.Json.JsonConvert.SerializeObject(allCartData))
             End Select
         Catch ex As Exception
-            context.Response.Write("<span class=""obs"">Feed error (Handlers.Webshop.ShoppingCartHandler.ShoppingcartFeed) [" & intStep & "]: " & ex.Message & "</span>")
+            context.Response.Write("<span class=""obs"">Feed error (Handlers.Webshop.ShoppingCartHandler.ShoppingcartFeed) [" & intStep & "]: " & System.Web.HttpUtility.HtmlEncode(ex.Message) & "</span>")
         End Try
     End Sub
 

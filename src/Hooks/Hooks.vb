@@ -107,7 +107,7 @@ Namespace Hooks
                 ' by their "@" name.
                 For Each tOutput In tParamOutputs.FindAll(Function(n) n.Direction = ParameterDirection.InputOutput)
                     intDebug += 1
-                    PostParams.Find(Function(n) n.paramName = tOutput.ParameterName).paramValue = CType(tOutput.Value, String)
+                    PostParams.Find(Function(n) n.paramName = tOutput.ParameterName).paramValue = If(IsDBNull(tOutput.Value), Nothing, CType(tOutput.Value, String))
                 Next
                 Return True
             Catch ex As Exception

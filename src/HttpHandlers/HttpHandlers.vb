@@ -110,7 +110,7 @@ Namespace HttpHandlers
                 objXmlWriter.WriteCData(Functions3DG.Conversion.ShortenText(tPost.Post, 200))
                 objXmlWriter.WriteEndElement()
                 objXmlWriter.WriteElementString("guid", Functions3DG.URL.GetFullHost(True, True) & tPost.URLlink(False))
-                objXmlWriter.WriteElementString("pubDate", Convert.ToDateTime(tPost.DateStart).ToString("R"))
+                objXmlWriter.WriteElementString("pubDate", Convert.ToDateTime(tPost.DateStart).ToUniversalTime().ToString("R"))
                 objXmlWriter.WriteEndElement()
                 intItemCount += 1
             Next

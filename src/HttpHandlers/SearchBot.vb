@@ -14,9 +14,9 @@ Namespace HttpHandlers
         Private ReadOnly Property isMobile As Boolean
             Get
                 ' Only a True result is kept, so while False each read repeats the domain lookup.
-                ' The current host must be in the domain list, because Find returns Nothing when
-                ' no domain matches.
-                If Not _isMobile Then _isMobile = New DataTypes.Site.Domains().dnl.Find(Function(n As QuasaDex.DataTypes.Site.Domains) n.Domain = Functions3DG.URL.GetFullHost(False, False)).Mobile
+                ' Find returns Nothing when no domain matches, and such a host counts as not
+                ' mobile.
+                If Not _isMobile Then _isMobile = If(New DataTypes.Site.Domains().dnl.Find(Function(n As QuasaDex.DataTypes.Site.Domains) n.Domain = Functions3DG.URL.GetFullHost(False, False))?.Mobile, False)
                 Return _isMobile
             End Get
         End Property

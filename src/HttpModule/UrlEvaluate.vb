@@ -170,7 +170,7 @@ Namespace HttpModule
         Private ReadOnly Property UrlCheck() As String
             Get
                 If _UrlCheck.Length = 0 Then
-                    If _UrlFrom.IndexOf(".") >= 0 Then
+                    If _UrlFrom.Split(CChar("?"))(0).IndexOf(".") >= 0 Then
                         _UrlCheck = _UrlFrom.Substring(0, _UrlFrom.Split(CChar("?"))(0).LastIndexOf("."))
                     Else
                         _UrlCheck = _UrlFrom
@@ -255,7 +255,7 @@ Namespace HttpModule
 
                     pointer = 400
                     ' The hit is counted only when a target was produced.
-                    If _UrlTo.Length > 0 Then
+                    If Not String.IsNullOrEmpty(_UrlTo) Then
                         tRedirectionService.AddCount()
                         Return True
                     End If
@@ -668,7 +668,7 @@ Namespace HttpModule
                     point = 750
                     ' Product addresses end in "pid" and the product id. For example, "shoe-pid42"
                     ' gives ProductId 42.
-                    If Text.RegularExpressions.Regex.IsMatch(UrlCheck, "(.*)(pid)(\d*)$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                    If Text.RegularExpressions.Regex.IsMatch(UrlCheck, "(.*)(pid)(\d+)$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                         point = 760
                         Dim ProductId As Integer = CInt(Text.RegularExpressions.Regex.Match(UrlCheck, "(\d*)$", Text.RegularExpressions.RegexOptions.IgnoreCase).Value)
                         Dim WebshopProductTexts As New DataTypes.Webshop.ProductText() With {.Product = ProductId}

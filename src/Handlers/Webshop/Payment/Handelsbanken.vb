@@ -547,7 +547,7 @@ Namespace Handlers.Webshop.Payment
                     LogString &= " === *** === " & vbCrLf
                     LogString &= "####################################" & vbCrLf
 
-                    FilePath &= "handelsbanken_call_" & Date.Now.ToShortDateString & ".txt"
+                    FilePath &= "handelsbanken_call_" & Date.Now.ToShortDateString.Replace("/", "-") & ".txt"
                     If Not IO.File.Exists(FilePath) Then
                         Dim fs As New IO.FileStream(FilePath, IO.FileMode.Create, IO.FileAccess.Write)
                         Dim sw As New IO.StreamWriter(fs)

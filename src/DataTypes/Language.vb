@@ -74,7 +74,8 @@ Public Class Language
             ' objects from rows, 4 caching.
             Dim I As Integer = 0
             Try
-                If System.Web.HttpContext.Current.Cache("DataTypes.Language") Is Nothing Then
+                Dim tCached As Object = System.Web.HttpContext.Current.Cache("DataTypes.Language")
+                If tCached Is Nothing Then
                     I = 1
                     Dim MySettings As New QuasaDex.DataTypes.Settings(True)
                     I = 2
@@ -123,9 +124,10 @@ Public Class Language
                     ' Sliding expiration only, so the list is reloaded only after it has gone
                     ' unused for the CacheExpire period.
                     System.Web.HttpContext.Current.Cache.Insert("DataTypes.Language", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                    tCached = tList
                 End If
 
-                Return System.Web.HttpContext.Current.Cache("DataTypes.Language")
+                Return tCached
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Language.Languages) [" & I & "] " & ex.Message, ex)
             Finally

@@ -268,7 +268,8 @@ Namespace DataTypes
             Try
                 ' HttpContext.Current is Nothing outside a request, so calling this from a
                 ' background thread fails with the wrapped exception.
-                If System.Web.HttpContext.Current.Cache("DataTypes.Settings") Is Nothing Then
+                Dim CachedData As Settings = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings"), Settings)
+                If CachedData Is Nothing Then
                     tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
 
                     SQLquery = "SELECT id, Layout, LayoutWebshopMenu, MenuType, MenuTypeWebshop, Language, Title," &
@@ -332,15 +333,15 @@ Namespace DataTypes
                         ' steadily used site keeps this copy until the entry is evicted or removed
                         ' elsewhere.
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.Settings", objNewData, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        CachedData = objNewData
                     Next
 
                 End If
 
-                If System.Web.HttpContext.Current.Cache("DataTypes.Settings") Is Nothing = False Then
+                If CachedData Is Nothing = False Then
                     ' Fields are copied out of the cached object instead of keeping a reference to
                     ' it, so setters on this instance never change what other requests read. All
                     ' fields are strings or value types, so the copy is complete.
-                    Dim CachedData As Settings = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings"), Settings)
 
                     _Layout = CachedData.Layout
                     _LayoutWebshopMenu = CachedData.LayoutWebshopMenu
@@ -419,7 +420,8 @@ Namespace DataTypes
                     Dim Step_ As Integer = 0
 
                     Try
-                        If System.Web.HttpContext.Current.Cache("DataTypes.Settings.Extradiv") Is Nothing Then
+                        Dim CachedList As List(Of Extradiv) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.Extradiv"), List(Of Extradiv))
+                        If CachedList Is Nothing Then
                             Step_ = 1
                             tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -453,12 +455,13 @@ Namespace DataTypes
 
                             Step_ = 4
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.Settings.Extradiv", tmpCache, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            CachedList = tmpCache
                         End If
 
                         ' Every caller gets the same List instance that sits in the cache. Adding,
                         ' removing or editing items changes it for all later requests until the
                         ' entry expires.
-                        ExtradivList = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.Extradiv"), List(Of Extradiv))
+                        ExtradivList = CachedList
 
                     Catch ex As Exception
                         ' Step_ shows where it failed: 1 setting up or opening the connection, 2
@@ -556,7 +559,8 @@ Namespace DataTypes
                     Dim Step_ As Integer = 0
 
                     Try
-                        If System.Web.HttpContext.Current.Cache("DataTypes.Settings.Css") Is Nothing Then
+                        Dim CachedList As List(Of CSS) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.Css"), List(Of CSS))
+                        If CachedList Is Nothing Then
                             Step_ = 1
                             tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -590,9 +594,10 @@ Namespace DataTypes
 
                             Step_ = 4
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.Settings.Css", tmpCache, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            CachedList = tmpCache
                         End If
 
-                        CssList = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.Css"), List(Of CSS))
+                        CssList = CachedList
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Settings.CSS.CssList) [" & Step_ & "] " & ex.Message, ex)
@@ -740,7 +745,8 @@ Namespace DataTypes
                     ' Step_ is set before the cache check, so a failure while reading cached data
                     ' reports 1, not 0.
                     Step_ = 1
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Settings.MobileSettings") Is Nothing Then
+                    Dim CachedData As MobileSettings = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.MobileSettings"), MobileSettings)
+                    If CachedData Is Nothing Then
                         tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
 
@@ -773,13 +779,13 @@ Namespace DataTypes
                             ' Same key for every row. With several rows the last one wins; with
                             ' none nothing is cached and the query repeats on each construction.
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.Settings.MobileSettings", objNewData, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            CachedData = objNewData
                         Next
 
                         Step_ = 4
                     End If
 
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Settings.MobileSettings") Is Nothing = False Then
-                        Dim CachedData As MobileSettings = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.MobileSettings"), MobileSettings)
+                    If CachedData Is Nothing = False Then
 
                         _Layout = CachedData.Layout
                         _LayoutWebshopMenu = CachedData.LayoutWebshopMenu
@@ -834,7 +840,8 @@ Namespace DataTypes
                 Dim Step_ As Integer = 0
 
                 Try
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Settings.FunctionsAllowed") Is Nothing Then
+                    Dim CachedData As SiteFunctions = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.FunctionsAllowed"), SiteFunctions)
+                    If CachedData Is Nothing Then
                         Step_ = 1
                         ' Reads through the Admin connection, not Customer, and picks the row by
                         ' the current site's id.
@@ -860,13 +867,13 @@ Namespace DataTypes
                             tmpCache.FunctionsAllowed = CStr(tblResult.Tables(0).Rows(0)("FunctionsAllowed"))
 
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.Settings.FunctionsAllowed", tmpCache, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            CachedData = tmpCache
                         End If
 
                         Step_ = 4
                     End If
 
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Settings.FunctionsAllowed") Is Nothing = False Then
-                        Dim CachedData As SiteFunctions = CType(System.Web.HttpContext.Current.Cache("DataTypes.Settings.FunctionsAllowed"), SiteFunctions)
+                    If CachedData Is Nothing = False Then
                         _FunctionsAllowed = CachedData.FunctionsAllowed
                     Else
                         _FunctionsAllowed = ""

@@ -141,7 +141,8 @@ Public Class Site
             Get
                 Dim sQL As String = ""
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Domains") Is Nothing Then
+                    Dim tCached As List(Of Domains) = DirectCast(HttpContext.Current.Cache("DataTypes.Domains"), List(Of Domains))
+                    If tCached Is Nothing Then
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Admin)
                         tData.objConn.Open()
 
@@ -172,9 +173,10 @@ Public Class Site
                         ' The cache holds this list for all instances and requests until it
                         ' expires, so callers share one list.
                         HttpContext.Current.Cache.Insert("DataTypes.Domains", lst, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        tCached = lst
                     End If
 
-                    Return DirectCast(HttpContext.Current.Cache("DataTypes.Domains"), List(Of Domains))
+                    Return tCached
                 Catch ex As Exception
                     Throw New Exception("Unable to get data from database (DataTypes.Site.Domains.Domains) " & ex.Message, ex)
                 Finally

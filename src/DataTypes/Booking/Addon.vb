@@ -29,7 +29,8 @@ Namespace DataTypes.Booking
             Get
                 Dim intProgress As Integer = 0
                 Try
-                    If Web.HttpContext.Current.Cache("DataTypes.Booking.Addon") Is Nothing Then
+                    Dim cachedList As List(Of Addon) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Addon"), List(Of Addon))
+                    If cachedList Is Nothing Then
                         intProgress = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -47,8 +48,9 @@ Namespace DataTypes.Booking
                             list.Add(New Addon With {.AddonId = Row("id"), .Price = Row("Price"), .Active = Row("Active")})
                         Next
                         Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Addon", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cachedList = list
                     End If
-                    Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Addon"), List(Of Addon))
+                    Return cachedList
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Addon.AddonList) [" & intProgress & "] " & ex.Message, ex)
                 Finally
@@ -71,7 +73,8 @@ Namespace DataTypes.Booking
                 Get
                     Dim intProgress As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.Booking.Addon.Texts") Is Nothing Then
+                        Dim cachedList As List(Of Texts) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Addon.Texts"), List(Of Texts))
+                        If cachedList Is Nothing Then
                             intProgress = 1
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -89,8 +92,9 @@ Namespace DataTypes.Booking
                                 list.Add(New Texts With {.AddonId = Row("AddonId"), .LanguageId = Row("LanguageId"), .Name = Row("Name"), .Description = Row("Description")})
                             Next
                             Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Addon.Texts", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            cachedList = list
                         End If
-                        Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Addon.Texts"), List(Of Texts))
+                        Return cachedList
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Addon.Texts.TextsList) [" & intProgress & "] " & ex.Message, ex)
                     Finally

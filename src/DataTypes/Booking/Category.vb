@@ -38,7 +38,8 @@ Namespace DataTypes.Booking
             Get
                 Dim intProgress As Integer = 0
                 Try
-                    If Web.HttpContext.Current.Cache("DataTypes.Booking.Category") Is Nothing Then
+                    Dim cachedList As List(Of Category) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Category"), List(Of Category))
+                    If cachedList Is Nothing Then
                         intProgress = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -56,8 +57,9 @@ Namespace DataTypes.Booking
                             list.Add(New Category With {.CategoryId = Row("id"), .Type = CType(Row("Type"), eType), .Sort = Row("Sort"), .Active = Row("Active")})
                         Next
                         Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Category", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cachedList = list
                     End If
-                    Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Category"), List(Of Category))
+                    Return cachedList
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Category.CategoriesList) [" & intProgress & "] " & ex.Message, ex)
                 Finally
@@ -80,7 +82,8 @@ Namespace DataTypes.Booking
                 Get
                     Dim intProgress As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.Booking.Category.Texts") Is Nothing Then
+                        Dim cachedList As List(Of Texts) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Category.Texts"), List(Of Texts))
+                        If cachedList Is Nothing Then
                             intProgress = 1
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -98,8 +101,9 @@ Namespace DataTypes.Booking
                                 list.Add(New Texts With {.CategoryId = Row("CategoryId"), .LanguageId = Row("LanguageId"), .Name = Row("Name"), .Description = Row("Description")})
                             Next
                             Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Category.Texts", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            cachedList = list
                         End If
-                        Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Category.Texts"), List(Of Texts))
+                        Return cachedList
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Category.Texts.TextsList) [" & intProgress & "] " & ex.Message, ex)
                     Finally

@@ -20,7 +20,8 @@ Namespace DataTypes.Booking
             Get
                 Dim intProgress As Integer = 0
                 Try
-                    If Web.HttpContext.Current.Cache("DataTypes.Booking.Member") Is Nothing Then
+                    Dim cachedList As List(Of Member) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Member"), List(Of Member))
+                    If cachedList Is Nothing Then
                         intProgress = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -38,8 +39,9 @@ Namespace DataTypes.Booking
                             list.Add(New Member With {.LoginGUID = Row("LoginGUID"), .Discount = Row("Discount")})
                         Next
                         Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Member", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cachedList = list
                     End If
-                    Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Member"), List(Of Member))
+                    Return cachedList
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Member.Members) [" & intProgress & "] " & ex.Message, ex)
                 Finally

@@ -396,7 +396,8 @@ Namespace DataTypes.Booking
                     ' 1 opening, 2 querying, 3 building the list, 4 caching.
                     Dim iLoc As Integer = 0
                     Try
-                        If Current.Cache("DataTypes.Booking.Settings.Texts") Is Nothing Then
+                        Dim oCached As List(Of Texts) = CType(Current.Cache("DataTypes.Booking.Settings.Texts"), List(Of Texts))
+                        If oCached Is Nothing Then
 
                             iLoc = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -430,10 +431,11 @@ Namespace DataTypes.Booking
                             ' read within CacheExpire. The list is shared by all requests, so
                             ' changing an item changes it for everyone.
                             Current.Cache.Insert("DataTypes.Booking.Settings.Texts", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            oCached = oList
 
                         End If
 
-                        Return CType(Current.Cache("DataTypes.Booking.Settings.Texts"), List(Of Texts))
+                        Return oCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Settings.Texts.TextsList) [" & iLoc & "] " & ex.Message, ex)
@@ -464,9 +466,9 @@ Namespace DataTypes.Booking
             Dim iLoc As Integer = 0
             Try
 
-                Dim tSingle As Settings
+                Dim tSingle As Settings = CType(Current.Cache("DataTypes.Booking.Settings"), Settings)
 
-                If Current.Cache("DataTypes.Booking.Settings") Is Nothing Then
+                If tSingle Is Nothing Then
 
                     iLoc = 10
                     tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -569,9 +571,7 @@ Namespace DataTypes.Booking
                 ' Copies the cached values field by field, so later changes to this instance leave
                 ' the cache untouched. A new setting needs its field, its row mapping above and a
                 ' line here, or it silently keeps its default.
-                If Current.Cache("DataTypes.Booking.Settings") Is Nothing = False Then
-
-                    tSingle = CType(Current.Cache("DataTypes.Booking.Settings"), Settings)
+                If tSingle Is Nothing = False Then
 
                     _Type = tSingle.Type
                     _MemberRegOnSite = tSingle.MemberRegOnSite

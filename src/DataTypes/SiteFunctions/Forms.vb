@@ -143,7 +143,8 @@ Namespace DataTypes.SiteFunctions
                     ' HttpContext.Current is Nothing outside a web request, which makes this throw
                     ' at step 0. Two first requests at the same time may both query, and the later
                     ' Insert replaces the earlier list.
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms") Is Nothing Then
+                    Dim tCached As List(Of Forms) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms"), List(Of Forms))
+                    If tCached Is Nothing Then
 
                             strError = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -182,11 +183,12 @@ Namespace DataTypes.SiteFunctions
                             ' long as it is read within CacheExpire, so database edits only show
                             ' after the entry lapses or is removed.
                             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forms", _list, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tCached = _list
 
                     End If
                     ' Hands out the cached instance itself, shared by all requests, so callers
                     ' must not add to or change it.
-                    Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms"), List(Of Forms))
+                    Return tCached
                 Catch ex As Exception
                     Throw (New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forms.FormsList) [" & strError & "] " & ex.Message, ex))
                 Finally
@@ -340,7 +342,8 @@ Namespace DataTypes.SiteFunctions
                         ' Same load-once pattern as FormsList, with its own cache key, so forms,
                         ' fields and values expire independently and can be out of step for a
                         ' while.
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Fields") Is Nothing Then
+                        Dim tCached As List(Of Fields) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Fields"), List(Of Fields))
+                        If tCached Is Nothing Then
 
                                 strError = 1
                                 tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -376,9 +379,10 @@ Namespace DataTypes.SiteFunctions
 
                                 strError = 4
                                 HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forms.Fields", _list, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                                tCached = _list
 
                         End If
-                        Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Fields"), List(Of Fields))
+                        Return tCached
                     Catch ex As Exception
                         ' The step numbers mean the same as in FormsList.
                         Throw (New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forms.Fields.FieldsList) [" & strError & "] " & ex.Message, ex))
@@ -458,7 +462,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim strError As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Values") Is Nothing Then
+                        Dim tCached As List(Of Values) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Values"), List(Of Values))
+                        If tCached Is Nothing Then
 
                                 strError = 1
                                 tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -489,9 +494,10 @@ Namespace DataTypes.SiteFunctions
 
                                 strError = 4
                                 HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forms.Values", _list, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                                tCached = _list
 
                         End If
-                        Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Forms.Values"), List(Of Values))
+                        Return tCached
                     Catch ex As Exception
                         Throw (New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forms.Values.ValuesList) [" & strError & "] " & ex.Message, ex))
                     Finally

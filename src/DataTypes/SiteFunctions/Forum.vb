@@ -320,7 +320,8 @@ Namespace DataTypes.SiteFunctions
                 Try
                     ' This needs a running request. Outside one, HttpContext.Current is Nothing
                     ' and the property throws.
-                    If Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum") Is Nothing Then
+                    Dim tmpCached As Object = Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum")
+                    If tmpCached Is Nothing Then
                         iError = 10
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -372,8 +373,9 @@ Namespace DataTypes.SiteFunctions
                         ' instance, and changes to its items are seen by later requests until the
                         ' entry is rebuilt.
                         Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forum", tmpList, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        tmpCached = tmpList
                     End If
-                    Return Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum")
+                    Return tmpCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forum.ForumList) [" & iError & "] " & ex.Message, ex)
                 Finally
@@ -573,7 +575,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iError As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Category") Is Nothing Then
+                        Dim tmpCached As Object = Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Category")
+                        If tmpCached Is Nothing Then
                             iError = 10
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -605,8 +608,9 @@ Namespace DataTypes.SiteFunctions
 
                             iError = 40
                             Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forum.Category", tmpList, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tmpCached = tmpList
                         End If
-                        Return Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Category")
+                        Return tmpCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forum.Category.CategoryList) [" & iError & "] " & ex.Message, ex)
                     Finally
@@ -916,7 +920,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iError As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Post") Is Nothing Then
+                        Dim tmpCached As Object = Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Post")
+                        If tmpCached Is Nothing Then
                             iError = 10
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -966,8 +971,9 @@ Namespace DataTypes.SiteFunctions
 
                             iError = 40
                             Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forum.Post", tmpList, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tmpCached = tmpList
                         End If
-                        Return Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Post")
+                        Return tmpCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forum.Post.Posts) [" & iError & "] " & ex.Message, ex)
                     Finally
@@ -1154,7 +1160,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iError As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Member") Is Nothing Then
+                        Dim tmpCached As Object = Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Member")
+                        If tmpCached Is Nothing Then
                             iError = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -1181,8 +1188,9 @@ Namespace DataTypes.SiteFunctions
 
                             iError = 4
                             Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forum.Member", tmpList, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tmpCached = tmpList
                         End If
-                        Return Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Member")
+                        Return tmpCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forum.Member.Members) [" & iError & "] " & ex.Message, ex)
                     Finally
@@ -1399,7 +1407,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iError As Integer = 0
                     Try
-                        If Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Subscription") Is Nothing Then
+                        Dim tmpCached As Object = Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Subscription")
+                        If tmpCached Is Nothing Then
                             iError = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -1427,8 +1436,9 @@ Namespace DataTypes.SiteFunctions
 
                             iError = 4
                             Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Forum.Subscription", tmpList, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            tmpCached = tmpList
                         End If
-                        Return Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Forum.Subscription")
+                        Return tmpCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Forum.Subscription.Subscriptions) [" & iError & "] " & ex.Message, ex)
                     Finally

@@ -69,12 +69,13 @@ Namespace DataTypes.SiteFunctions
                 Dim intProgress As Integer = 0
                 Try
                     ' intProgress records the last step reached and goes into the error text: 1
-                    ' before connecting, 2 querying, 3 mapping rows, 4 caching, 10 reading the
-                    ' cache.
+                    ' before connecting, 2 querying, 3 mapping rows, 4 caching, 10 copying the
+                    ' values.
                     intProgress = 1
 
                     ' Try using cached list
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Settings") Is Nothing Then
+                    Dim tCached As Settings = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Settings"), Settings)
+                    If tCached Is Nothing Then
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
 
@@ -118,14 +119,15 @@ Namespace DataTypes.SiteFunctions
                             Nothing,
                             System.Web.Caching.Cache.NoAbsoluteExpiration,
                             Functions.Control.CacheExpire)
+                        tCached = tSettings
                     End If
 
-                    'Property filled from cache
+                    'Property filled from cached or loaded settings
                     intProgress = 10
                     ' Copies the values out of the cached Settings into this instance, so changing
                     ' this instance never alters the cached copy.
-                    _SettingsId = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Settings"), Settings).SettingsId
-                    _TypeId = CInt(CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Settings"), Settings).TypeId)
+                    _SettingsId = tCached.SettingsId
+                    _TypeId = CInt(tCached.TypeId)
 
                 Catch ex As Exception
                     ' The original exception is kept as InnerException; only the message gains the
@@ -190,7 +192,8 @@ Namespace DataTypes.SiteFunctions
                     Dim intProgress As Integer = 0
                     Try
                         ' Try using cached list
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Category") Is Nothing Then
+                        Dim tCached As List(Of Category) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Category"), List(Of Category))
+                        If tCached Is Nothing Then
                             intProgress = 1
 
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -236,10 +239,11 @@ Namespace DataTypes.SiteFunctions
                             Nothing,
                             System.Web.Caching.Cache.NoAbsoluteExpiration,
                             Functions.Control.CacheExpire)
+                            tCached = tList
                         End If
 
-                        'Property filled from cache
-                        Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery.Category"), List(Of Category))
+                        'Property filled from cached or loaded list
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Gallery.Category.CategoryList) [" & intProgress & "] " & ex.Message, ex)
@@ -387,11 +391,12 @@ Namespace DataTypes.SiteFunctions
         Public ReadOnly Property GalleryList As List(Of Gallery)
             Get
                 ' The step number goes into the error text. A failure on a cache hit reports 0,
-                ' and a failure in the final cast after a load reports 4.
+                ' including a failure in the cast of the cached entry.
                 Dim intProgress As Integer = 0
                 Try
                     ' Try using cached list
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery") Is Nothing Then
+                    Dim tCached As List(Of Gallery) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery"), List(Of Gallery))
+                    If tCached Is Nothing Then
                         intProgress = 1
 
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -442,10 +447,11 @@ Namespace DataTypes.SiteFunctions
                             Nothing,
                             System.Web.Caching.Cache.NoAbsoluteExpiration,
                             Functions.Control.CacheExpire)
+                        tCached = tList
                     End If
 
-                    'Property filled from cache
-                    Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.Gallery"), List(Of Gallery))
+                    'Property filled from cached or loaded list
+                    Return tCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Gallery.GalleryList) [" & intProgress & "] " & ex.Message, ex)
@@ -537,7 +543,8 @@ Namespace DataTypes.SiteFunctions
                         Dim intProgress As Integer = 0
                         Try
                             ' Try using cached list
-                            If HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images.ImageText") Is Nothing Then
+                            Dim tCached As List(Of ImageText) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images.ImageText"), List(Of ImageText))
+                            If tCached Is Nothing Then
                                 intProgress = 1
 
                                 tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -586,10 +593,11 @@ Namespace DataTypes.SiteFunctions
                                 Nothing,
                                 System.Web.Caching.Cache.NoAbsoluteExpiration,
                                 Functions.Control.CacheExpire)
+                                tCached = tList
                             End If
 
-                            'Property filled from cache
-                            Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images.ImageText"), List(Of ImageText))
+                            'Property filled from cached or loaded list
+                            Return tCached
 
                         Catch ex As Exception
                             Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.ImageViewer.Images.ImageText.ImageTextList) [" & intProgress & "] " & ex.Message, ex)
@@ -690,7 +698,8 @@ Namespace DataTypes.SiteFunctions
                     Dim intProgress As Integer = 0
                     Try
                         ' Try using cached list
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images") Is Nothing Then
+                        Dim tCached As List(Of Images) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images"), List(Of Images))
+                        If tCached Is Nothing Then
                             intProgress = 1
 
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -741,10 +750,11 @@ Namespace DataTypes.SiteFunctions
                                 Nothing,
                                 System.Web.Caching.Cache.NoAbsoluteExpiration,
                                 Functions.Control.CacheExpire)
+                            tCached = tList
                         End If
 
-                        'Property filled from cache
-                        Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer.Images"), List(Of Images))
+                        'Property filled from cached or loaded list
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.ImageViewer.Images.ImagesList) [" & intProgress & "] " & ex.Message, ex)
@@ -973,7 +983,8 @@ Namespace DataTypes.SiteFunctions
                 Dim intProgress As Integer = 0
                 Try
                     ' Try using cached list
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer") Is Nothing Then
+                    Dim tCached As List(Of ImageViewer) = CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer"), List(Of ImageViewer))
+                    If tCached Is Nothing Then
                         intProgress = 1
 
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -1046,10 +1057,11 @@ Namespace DataTypes.SiteFunctions
                             Nothing,
                             System.Web.Caching.Cache.NoAbsoluteExpiration,
                             Functions.Control.CacheExpire)
+                        tCached = tList
                     End If
 
-                    'Property filled from cache
-                    Return CType(HttpContext.Current.Cache("DataTypes.SiteFunctions.ImageViewer"), List(Of ImageViewer))
+                    'Property filled from cached or loaded list
+                    Return tCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.ImageViewer.ImageViewerList) [" & intProgress & "] " & ex.Message, ex)

@@ -203,7 +203,8 @@ Namespace DataTypes.Booking.Objects
                 ' The list is loaded once and then shared by every request through the web cache.
                 ' Callers get the cached instance itself, so adding, removing or editing its items
                 ' changes what every later request sees.
-                If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects") Is Nothing Then
+                Dim objCached As List(Of Objects) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects"), List(Of Objects))
+                If objCached Is Nothing Then
                     iStep = 1
                     tData.SetConnection(DataProvider.ConnectionType.Customer)
                     tData.objConn.Open()
@@ -239,8 +240,9 @@ Namespace DataTypes.Booking.Objects
                     ' it keeps being read within CacheExpire. Database edits show up only after
                     ' the entry expires or is evicted.
                     HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    objCached = objListContent
                 End If
-                Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects"), List(Of Objects))
+                Return objCached
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.ObjectsList) [" & iStep & "] " & ex.Message, ex)
             Finally
@@ -316,9 +318,10 @@ Namespace DataTypes.Booking.Objects
             Get
                 Dim iStep As Integer = 0
                 Try
-                    ' The key string must match the Insert and the final read exactly. A mismatch
+                    ' The key string must match the Insert exactly. A mismatch
                     ' reloads from the database on every call.
-                    If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Texts") Is Nothing Then
+                    Dim objCached As List(Of Texts) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Texts"), List(Of Texts))
+                    If objCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -347,10 +350,11 @@ Namespace DataTypes.Booking.Objects
                         Next
                         iStep = 4
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects.Texts", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        objCached = objListContent
                     End If
                     ' Everything after the cache check returns the cached instance, so all callers
                     ' share one list and its items.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Texts"), List(Of Texts))
+                    Return objCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.Texts.TextsList) [" & iStep & "] " & ex.Message, ex)
                 Finally
@@ -462,7 +466,8 @@ Namespace DataTypes.Booking.Objects
             Get
                 Dim iStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Addon") Is Nothing Then
+                    Dim objCached As List(Of Addon) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Addon"), List(Of Addon))
+                    If objCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -489,10 +494,11 @@ Namespace DataTypes.Booking.Objects
                         Next
                         iStep = 4
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects.Addon", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        objCached = objListContent
                     End If
                     ' The returned list is the shared cached instance. Filter it with FindAll
                     ' rather than editing it.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Addon"), List(Of Addon))
+                    Return objCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.Addon.AddonsList) [" & iStep & "] " & ex.Message, ex)
                 Finally
@@ -600,7 +606,8 @@ Namespace DataTypes.Booking.Objects
             Get
                 Dim iStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images") Is Nothing Then
+                    Dim objCached As List(Of Images) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images"), List(Of Images))
+                    If objCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -627,8 +634,9 @@ Namespace DataTypes.Booking.Objects
                         Next
                         iStep = 4
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects.Images", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        objCached = objListContent
                     End If
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images"), List(Of Images))
+                    Return objCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.Images.ImagesList) [" & iStep & "] " & ex.Message, ex)
                 Finally
@@ -688,7 +696,8 @@ Namespace DataTypes.Booking.Objects
                 Get
                     Dim iStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images.Texts") Is Nothing Then
+                        Dim objCached As List(Of QuasaDex.DataTypes.Booking.Objects.Objects.Images.Texts) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images.Texts"), List(Of QuasaDex.DataTypes.Booking.Objects.Objects.Images.Texts))
+                        If objCached Is Nothing Then
                             iStep = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -712,8 +721,9 @@ Namespace DataTypes.Booking.Objects
                             Next
                             iStep = 4
                             HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects.Images.Texts", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            objCached = objListContent
                         End If
-                        Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Images.Texts"), List(Of QuasaDex.DataTypes.Booking.Objects.Objects.Images.Texts))
+                        Return objCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.Images.Texts.TextsList) [" & iStep & "] " & ex.Message, ex)
                     Finally
@@ -882,7 +892,8 @@ Namespace DataTypes.Booking.Objects
             Get
                 Dim iStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Prices") Is Nothing Then
+                    Dim objCached As List(Of Prices) = CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Prices"), List(Of Prices))
+                    If objCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -921,8 +932,9 @@ Namespace DataTypes.Booking.Objects
                         Next
                         iStep = 4
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Objects.Prices", objListContent, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        objCached = objListContent
                     End If
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Objects.Objects.Prices"), List(Of Prices))
+                    Return objCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Objects.Prices.PricesList) [" & iStep & "] " & ex.Message, ex)
                 Finally

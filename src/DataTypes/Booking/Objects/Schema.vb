@@ -78,7 +78,8 @@ Namespace DataTypes.Booking.Objects
                 ' example outside a request where HttpContext.Current is Nothing.
                 Dim iStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema") Is Nothing Then
+                    Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema")
+                    If myCached Is Nothing Then
 
                         iStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -108,8 +109,9 @@ Namespace DataTypes.Booking.Objects
                         ' read or after the entry is removed. Two requests that miss at the same
                         ' time both query, and the later Insert replaces the earlier list.
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Schema", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        myCached = myList
                     End If
-                    Return HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema")
+                    Return myCached
                 Catch ex As Exception
                     ' The stage number and the original exception are kept so the failing step can
                     ' be traced.
@@ -231,7 +233,8 @@ Namespace DataTypes.Booking.Objects
                 Get
                     Dim iStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.SchemaTime") Is Nothing Then
+                        Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.SchemaTime")
+                        If myCached Is Nothing Then
 
                             iStep = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -267,8 +270,9 @@ Namespace DataTypes.Booking.Objects
                             ' from the schema list. For a while the two can disagree about which
                             ' SchemaIds exist.
                             HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Schema.SchemaTime", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            myCached = myList
                         End If
-                        Return HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.SchemaTime")
+                        Return myCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Schema.SchemaTime.TimeList) [" & iStep & "] " & ex.Message, ex)
                     Finally
@@ -368,7 +372,8 @@ Namespace DataTypes.Booking.Objects
                 Get
                     Dim iStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.Exceptions") Is Nothing Then
+                        Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.Exceptions")
+                        If myCached Is Nothing Then
 
                             iStep = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -397,8 +402,9 @@ Namespace DataTypes.Booking.Objects
 
                             iStep = 4
                             HttpContext.Current.Cache.Insert("DataTypes.Booking.Objects.Schema.Exceptions", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            myCached = myList
                         End If
-                        Return HttpContext.Current.Cache("DataTypes.Booking.Objects.Schema.Exceptions")
+                        Return myCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Objects.Schema.Exceptions.ExceptionsList) [" & iStep & "] " & ex.Message, ex)
                     Finally

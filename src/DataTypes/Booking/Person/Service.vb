@@ -224,7 +224,8 @@ Namespace DataTypes.Booking.Person
                 Dim intProgress As Integer = 0
                 Try
 
-                    If Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service") Is Nothing Then
+                    Dim cachedList As List(Of DataTypes.Booking.Person.Service) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service"), List(Of DataTypes.Booking.Person.Service))
+                    If cachedList Is Nothing Then
                         intProgress = 1
 
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -269,9 +270,10 @@ Namespace DataTypes.Booking.Person
 
                         intProgress = 4
                         Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Person.Service", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cachedList = list
                     End If
 
-                    Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service"), List(Of DataTypes.Booking.Person.Service))
+                    Return cachedList
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Person.Service.ServiceList) [" & intProgress & "] " & ex.Message, ex)
@@ -342,7 +344,8 @@ Namespace DataTypes.Booking.Person
                     Dim intProgress As Integer = 0
                     Try
 
-                        If Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service.Texts") Is Nothing Then
+                        Dim cachedList As List(Of DataTypes.Booking.Person.Service.Texts) = CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service.Texts"), List(Of DataTypes.Booking.Person.Service.Texts))
+                        If cachedList Is Nothing Then
                             intProgress = 1
 
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -380,9 +383,10 @@ Namespace DataTypes.Booking.Person
 
                             intProgress = 4
                             Web.HttpContext.Current.Cache.Insert("DataTypes.Booking.Person.Service.Texts", list, Nothing, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            cachedList = list
                         End If
 
-                        Return CType(Web.HttpContext.Current.Cache("DataTypes.Booking.Person.Service.Texts"), List(Of DataTypes.Booking.Person.Service.Texts))
+                        Return cachedList
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Person.Service.Texts.TextsList) [" & intProgress & "] " & ex.Message, ex)

@@ -120,7 +120,8 @@ Namespace DataTypes.Booking.Place
                 ' caching.
                 Dim iStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Booking.Place.Schema") Is Nothing Then
+                    Dim tCached As List(Of Schema) = CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Schema"), List(Of Schema))
+                    If tCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
 
@@ -162,10 +163,11 @@ Namespace DataTypes.Booking.Place
                         ' Sliding expiry as for bookings. Nothing in this class removes the entry,
                         ' so table changes appear only after it expires or is removed elsewhere.
                         HttpContext.Current.Cache.Insert("DataTypes.Booking.Place.Schema", tSchemaList, objDependency, Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        tCached = tSchemaList
                     End If
                     ' The returned list is shared across requests, so callers should not change
                     ' it.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Booking.Place.Schema"), List(Of Schema))
+                    Return tCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Booking.Place.Schema.SchemaList) [" & iStep & "] " & ex.Message, ex)
                 Finally

@@ -99,7 +99,8 @@ Namespace DataTypes
                 Try
                     ' Needs a running HTTP request. Outside one, HttpContext.Current is Nothing
                     ' and this throws, which surfaces as the wrapped exception with step 0.
-                    If System.Web.HttpContext.Current.Cache.Item("DataTypes.Sync") Is Nothing Then
+                    Dim uCached As Generic.List(Of Sync) = DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.Sync"), Generic.List(Of Sync))
+                    If uCached Is Nothing Then
                         iStep = 10
 
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -140,8 +141,9 @@ Namespace DataTypes
                         ' while it keeps being read. All callers get the same list instance, so a
                         ' change made by one is seen by everyone.
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.Sync", uList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        uCached = uList
                     End If
-                    Return DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.Sync"), Generic.List(Of Sync))
+                    Return uCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Sync.SyncList) [" & iStep & "] " & ex.Message, ex)

@@ -73,7 +73,8 @@ Namespace DataTypes.SiteFunctions
                 Try
                     ' This relies on HttpContext.Current, so it works only during a web request.
                     ' Outside one, the lookup fails at stage 0.
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup") Is Nothing Then
+                    Dim iCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup")
+                    If iCached Is Nothing Then
                         Step1 = 1
                         tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -110,11 +111,12 @@ Namespace DataTypes.SiteFunctions
                         ' lives as long as it is read again within CacheExpire. The database is
                         ' queried only after a gap in reads at least that long.
                         HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.ModalPopup", iTempData, Nothing, Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        iCached = iTempData
                     End If
 
                     ' Every caller gets the list object held in the cache, not a list of its own,
                     ' until the entry expires.
-                    iRet = HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup")
+                    iRet = iCached
 
                 Catch ex As Exception
                     ' The number in brackets is the last stage reached: 0 cache lookup, 1 opening
@@ -200,7 +202,8 @@ Namespace DataTypes.SiteFunctions
                     Try
                         ' This list has its own cache key, so images and pop-ups expire
                         ' independently.
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup.Images") Is Nothing Then
+                        Dim iCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup.Images")
+                        If iCached Is Nothing Then
                             Step1 = 1
                             tData.SetConnection(QuasaDex.Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -228,10 +231,11 @@ Namespace DataTypes.SiteFunctions
                             Next
                             Step1 = 4
                             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.ModalPopup.Images", iTempData, Nothing, Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            iCached = iTempData
 
                         End If
 
-                        iRet = HttpContext.Current.Cache("DataTypes.SiteFunctions.ModalPopup.Images")
+                        iRet = iCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.ModalPopup.PopupImages.ImageList) [" & Step1 & "] " & ex.Message, ex)

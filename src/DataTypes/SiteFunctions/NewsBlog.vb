@@ -226,7 +226,8 @@ Namespace DataTypes.SiteFunctions
                 ' insert.
                 Dim iReadStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog") Is Nothing Then
+                    Dim tCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog")
+                    If tCached Is Nothing Then
                         iReadStep = 1
                         Me.tData.SetConnection(tData.ConnectionType.Customer)
 
@@ -267,8 +268,9 @@ Namespace DataTypes.SiteFunctions
                         ' while it keeps being read. Changes made directly in the table only show
                         ' after the entry expires or is removed.
                         HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.NewsBlog", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        tCached = tList
                     End If
-                    Return HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog")
+                    Return tCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.NewsBlog.NewsBlogList) [" & iReadStep & "] " & ex.Message, ex)
@@ -428,7 +430,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iReadStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory") Is Nothing Then
+                        Dim tCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory")
+                        If tCached Is Nothing Then
                             iReadStep = 1
                             Me.tData.SetConnection(tData.ConnectionType.Customer)
 
@@ -458,8 +461,9 @@ Namespace DataTypes.SiteFunctions
                             ' Same sliding expiration as the other lists. Nothing in this module
                             ' removes this key, so category changes show only after expiry.
                             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            tCached = tList
                         End If
-                        Return HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory")
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.NewsBlog.NewsBlogCategory.NewsBlogCategoryList) [" & iReadStep & "] " & ex.Message, ex)
@@ -684,7 +688,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iReadStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogPost") Is Nothing Then
+                        Dim tCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogPost")
+                        If tCached Is Nothing Then
                             iReadStep = 1
                             Me.tData.SetConnection(tData.ConnectionType.Customer)
 
@@ -721,8 +726,9 @@ Namespace DataTypes.SiteFunctions
                             ' Nothing in this module removes this key, so post changes show only
                             ' after the sliding expiration passes.
                             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.NewsBlog.NewsBlogPost", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            tCached = tList
                         End If
-                        Return HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogPost")
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.NewsBlog.NewsBlogPost.Posts) [" & iReadStep & "] " & ex.Message, ex)
@@ -877,7 +883,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iReadStep As Integer = 0
                     Try
-                        If HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogComment") Is Nothing Then
+                        Dim tCached As Object = HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogComment")
+                        If tCached Is Nothing Then
                             iReadStep = 1
                             Me.tData.SetConnection(tData.ConnectionType.Customer)
 
@@ -912,8 +919,9 @@ Namespace DataTypes.SiteFunctions
                             ' Save removes this key, so a saved comment shows on the next read
                             ' without waiting for expiry.
                             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.NewsBlog.NewsBlogComment", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            tCached = tList
                         End If
-                        Return HttpContext.Current.Cache("DataTypes.SiteFunctions.NewsBlog.NewsBlogComment")
+                        Return tCached
 
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.NewsBlog.NewsBlogComment.Comments) [" & iReadStep & "] " & ex.Message, ex)

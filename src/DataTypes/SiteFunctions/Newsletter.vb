@@ -102,10 +102,11 @@ Namespace DataTypes.SiteFunctions
       Get
         Dim iStep As Integer = 0
         Try
-          ' The key must match the Insert and the read below exactly, or the list is reloaded on
-          ' every access or the cast gets Nothing. HttpContext.Current is Nothing outside a
+          ' The key must match the Insert below exactly, or the list is reloaded on
+          ' every access. HttpContext.Current is Nothing outside a
           ' request, which fails here at step 0.
-          If HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter") Is Nothing Then
+          Dim tCached As List(Of Newsletter) = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter"), List(Of Newsletter))
+          If tCached Is Nothing Then
             iStep = 1
             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
             tData.objConn.Open()
@@ -143,10 +144,11 @@ Namespace DataTypes.SiteFunctions
             ' Sliding expiration: each read resets the CacheExpire timer, so a list read often
             ' stays cached and only drops out after CacheExpire passes with no reads.
             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Newsletter", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+            tCached = tList
           End If
           ' Returns the cached list itself; adding to or changing it alters what every later
           ' request sees until it expires.
-          Return DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter"), List(Of Newsletter))
+          Return tCached
 
         Catch ex As Exception
           ' iStep shows how far the load got: 0 before the cache check, 1 opening, 2 querying, 3
@@ -236,7 +238,8 @@ Namespace DataTypes.SiteFunctions
       Private Sub Fill()
         Dim iStep As Integer = 0
         Try
-          If HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Settings") Is Nothing Then
+          Dim tCached As Newsletter.Settings = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Settings"), Newsletter.Settings)
+          If tCached Is Nothing Then
             iStep = 1
             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
             tData.objConn.Open()
@@ -267,11 +270,12 @@ Namespace DataTypes.SiteFunctions
 
             iStep = 4
             HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Newsletter.Settings", tItem, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+            tCached = tItem
           End If
 
           ' Copies the cached values into this instance, so later changes to its properties never
           ' reach the cache or other instances.
-          Dim rItem As Newsletter.Settings = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Settings"), Newsletter.Settings)
+          Dim rItem As Newsletter.Settings = tCached
           _SettingsId = rItem.SettingsId
           _Head = rItem.Head
           _Foot = rItem.Foot
@@ -333,7 +337,8 @@ Namespace DataTypes.SiteFunctions
         Get
           Dim iStep As Integer = 0
           Try
-            If HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Category") Is Nothing Then
+            Dim tCached As List(Of Newsletter.Category) = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Category"), List(Of Newsletter.Category))
+            If tCached Is Nothing Then
               iStep = 1
               tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
               tData.objConn.Open()
@@ -361,10 +366,11 @@ Namespace DataTypes.SiteFunctions
 
               iStep = 4
               HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Newsletter.Category", tList, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+              tCached = tList
             End If
             ' Returns the cached list itself, shared by all callers; changes made to it persist
             ' until it expires.
-            Return DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.Newsletter.Category"), List(Of Newsletter.Category))
+            Return tCached
 
           Catch ex As Exception
             Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.Newsletter.Category.CategoryList) [" & iStep & "] " & ex.Message, ex)

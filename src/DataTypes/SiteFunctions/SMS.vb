@@ -62,7 +62,8 @@ Namespace DataTypes.SiteFunctions
                 Get
                     Dim iStep As Integer = 0
                     Try
-                        If System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.SMS.Category") Is Nothing Then
+                        Dim oCached As Generic.List(Of Category) = DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.SMS.Category"), Generic.List(Of Category))
+                        If oCached Is Nothing Then
                             iStep = 10
                             tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -90,10 +91,11 @@ Namespace DataTypes.SiteFunctions
                             ' Sliding expiration from Functions.Control.CacheExpire. The cached
                             ' list is shared by all requests, so callers must not modify it.
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.SMS.Category", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            oCached = oList
                             iStep = 40
                         End If
 
-                        Return DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.SMS.Category"), Generic.List(Of Category))
+                        Return oCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.SMS.Category.CategoryList) [" & iStep & "] " & ex.Message, ex)
                     Finally

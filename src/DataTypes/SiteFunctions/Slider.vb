@@ -443,7 +443,8 @@ Public Class Slider
                     ' This reads the database only when the cache entry is missing. Two requests
                     ' that miss at the same time may both load and insert, and the later insert
                     ' replaces the earlier one.
-                    If System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider.Panel") Is Nothing Then
+                    Dim cCached As Object = System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider.Panel")
+                    If cCached Is Nothing Then
                         Count = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
 
@@ -489,12 +490,13 @@ Public Class Slider
                         ' Functions.Control.CacheExpire. It also has no dependency, so database
                         ' edits are not seen until it goes unused for that long or is removed.
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Slider.Panel", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        cCached = cList
 
                     End If
 
                     ' This returns the cached list instance itself, so any change a caller makes
                     ' to it is seen by every later request until the entry expires.
-                    Return System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider.Panel")
+                    Return cCached
 
                 Catch ex As Exception
                     ' Count shows how far loading got before the failure. 0 means before
@@ -537,7 +539,8 @@ Public Class Slider
         Get
             Dim Count As Integer = 0
             Try
-                If System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider") Is Nothing Then
+                Dim cCached As Object = System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider")
+                If cCached Is Nothing Then
                     Count = 1
                     tData.SetConnection(DataProvider.ConnectionType.Customer)
 
@@ -596,10 +599,11 @@ Public Class Slider
                     ' All sliders for the site share this one cache key, whichever Slider instance
                     ' asked for them.
                     System.Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.Slider", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    cCached = cList
 
                 End If
 
-                Return System.Web.HttpContext.Current.Cache("DataTypes.SiteFunctions.Slider")
+                Return cCached
 
             Catch ex As Exception
                 ' Count uses the same stages as in PanelsList. "[2]" means the query or the fill

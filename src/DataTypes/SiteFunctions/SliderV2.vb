@@ -723,7 +723,8 @@ Namespace DataTypes.SiteFunctions
 					Dim iStep As Integer = 0
 					Dim rData As DataSet
 					Try
-						If HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel") Is Nothing Then
+						Dim pCached As List(Of Panel) = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel"), List(Of Panel))
+						If pCached Is Nothing Then
 
 							iStep = 10
 							tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -767,8 +768,9 @@ Namespace DataTypes.SiteFunctions
 							' Only reached when every row converted, so a failed load leaves no
 							' cache entry behind.
 							HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.SliderV2.Panel", p, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+							pCached = p
 						End If
-						Return DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel"), List(Of Panel))
+						Return pCached
 					Catch ex As Exception
 						Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.SliderV2.Panel.PanelsList) [" & iStep & "] " & ex.Message, ex)
 					Finally
@@ -861,7 +863,8 @@ Namespace DataTypes.SiteFunctions
 						Dim iStep As Integer = 0
 						Dim rData As DataSet
 						Try
-							If HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel.Caption") Is Nothing Then
+							Dim pCached As List(Of Caption) = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel.Caption"), List(Of Caption))
+							If pCached Is Nothing Then
 
 								iStep = 10
 								tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -896,8 +899,9 @@ Namespace DataTypes.SiteFunctions
 								' Like the panel list, this is cached only after every row
 								' converted.
 								HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.SliderV2.Panel.Caption", p, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+								pCached = p
 							End If
-							Return DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2.Panel.Caption"), List(Of Caption))
+							Return pCached
 						Catch ex As Exception
 							Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.SliderV2.Panel.Caption.CaptionsList) [" & iStep & "] " & ex.Message, ex)
 						Finally
@@ -930,7 +934,8 @@ Namespace DataTypes.SiteFunctions
 					' The whole table is read once and kept in the web cache with sliding
 					' expiration Control.CacheExpire. Database edits show up only after the entry
 					' expires or is removed.
-					If HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2") Is Nothing Then
+					Dim pCached As List(Of SliderV2) = DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2"), List(Of SliderV2))
+					If pCached Is Nothing Then
 
 						iStep = 10
 						tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -1146,8 +1151,9 @@ Namespace DataTypes.SiteFunctions
 						' Reached only when every row parsed. After any failure nothing is cached,
 						' so the next call goes back to the database.
 						HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.SliderV2", p, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+						pCached = p
 					End If
-					Return DirectCast(HttpContext.Current.Cache("DataTypes.SiteFunctions.SliderV2"), List(Of SliderV2))
+					Return pCached
 				Catch ex As Exception
 					' iStep marks the stage that failed: 10 connect, 20 query, 100 and 110 row
 					' columns, 120 splitting a setting, 130 converting it, 140 to 160 the

@@ -69,7 +69,8 @@ Namespace DataTypes.SiteFunctions
             Get
                 Dim iStep As Integer = 0
                 Try
-                    If System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.TextInsert") Is Nothing Then
+                    Dim oCached As Generic.List(Of TextInsert) = DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.TextInsert"), Generic.List(Of TextInsert))
+                    If oCached Is Nothing Then
                         iStep = 10
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -101,11 +102,12 @@ Namespace DataTypes.SiteFunctions
                         ' Sliding expiration from Functions.Control.CacheExpire. The list is
                         ' shared across requests.
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.SiteFunctions.TextInsert", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        oCached = oList
                     End If
 
-                    ' Reads back through the cache even right after inserting, so every caller
+                    ' Returns the list read from or just put in the cache, so every caller
                     ' gets the same list instance.
-                    Return DirectCast(System.Web.HttpContext.Current.Cache.Item("DataTypes.SiteFunctions.TextInsert"), Generic.List(Of TextInsert))
+                    Return oCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.SiteFunctions.TextInsert.TextInsertList) [" & iStep & "] " & ex.Message, ex)
                 Finally

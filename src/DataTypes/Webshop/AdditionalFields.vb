@@ -135,7 +135,8 @@ Namespace DataTypes.Webshop
                 ' kept in the application cache under a fixed key. Every caller gets the same list
                 ' object, so changing it affects all requests until the entry expires.
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields") Is Nothing Then
+                    Dim myCached As List(Of DataTypes.Webshop.AdditionalFields) = CType(HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields"), List(Of DataTypes.Webshop.AdditionalFields))
+                    If myCached Is Nothing Then
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
                         ' Only rows with Active = 1 are loaded, so Active is True on every item in
@@ -170,9 +171,10 @@ Namespace DataTypes.Webshop
                         ' within Functions.Control.CacheExpire. Database edits show up only after
                         ' it goes idle or is removed.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.AdditionalFields", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields"), List(Of DataTypes.Webshop.AdditionalFields))
+                    Return myCached
                 Catch ex As Exception
                     ' Every failure is wrapped here, including a missing HttpContext, and the
                     ' original exception is kept as InnerException.
@@ -279,7 +281,8 @@ Namespace DataTypes.Webshop
                     Dim iValuesList As Integer = 0
 
                     Try
-                        If HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields.Values") Is Nothing Then
+                        Dim myCached As List(Of DataTypes.Webshop.AdditionalFields.Values) = CType(HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields.Values"), List(Of DataTypes.Webshop.AdditionalFields.Values))
+                        If myCached Is Nothing Then
                             iValuesList = 1
                             tData.SetConnection(DataProvider.ConnectionType.Customer)
                             tData.objConn.Open()
@@ -306,9 +309,10 @@ Namespace DataTypes.Webshop
                             Next
                             iValuesList = 4
                             HttpContext.Current.Cache.Insert("DataTypes.Webshop.AdditionalFields.Values", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                            myCached = myList
                         End If
 
-                        Return CType(HttpContext.Current.Cache("DataTypes.Webshop.AdditionalFields.Values"), List(Of DataTypes.Webshop.AdditionalFields.Values))
+                        Return myCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.AdditionalFields.Values.ValuesList) [" & iValuesList & "] " & ex.Message, ex)
                     Finally

@@ -44,7 +44,8 @@ Namespace DataTypes.Webshop
         Public ReadOnly Property Bonus As List(Of DataTypes.Webshop.BonusMembers)
             Get
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.BonusMembers") Is Nothing Then
+                    Dim myCached As List(Of DataTypes.Webshop.BonusMembers) = CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusMembers"), List(Of DataTypes.Webshop.BonusMembers))
+                    If myCached Is Nothing Then
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
                         ' The WHERE on tbl_Login_Users.Active drops members whose login row is
@@ -68,9 +69,10 @@ Namespace DataTypes.Webshop
                         ' Stays cached while in use; Save removes this key so the next read
                         ' reloads the balances.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.BonusMembers", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusMembers"), List(Of DataTypes.Webshop.BonusMembers))
+                    Return myCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.BonusMembers.Bonus) " & ex.Message, ex)
                 Finally

@@ -75,7 +75,8 @@ Namespace DataTypes.Webshop
                 ' shares the list, which is rebuilt only after the entry expires or is removed. A
                 ' NULL column makes the whole load fail.
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.BonusPoints") Is Nothing Then
+                    Dim myCached As List(Of DataTypes.Webshop.BonusPoints) = CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusPoints"), List(Of DataTypes.Webshop.BonusPoints))
+                    If myCached Is Nothing Then
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
                         Dim strSQL As String = "SELECT id, PriceFrom, PriceTo, PointsPerSEK FROM tbl_Webshop_Bonus_Points ORDER BY PriceFrom, PriceTo, PointsPerSEK, id"
@@ -97,9 +98,10 @@ Namespace DataTypes.Webshop
                         Next
 
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.BonusPoints", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusPoints"), List(Of DataTypes.Webshop.BonusPoints))
+                    Return myCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.BonusPoints.Bonus) " & ex.Message, ex)
                 Finally

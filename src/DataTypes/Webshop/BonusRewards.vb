@@ -58,7 +58,8 @@ Namespace DataTypes.Webshop
                 ' shared application cache with sliding expiration. Nothing in this class removes
                 ' the entry, so table edits appear only after it expires.
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.BonusRewards") Is Nothing Then
+                    Dim myCached As List(Of DataTypes.Webshop.BonusRewards) = CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusRewards"), List(Of DataTypes.Webshop.BonusRewards))
+                    If myCached Is Nothing Then
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
                         Dim strSQL As String = "SELECT id, Points, Discount FROM tbl_Webshop_Bonus_Reward ORDER BY Points, Discount, id"
@@ -81,9 +82,10 @@ Namespace DataTypes.Webshop
                         Next
 
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.BonusRewards", myList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.BonusRewards"), List(Of DataTypes.Webshop.BonusRewards))
+                    Return myCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.BonusRewards.Bonus) " & ex.Message, ex)
                 Finally

@@ -134,15 +134,17 @@ Public Class Campain
                 i = 10
                 ' On a cache miss an empty list is cached. Every caller then shares that one
                 ' instance until it expires, so changes to it are seen by all requests.
-                If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain.CampainLimits") Is Nothing Then
+                Dim tCached As Object = System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain.CampainLimits")
+                If tCached Is Nothing Then
                     i = 20
 
 
                     Dim tmpList As New List(Of Campain.CampainLimits)
                     System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.Campain.CampainLimits", tmpList, Nothing,
                                                     System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                    tCached = tmpList
                 End If
-                Return System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain.CampainLimits")
+                Return tCached
 
             Catch ex As Exception
                 ' i tells which step failed: 10 before the cache check, 20 while inserting.
@@ -165,7 +167,8 @@ Public Class Campain
     Public ReadOnly Property CampainList() As List(Of DataTypes.Webshop.Campain)
         Get
             Try
-                If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain") Is Nothing Then
+                Dim tCached As List(Of DataTypes.Webshop.Campain) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain"), List(Of DataTypes.Webshop.Campain))
+                If tCached Is Nothing Then
                     tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                     tData.objConn.Open()
                     ' Newest start date comes first, and id breaks ties so the order stays stable.
@@ -205,9 +208,10 @@ Public Class Campain
                     ' it goes unread for CacheExpire, so regular reads keep serving the old rows.
                     System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.Campain", tmpList, Nothing,
                                                             System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                    tCached = tmpList
 
                 End If
-                Return CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Campain"), List(Of DataTypes.Webshop.Campain))
+                Return tCached
 
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Campain.CampainList) " & ex.Message, ex)

@@ -92,7 +92,8 @@ Namespace DataTypes.Webshop
             ' failed, for example [2] for the query or [3] for reading a row.
             Dim Index As Integer = 0
             Try
-                If Current.Cache("DataTypes.Webshop.Currency") Is Nothing Then
+                Dim CachedList As List(Of Currency) = CType(Current.Cache("DataTypes.Webshop.Currency"), List(Of Currency))
+                If CachedList Is Nothing Then
                     Index = 1
                     tData.SetConnection(Provider.DataProvider.ConnectionType.Admin)
                     tData.objConn.Open()
@@ -123,9 +124,10 @@ Namespace DataTypes.Webshop
 
                     Index = 4
                     Current.Cache.Insert("DataTypes.Webshop.Currency", MyReturn, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    CachedList = MyReturn
                 End If
 
-                Return CType(Current.Cache("DataTypes.Webshop.Currency"), List(Of Currency))
+                Return CachedList
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Currency.CurrencyList) [" & Index & "] " & ex.Message, ex)
             Finally
@@ -213,7 +215,8 @@ End Class
                 End If
 
                 Index = 1
-                If Current.Cache("DataTypes.Webshop.CurrencyRate") Is Nothing Then
+                Dim CachedList As List(Of CurrencyRate) = CType(Current.Cache("DataTypes.Webshop.CurrencyRate"), List(Of CurrencyRate))
+                If CachedList Is Nothing Then
                     Index = 2
                     Dim stream As IO.Stream = System.Net.WebRequest.Create(System.Configuration.ConfigurationManager.AppSettings("Currency.EcbRatesUrl")).GetResponse().GetResponseStream()
 
@@ -252,9 +255,10 @@ End Class
 
                     Index = 9
                     Current.Cache.Insert("DataTypes.Webshop.CurrencyRate", Value, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    CachedList = Value
                 End If
 
-                Return CType(Current.Cache("DataTypes.Webshop.CurrencyRate"), List(Of CurrencyRate))
+                Return CachedList
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from ECB (DataTypes.Webshop.CurrencyRate.Rates) [" & Index & "] " & ex.Message, ex)
             End Try

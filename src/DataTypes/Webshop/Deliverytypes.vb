@@ -149,7 +149,8 @@ Namespace DataTypes.Webshop
     Public ReadOnly Property DeliveryTypes() As List(Of Deliverytypes)
         Get
             Try
-                If Current.Cache("DataTypes.Webshop.Deliverytypes") Is Nothing Then
+                Dim CachedList As List(Of Deliverytypes) = CType(Current.Cache("DataTypes.Webshop.Deliverytypes"), List(Of Deliverytypes))
+                If CachedList Is Nothing Then
                     tData.SetConnection(Provider.DataProvider.ConnectionType.Admin)
                     tData.objConn.Open()
 
@@ -181,9 +182,10 @@ Namespace DataTypes.Webshop
                     Next
 
                     Current.Cache.Insert("DataTypes.Webshop.Deliverytypes", MyReturn, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    CachedList = MyReturn
                 End If
 
-                Return CType(Current.Cache("DataTypes.Webshop.Deliverytypes"), List(Of Deliverytypes))
+                Return CachedList
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Deliverytypes.DeliveryTypes) " & ex.Message, ex)
             Finally
@@ -382,7 +384,8 @@ End Class
     Public ReadOnly Property DeliveryList() As List(Of DeliverytypesCustomer)
         Get
             Try
-                If Current.Cache("DataTypes.Webshop.DeliverytypesCustomer") Is Nothing Then
+                Dim CachedList As List(Of DeliverytypesCustomer) = CType(Current.Cache("DataTypes.Webshop.DeliverytypesCustomer"), List(Of DeliverytypesCustomer))
+                If CachedList Is Nothing Then
                     tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                     tData.objConn.Open()
 
@@ -417,9 +420,10 @@ End Class
                     Next
 
                     Current.Cache.Insert("DataTypes.Webshop.DeliverytypesCustomer", MyReturn, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    CachedList = MyReturn
                 End If
 
-                Return CType(Current.Cache("DataTypes.Webshop.DeliverytypesCustomer"), List(Of DeliverytypesCustomer))
+                Return CachedList
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.DeliverytypesCustomer.DeliveryList) " & ex.Message, ex)
             Finally

@@ -46,7 +46,8 @@ Namespace DataTypes.Webshop
             Get
                 Try
 
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.DeliverytypesPricelist") Is Nothing Then
+                    Dim cCached As List(Of DeliverytypesPricelist) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.DeliverytypesPricelist"), List(Of DeliverytypesPricelist))
+                    If cCached Is Nothing Then
                         Dim cList As New List(Of DeliverytypesPricelist)
 
                         ' The table is read twice: first over the Admin connection (MasterPrice
@@ -89,9 +90,10 @@ Namespace DataTypes.Webshop
                         ' absolute expiry. It stays cached until it goes unused for that long or
                         ' is removed.
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.DeliverytypesPricelist", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        cCached = cList
                     End If
 
-                    Return CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.DeliverytypesPricelist"), List(Of DeliverytypesPricelist))
+                    Return cCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.DeliveryPrice.PriceList) " & ex.Message, ex)
                 Finally

@@ -38,7 +38,8 @@ Namespace DataTypes.Webshop
                 Dim Stage As Integer = 0
                 Try
 
-                    If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.Members") Is Nothing Then
+                    Dim cCached As List(Of Member) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.Members"), List(Of Member))
+                    If cCached Is Nothing Then
 
                         Stage = 1
                         tData.SetConnection(ConnectionType.Customer)
@@ -66,9 +67,10 @@ Namespace DataTypes.Webshop
                         Next
                         Stage = 4
                         System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.Member.Members", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                        cCached = cList
                     End If
 
-                    Return CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.Members"), List(Of Member))
+                    Return cCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Member.Members) [" & Stage & "] " & ex.Message, ex)
                 Finally
@@ -123,7 +125,8 @@ Namespace DataTypes.Webshop
 
                         ' Has its own cache key, apart from Member.Members, so clearing credits
                         ' leaves the member list cached.
-                        If System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.MemberCredit.Members") Is Nothing Then
+                        Dim cCached As List(Of MemberCredit) = CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.MemberCredit.Members"), List(Of MemberCredit))
+                        If cCached Is Nothing Then
 
                             Stage = 1
                             tData.SetConnection(ConnectionType.Customer)
@@ -147,9 +150,10 @@ Namespace DataTypes.Webshop
                             Next
                             Stage = 4
                             System.Web.HttpContext.Current.Cache.Insert("DataTypes.Webshop.Member.MemberCredit.Members", cList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, QuasaDex.Functions.Control.CacheExpire)
+                            cCached = cList
                         End If
 
-                        Return CType(System.Web.HttpContext.Current.Cache("DataTypes.Webshop.Member.MemberCredit.Members"), List(Of MemberCredit))
+                        Return cCached
                     Catch ex As Exception
                         Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Member.MemberCredit.Members) [" & Stage & "] " & ex.Message, ex)
                     Finally

@@ -684,7 +684,8 @@ Namespace DataTypes.Webshop
 		Public ReadOnly Property OrderList() As List(Of Order)
 			Get
 				Try
-					If HttpContext.Current.Cache("DataTypes.Webshop.Order") Is Nothing Then
+					Dim CachedList As Object = HttpContext.Current.Cache("DataTypes.Webshop.Order")
+					If CachedList Is Nothing Then
 						Call tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
 						tData.objConn.Open()
 						Dim strSQL = "SELECT id, OrderNo, OrderGuid, OrderDate, IP, Status, " &
@@ -751,8 +752,9 @@ Namespace DataTypes.Webshop
 							ReturnList.Add(tClass)
 						Next
 						Call HttpContext.Current.Cache.Insert("DataTypes.Webshop.Order", ReturnList, Nothing, Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+						CachedList = ReturnList
 					End If
-					Return HttpContext.Current.Cache("DataTypes.Webshop.Order")
+					Return CachedList
 				Catch ex As Exception
 					Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Order.OrderList) " & ex.Message, ex)
 				Finally
@@ -809,7 +811,8 @@ Namespace DataTypes.Webshop
 		Public ReadOnly Property TempOrderList() As List(Of Order)
 			Get
 				Try
-					If HttpContext.Current.Cache("DataTypes.Webshop.Order.Temp") Is Nothing Then
+					Dim CachedList As Object = HttpContext.Current.Cache("DataTypes.Webshop.Order.Temp")
+					If CachedList Is Nothing Then
 						Dim tGeneration As Integer = TempGeneration
 						Call tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
 						tData.objConn.Open()
@@ -877,7 +880,7 @@ Namespace DataTypes.Webshop
 						End SyncLock
 						Return ReturnList
 					End If
-					Return HttpContext.Current.Cache("DataTypes.Webshop.Order.Temp")
+					Return CachedList
 				Catch ex As Exception
 					Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Order.TempOrderList) " & ex.Message, ex)
 				Finally

@@ -73,7 +73,8 @@ Namespace DataTypes.Webshop
                 Try
                     ' Images for all active products are loaded once and kept under one shared
                     ' cache key.
-                    If Current.Cache("DataTypes.Webshop.ProductImage") Is Nothing Then
+                    Dim oCached As List(Of ProductImage) = CType(Current.Cache("DataTypes.Webshop.ProductImage"), List(Of ProductImage))
+                    If oCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -106,11 +107,12 @@ Namespace DataTypes.Webshop
                         iStep = 4
                         Current.Cache.Insert("DataTypes.Webshop.ProductImage", oCollection, Nothing, _
                             Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        oCached = oCollection
                     End If
 
                     ' The cached list instance itself is returned, so changes to it affect all
                     ' callers.
-                    Return CType(Current.Cache("DataTypes.Webshop.ProductImage"), List(Of ProductImage))
+                    Return oCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductImage.ProductImages) [" & iStep & "] " & ex.Message, ex)
                 Finally

@@ -73,7 +73,8 @@ Namespace DataTypes.Webshop
                 Try
                     ' Captions of all images are cached together under one key and shared by every
                     ' instance.
-                    If Current.Cache("DataTypes.Webshop.ProductImageText") Is Nothing Then
+                    Dim oCached As List(Of ProductImageText) = CType(Current.Cache("DataTypes.Webshop.ProductImageText"), List(Of ProductImageText))
+                    If oCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -106,10 +107,11 @@ Namespace DataTypes.Webshop
                         iStep = 4
                         Current.Cache.Insert("DataTypes.Webshop.ProductImageText", oCollection, Nothing, _
                             Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        oCached = oCollection
                     End If
 
                     ' Callers get the shared cached list, so it must not be modified.
-                    Return CType(Current.Cache("DataTypes.Webshop.ProductImageText"), List(Of ProductImageText))
+                    Return oCached
                 Catch ex As Exception
                     ' iStep marks the phase: 1 connect, 2 query, 3 row mapping, 4 cache insert.
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductImageText.ProductImageTexts) [" & iStep & "] " & ex.Message, ex)

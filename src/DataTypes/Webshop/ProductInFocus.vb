@@ -96,7 +96,8 @@ Namespace DataTypes.Webshop
             Get
                 Dim iProcessStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ProductInFocus") Is Nothing Then
+                    Dim oCached As List(Of ProductInFocus) = CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductInFocus"), List(Of ProductInFocus))
+                    If oCached Is Nothing Then
                         iProcessStep = 10
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -137,9 +138,10 @@ Namespace DataTypes.Webshop
                         ' The same list instance is given to every caller until the cache entry
                         ' expires.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ProductInFocus", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        oCached = oList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductInFocus"), List(Of ProductInFocus))
+                    Return oCached
                 Catch ex As Exception
                     ' Steps: 10 connect, 20 query, 30 row mapping, 40 caching.
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductInFocus.Products) [" & iProcessStep & "] " & ex.Message, ex)

@@ -74,7 +74,8 @@ Namespace DataTypes.Webshop
             Get
                 Dim iProcessStep As Integer = 0
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ProductPriceStafflade") Is Nothing Then
+                    Dim oCached As List(Of ProductPriceStafflade) = CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductPriceStafflade"), List(Of ProductPriceStafflade))
+                    If oCached Is Nothing Then
                         ' The steps here run 1 to 4, not 10 to 40 as in the media loader.
                         iProcessStep = 1
                         tData.SetConnection(DataProvider.ConnectionType.Customer)
@@ -109,9 +110,10 @@ Namespace DataTypes.Webshop
                         ' The same list instance is returned to all callers until the cache entry
                         ' expires.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ProductPriceStafflade", oList, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        oCached = oList
                     End If
 
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.ProductPriceStafflade"), List(Of ProductPriceStafflade))
+                    Return oCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductPriceStafflade.ProductPricesStafflade) [" & iProcessStep & "] " & ex.Message, ex)
                 Finally

@@ -60,7 +60,8 @@ Namespace DataTypes.Webshop
                 Try
                     ' Every recommendation of every product is loaded once and shared through the
                     ' cache.
-                    If Current.Cache("DataTypes.Webshop.ProductRecommend") Is Nothing Then
+                    Dim oCached As List(Of ProductRecommend) = CType(Current.Cache("DataTypes.Webshop.ProductRecommend"), List(Of ProductRecommend))
+                    If oCached Is Nothing Then
                         iStep = 1
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
@@ -93,10 +94,11 @@ Namespace DataTypes.Webshop
                         iStep = 4
                         Current.Cache.Insert("DataTypes.Webshop.ProductRecommend", oCollection, Nothing, _
                             Caching.Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        oCached = oCollection
                     End If
 
                     ' The shared cached list is returned. Filter a copy rather than changing it.
-                    Return CType(Current.Cache("DataTypes.Webshop.ProductRecommend"), List(Of ProductRecommend))
+                    Return oCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.ProductRecommend.ProductRecommendation) [" & iStep & "] " & ex.Message, ex)
                 Finally

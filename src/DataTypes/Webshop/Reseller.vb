@@ -103,7 +103,8 @@ Namespace DataTypes.Webshop
             Try
                 ' The cached list is shared by all requests, so callers must not add, remove or
                 ' change entries in it.
-                If HttpContext.Current.Cache("DataTypes.Webshop.Reseller") Is Nothing Then
+                Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Webshop.Reseller")
+                If myCached Is Nothing Then
                     step_Renamed = 1
 
                     tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
@@ -137,9 +138,10 @@ Namespace DataTypes.Webshop
                     ' Sliding expiration only, so edits to the table show up only after the entry
                     ' has gone unread for Control.CacheExpire.
                     HttpContext.Current.Cache.Insert("DataTypes.Webshop.Reseller", myList, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                    myCached = myList
                 End If
 
-                Return HttpContext.Current.Cache("DataTypes.Webshop.Reseller")
+                Return myCached
 
             Catch ex As Exception
                 Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Reseller.Resellers) [" & step_Renamed & "] " & ex.Message, ex)
@@ -216,7 +218,8 @@ Namespace DataTypes.Webshop
                 Try
                     ' Same caching rule as Resellers: a shared list with sliding expiration, which
                     ' callers must not modify.
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ResellerCategory") Is Nothing Then
+                    Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Webshop.ResellerCategory")
+                    If myCached Is Nothing Then
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
 
@@ -243,9 +246,10 @@ Namespace DataTypes.Webshop
 
 
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ResellerCategory", myList, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return HttpContext.Current.Cache("DataTypes.Webshop.ResellerCategory")
+                    Return myCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill with data from database (DataTypes.Webshop.Reseller.ResellerCategory.ResellerData) " & ex.Message, ex)
@@ -333,7 +337,8 @@ Namespace DataTypes.Webshop
                 Try
                     ' Same caching rule as Resellers: a shared list with sliding expiration, which
                     ' callers must not modify.
-                    If HttpContext.Current.Cache("DataTypes.Webshop.ResellerProducts") Is Nothing Then
+                    Dim myCached As Object = HttpContext.Current.Cache("DataTypes.Webshop.ResellerProducts")
+                    If myCached Is Nothing Then
                         tData.SetConnection(Provider.DataProvider.ConnectionType.Customer)
                         tData.objConn.Open()
 
@@ -363,9 +368,10 @@ Namespace DataTypes.Webshop
 
 
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.ResellerProducts", myList, Nothing, Caching.Cache.NoAbsoluteExpiration, Control.CacheExpire)
+                        myCached = myList
                     End If
 
-                    Return HttpContext.Current.Cache("DataTypes.Webshop.ResellerProducts")
+                    Return myCached
 
                 Catch ex As Exception
                     Throw New Exception("Unable to fill with data from database (DataTypes.Webshop.Reseller.ResellerProducts.ResellerData) " & ex.Message, ex)

@@ -960,7 +960,8 @@ Namespace DataTypes.Webshop
             ' has gone unused that long or is removed. Two requests that both find the cache empty
             ' will both query, and the later insert replaces the earlier. HttpContext.Current must
             ' exist; outside a request the failure is wrapped with step 0.
-            If HttpContext.Current.Cache("DataTypes.Webshop.Settings") Is Nothing Then
+            Dim tCached As Settings = CType(HttpContext.Current.Cache("DataTypes.Webshop.Settings"), Settings)
+            If tCached Is Nothing Then
                 ' mCount records the step reached (10 open, 20 query, 30 copy rows). It goes into
                 ' the wrapped exception message, with the original kept as InnerException.
                 mCount = 10
@@ -1055,6 +1056,7 @@ Namespace DataTypes.Webshop
                     ' is skipped, this instance keeps its field defaults, and every later
                     ' construction queries the table again.
                     HttpContext.Current.Cache.Insert("DataTypes.Webshop.Settings", tObj, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                    tCached = tObj
                 Next
 
                 objDS.Dispose()
@@ -1062,8 +1064,8 @@ Namespace DataTypes.Webshop
 
             ' Values are copied field by field from the shared cached object, so setters called on
             ' this instance never change what other requests read.
-            If HttpContext.Current.Cache("DataTypes.Webshop.Settings") Is Nothing = False Then
-                Dim objInfo As Settings = CType(HttpContext.Current.Cache("DataTypes.Webshop.Settings"), Settings)
+            If tCached Is Nothing = False Then
+                Dim objInfo As Settings = tCached
 
                 _Type = objInfo.Type
                 _MemberRegOnSite = objInfo.MemberRegOnSite
@@ -1215,7 +1217,8 @@ Namespace DataTypes.Webshop
                 Dim mCount As Integer = 0
 
                 Try
-                    If HttpContext.Current.Cache("DataTypes.Webshop.Settings.Texts") Is Nothing Then
+                    Dim mCached As List(Of Texts) = CType(HttpContext.Current.Cache("DataTypes.Webshop.Settings.Texts"), List(Of Texts))
+                    If mCached Is Nothing Then
                         ' mCount 1 to 4 marks the step reached and goes into the wrapped exception
                         ' message.
                         mCount = 1
@@ -1245,11 +1248,12 @@ Namespace DataTypes.Webshop
                         ' The list is inserted even when the table is empty, so an empty list is
                         ' cached and served until it expires rather than queried on every call.
                         HttpContext.Current.Cache.Insert("DataTypes.Webshop.Settings.Texts", mList, Nothing, Cache.NoAbsoluteExpiration, Functions.Control.CacheExpire)
+                        mCached = mList
                         mCount = 4
                     End If
 
                     ' This returns the cached List object itself, not a copy.
-                    Return CType(HttpContext.Current.Cache("DataTypes.Webshop.Settings.Texts"), List(Of Texts))
+                    Return mCached
                 Catch ex As Exception
                     Throw New Exception("Unable to fill list with data from database (DataTypes.Webshop.Settings.Texts.TextsList) [" & mCount & "] " & ex.Message, ex)
                 Finally

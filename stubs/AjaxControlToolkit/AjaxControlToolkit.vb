@@ -1,6 +1,7 @@
 ' Stands in for the AjaxControlToolkit library (not served by NuGet here). Written from the
-' project's callers (MenuHandler.vb, Webshop/ProductHandler.4.vb, SiteFunctions/Controls/Forms.vb,
-' ErrorHandler.vb): only the types and members they use, rendered as plain HTML and inline script.
+' project's callers (MenuHandler.vb, Webshop/ProductHandler_Details.vb,
+' SiteFunctions/Controls/Forms.vb, ErrorHandler.vb): only the types and members they use, rendered
+' as plain HTML and inline script.
 Imports System.Web
 Imports System.Web.UI
 

@@ -1,8 +1,8 @@
 ' Stands in for Handelsbanken's Säljfinans client library se.handelsbanken.saljfinans (web-service
 ' clients, campaign calculator, hosted-checkout XML). Written from the project's callers
-' (Handlers/Webshop/Payment/Handelsbanken.vb; CheckOutHandler.3.vb only imports it); it holds only what
-' they use. The server is the address in the appSettings key "Handelsbanken.BaseUrl" (a base address
-' handed to a client is used only when the key is not set). Calls are SOAP 1.1 posts to
+' (Handlers/Webshop/Payment/Handelsbanken.vb; CheckOutHandler_Details.vb only imports it); it holds
+' only what they use. The server is the address in the appSettings key "Handelsbanken.BaseUrl" (a
+' base address handed to a client is used only when the key is not set). Calls are SOAP 1.1 posts to
 ' {base}/ws/AccountService and {base}/ws/InvoiceService with HTTP Basic auth user:password.
 Imports System.Configuration
 Imports System.Globalization

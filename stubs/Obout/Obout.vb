@@ -1,7 +1,8 @@
 ' Stands in for obout's ASP.NET controls (obout_ASPNET_CS, Obout.Ajax.UI.TreeView, OboutInc.SlideMenu,
 ' OboutInc.Show), not served by NuGet here. Written from the project's callers (MenuHandler.vb,
-' MainHandler.vb, SiteFunctions/Controls/Slider.vb, CheckOutHandler.12.vb, ProductHandler.7.vb):
-' only the types and members they use, rendered as plain HTML and inline script.
+' MainHandler.vb, SiteFunctions/Controls/Slider.vb, CheckOutHandler_KlarnaAddressChange.vb,
+' ProductHandler_Feeds.vb): only the types and members they use, rendered as plain HTML and inline
+' script.
 Imports System.Web
 Imports System.Web.UI
 

@@ -2,10 +2,11 @@
 ' order management (ordermanagement/v1/orders/{id}: read, acknowledge), with the push to the shop.
 ' Written from the project's callers: the in-repo client Handlers/Webshop/Payment/KcoAPI (HTTP Basic
 ' eid:shared secret, checked against "klarna <eid> <secret>" in merchants.txt, snake_case JSON) used by
-' CheckOutHandler.10/11/12.vb and Payment/KlarnaCheckout.vb. An order stays checkout_incomplete; the
-' iframe page (POST, as the buyer completes it with the billing address fields) authorizes it only when a
-' test approved its order_id, then POSTs merchant_urls.push and sends the browser to
-' merchant_urls.confirmation ({checkout.order.id} filled in).
+' CheckOutHandler_KlarnaCheckout.vb, CheckOutHandler_KlarnaOrderUpdate.vb,
+' CheckOutHandler_KlarnaAddressChange.vb and Payment/KlarnaCheckout.vb. An order stays
+' checkout_incomplete; the iframe page (POST, as the buyer completes it with the billing address fields)
+' authorizes it only when a test approved its order_id, then POSTs merchant_urls.push and sends the
+' browser to merchant_urls.confirmation ({checkout.order.id} filled in).
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Text.Json.Nodes

@@ -1,7 +1,8 @@
 ' Stands in for Payson's .NET SDK PaysonIntegrationCO2 (Payson Checkout 2.0). Written from the project's
 ' callers (Handlers/Webshop/Payment/PaysonCheckout2.vb, Handlers/Webshop/Checkout.aspx.vb,
-' CheckOutHandler.9.vb); it holds only what they use. The server is the address in the appSettings key
-' "PaysonCheckout2.BaseUrl" (test and live alike); HTTP Basic auth agentId:apiKey, JSON in camelCase.
+' CheckOutHandler_PaysonCheckout2Control.vb); it holds only what they use. The server is the address in
+' the appSettings key "PaysonCheckout2.BaseUrl" (test and live alike); HTTP Basic auth agentId:apiKey,
+' JSON in camelCase.
 Imports System.Configuration
 Imports System.Net
 Imports Newtonsoft.Json

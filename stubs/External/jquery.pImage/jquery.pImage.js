@@ -1,6 +1,7 @@
 /* Stands in for the site maker's pImage plug-in ($('#productGallery').pImage(), called again after the images change),
-   which no registry serves. Written from the markup of ProductHandler.3.vb/.5.vb (one div with an img per image, the
-   img's data-thumb its thumbnail): it shows the first image and, under it, the thumbnails that switch the image. */
+   which no registry serves. Written from the markup of ProductHandler_Images.vb and
+   ProductHandler_AttributesAndAlternatives.vb (one div with an img per image, the img's data-thumb its thumbnail): it
+   shows the first image and, under it, the thumbnails that switch the image. */
 (function ($) {
   $.fn.pImage = function () {
     return this.each(function () {

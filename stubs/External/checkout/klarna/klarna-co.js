@@ -1,11 +1,11 @@
 /* Stands in for the site maker's Klarna Checkout page script (klarna-co.js). Written from the page
-   CheckOutHandler.10.vb builds (.checkout > .checkout-p1 with the cart, the campaign input and the bonus select;
-   .checkout-p2 with Klarna's snippet) and the klarnaco-* / klarna-co-* feeds of SystemXML.vb: it lists the deliveries
-   (klarnaco-deliverytypes) in a .checkout-freight block it adds, shows the prices (klarnaco-price) in .checkout-price;
-   a delivery picked here or in Klarna's checkout (shipping_option_change), a campaign code or a bonus goes to its feed,
-   the prices are asked (klarnaco-price stores the freight on the order), then klarna-co sends the new order lines to
-   Klarna and the checkout reloads (Klarna's suspend/resume where the snippet offers its API, else the iframe); a
-   changed billing address goes to klarna-co-addresschange. */
+   CheckOutHandler_KlarnaCheckout.vb builds (.checkout > .checkout-p1 with the cart, the campaign input and the bonus
+   select; .checkout-p2 with Klarna's snippet) and the klarnaco-* / klarna-co-* feeds of SystemXML.vb: it lists the
+   deliveries (klarnaco-deliverytypes) in a .checkout-freight block it adds, shows the prices (klarnaco-price) in
+   .checkout-price; a delivery picked here or in Klarna's checkout (shipping_option_change), a campaign code or a bonus
+   goes to its feed, the prices are asked (klarnaco-price stores the freight on the order), then klarna-co sends the
+   new order lines to Klarna and the checkout reloads (Klarna's suspend/resume where the snippet offers its API, else
+   the iframe); a changed billing address goes to klarna-co-addresschange. */
 (function ($) {
   function feed(name, data) {
     return $.ajax({ url: '/' + name + '.system.xml', data: data, dataType: /^klarnaco-/.test(name) ? 'xml' : 'json', cache: false });

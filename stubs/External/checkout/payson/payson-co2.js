@@ -1,10 +1,11 @@
 /* Stands in for the site maker's Payson Checkout 2.0 page script (payson-co2.js, also served as payson-co2.min.js).
-   Written from the page CheckOutHandler.9.vb builds (.checkout > .checkout-p1 with the cart, the campaign input, the
-   bonus and country selects and the empty .checkout-freight-list) and the payson-* feeds of SystemXML.vb: it lists the
-   deliveries (payson-deliverytypes) and saves the one picked (payson-deliverytype-set), shows the prices
-   (payson-price) in .checkout-price, puts the checkout's snippet (payson-co2) into .checkout-p2 and, when the checkout
-   is updated, asks its iframe to reload ("updatePage"); the campaign code, bonus, country and the address the buyer
-   types in the checkout (Payson's PaysonEmbeddedAddressChanged event) go to their feeds the same way. */
+   Written from the page CheckOutHandler_PaysonCheckout2Control.vb builds (.checkout > .checkout-p1 with the cart, the
+   campaign input, the bonus and country selects and the empty .checkout-freight-list) and the payson-* feeds of
+   SystemXML.vb: it lists the deliveries (payson-deliverytypes) and saves the one picked (payson-deliverytype-set),
+   shows the prices (payson-price) in .checkout-price, puts the checkout's snippet (payson-co2) into .checkout-p2 and,
+   when the checkout is updated, asks its iframe to reload ("updatePage"); the campaign code, bonus, country and the
+   address the buyer types in the checkout (Payson's PaysonEmbeddedAddressChanged event) go to their feeds the same
+   way. */
 (function ($) {
   function feed(name, data, type) {
     return $.ajax({ url: '/payson-' + name + '.system.xml', data: data, type: type || 'GET', dataType: 'xml', cache: false });

@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 78–82: book an object, a person, a place; cancel; the calendar feeds; then the booking rules.</summary>
+''' <summary>Book an object, a person, a place; cancel; the calendar feeds; then the booking rules.</summary>
 Public Class BookingTests
     Shared ReadOnly Day As Date = Date.Today.AddDays(2)
     Shared ReadOnly Caches() As String = {"DataTypes.Booking.Settings", "DataTypes.Booking.Category", "DataTypes.Booking.Category.Texts", "DataTypes.Booking.Addon",
@@ -97,7 +97,7 @@ Public Class BookingTests
     End Function
 
     <Fact>
-    Public Sub Job78_SearchAndBookAnObject()
+    Public Sub SearchAndBookAnObject()
         Dim name = Unique("room"), mail = name & "@customer.example.com"
         Dim obj = AddObject(name)
         Dim url = AddBookingPage("bookingobject")
@@ -114,7 +114,7 @@ Public Class BookingTests
     End Sub
 
     <Fact>
-    Public Sub Job79_BookAPersonAndTheSlotIsCheckedAgain()
+    Public Sub BookAPersonAndTheSlotIsCheckedAgain()
         Dim name = Unique("hair"), mail = name & "@customer.example.com"
         Dim ids = AddPerson(name)
         Dim url = AddBookingPage("bookingperson")
@@ -132,7 +132,7 @@ Public Class BookingTests
     End Sub
 
     <Fact>
-    Public Sub Job80_BookAPlaceAtAnEvent()
+    Public Sub BookAPlaceAtAnEvent()
         Dim name = Unique("course"), mail = name & "@customer.example.com"
         Dim ids = AddEvent(name)
         Dim url = AddBookingPage("bookingplace")
@@ -153,7 +153,7 @@ Public Class BookingTests
     End Sub
 
     <Fact>
-    Public Sub Job81_CancelABookingAndRefuseAfterTheDeadline()
+    Public Sub CancelABookingAndRefuseAfterTheDeadline()
         Dim name = Unique("boat"), mail = name & "@customer.example.com"
         Dim obj = AddObject(name)
         Dim late = AddObject(name & "late", 60 * 24 * 7)

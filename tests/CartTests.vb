@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
-''' <summary>Jobs 67, 68, 71–74 and 77: cart feed and page, checkout steps, an invoice order with its mail, order documents; then the rules they rest on.</summary>
+''' <summary>Cart feed and page, checkout steps, an invoice order with its mail, order documents; then the rules they rest on.</summary>
 Public Class CartTests
     Const Shop As String = "/en/shop/"
     Shared ReadOnly Ready As Boolean = Setup()
@@ -57,7 +57,7 @@ Public Class CartTests
     End Function
 
     <Fact>
-    Public Sub Job67_CartFeed_AddsChangesAndRemoves()
+    Public Sub CartFeed_AddsChangesAndRemoves()
         Dim jar As New CookieContainer, name = Unique("cp")
         Dim add = Feed(jar, "a=addtocart&amount=2&product=" & AddProduct(name, 100))
         Assert.Contains(">2</span>", add)
@@ -71,7 +71,7 @@ Public Class CartTests
     End Sub
 
     <Fact>
-    Public Sub Job68_CartPage_ShowsRowsSumAndCheckoutLink()
+    Public Sub CartPage_ShowsRowsSumAndCheckoutLink()
         Dim jar As New CookieContainer, name = Unique("cp")
         Feed(jar, "a=addtocart&amount=3&product=" & AddProduct(name, 40))
         Dim r = Request(Shop & "shopping-cart.htm", Cookies:=jar)
@@ -82,7 +82,7 @@ Public Class CartTests
     End Sub
 
     <Fact>
-    Public Sub Job71_CheckoutForm_OffersChoicesAndKeepsAddress()
+    Public Sub CheckoutForm_OffersChoicesAndKeepsAddress()
         Dim jar = FilledCheckout(Unique("co"), 100, 1)
         Dim r = Request(Shop & "check-out.htm", Cookies:=jar)
         Assert.Equal(200, r.Status)
@@ -93,7 +93,7 @@ Public Class CartTests
     End Sub
 
     <Fact>
-    Public Sub Job72_Review_ShowsSummaryOrSendsBackWithErrorCode()
+    Public Sub Review_ShowsSummaryOrSendsBackWithErrorCode()
         Dim jar = FilledCheckout(Unique("co"), 100, 2)
         Dim r = Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
         Assert.Equal(200, r.Status)
@@ -107,7 +107,7 @@ Public Class CartTests
     End Sub
 
     <Fact>
-    Public Sub Job73_74_PlaceInvoiceOrder_SavesOrderAndMailsConfirmation()
+    Public Sub PlaceInvoiceOrder_SavesOrderAndMailsConfirmation()
         Dim name = Unique("co"), mail = name & "@example.com"
         Dim jar = FilledCheckout(name, 100, 3, mail)
         Dim guid = CartGuid(jar)
@@ -124,7 +124,7 @@ Public Class CartTests
     End Sub
 
     <Fact>
-    Public Sub Job77_TermsAndOrderDocument()
+    Public Sub TermsAndOrderDocument()
         Assert.Equal(200, Request("/terms.system.htm?l=6").Status)
         Dim jar = FilledCheckout(Unique("co"), 100, 1)
         Dim guid = CartGuid(jar)
@@ -137,7 +137,7 @@ Public Class CartTests
 
     ''' <summary>A member pays with credit (payment 15) and uses a bonus reward: the credit is drawn and the reward's points taken.</summary>
     <Fact>
-    Public Sub Job73_MemberCreditOrderWithBonusPoints()
+    Public Sub MemberCreditOrderWithBonusPoints()
         Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET FunctionsAllowed = FunctionsAllowed || ';1' WHERE ';' || FunctionsAllowed || ';' NOT LIKE '%;1;%'")
         Sql(SiteDb, "INSERT INTO tbl_Webshop_DeliveryPayment (PaymentId, OnlyDomestic, Sort) SELECT 15, true, 3 WHERE NOT EXISTS (SELECT 1 FROM tbl_Webshop_DeliveryPayment WHERE PaymentId = 15)")
         Sql(AdminDb, "INSERT INTO tbl_Webshop_PaymentTypes (id, Name, TextId, DeliveryTypes, OnlyDomestic, Active) VALUES (15, 'Member credit', 9004, '2', true, true) ON CONFLICT (id) DO NOTHING")

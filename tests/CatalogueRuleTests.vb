@@ -4,7 +4,7 @@ Imports QuasaDex.DataTypes
 Imports QuasaDex.Handlers.Webshop
 Imports Xunit
 
-''' <summary>Issue 12: the price rules the shop pages rest on, through ProductHandler in this process with the shop
+''' <summary>The price rules the shop pages rest on, through ProductHandler in this process with the shop
 ''' settings set on this process's loaded copy (the shared database keeps its own); then filter and sort over HTTP.</summary>
 Public Class CatalogueRuleTests
     Inherits InSite

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Jobs 56-66 and 69: shop category, manufacturer, product page and its actions, search, autosuggest, featured products, currency.</summary>
+''' <summary>Shop category, manufacturer, product page and its actions, search, autosuggest, featured products, currency.</summary>
 Public Class CatalogueTests
     ''' <summary>Switches on (additively) the Webshop site function, the shop functions these jobs use, the settings row and a shop page.</summary>
     Shared Sub New()

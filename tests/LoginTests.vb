@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 11 and 47–54: protected pages, log in and out, forgotten password, register, profile and member pages.</summary>
+''' <summary>Protected pages, log in and out, forgotten password, register, profile and member pages.</summary>
 Public Class LoginTests
     Const Pass As String = "secret-pw"
     Const Account As String = "/en/account-catalog/"

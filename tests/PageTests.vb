@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Jobs 1, 2, 9, 10 and 17: friendly URLs, the site root, a CMS page with its menu and tags; the browser files the pages link under /external/.</summary>
+''' <summary>Friendly URLs, the site root, a CMS page with its menu and tags; the browser files the pages link under /external/.</summary>
 Public Class PageTests
     ''' <summary>Adds a visible page with an English text; returns its friendly URL.</summary>
     Friend Shared Function AddPage(Name As String, Description As String, Optional Title As String = "",

@@ -3,7 +3,7 @@ Imports System.Web
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 73, 74, 76, 82, 84 with Dibs, Payson 1.0, PayPal and Handelsbanken through the providers'
+''' <summary>Payments with Dibs, Payson 1.0, PayPal and Handelsbanken through the providers'
 ''' stand-in (stubs/Payments on 127.0.0.1:8090, merchant keys as in stubs/Payments/merchants.txt); then
 ''' the signature and amount rules.</summary>
 Public Class Payments1Tests
@@ -72,7 +72,7 @@ Public Class Payments1Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_74_DibsShop_CardPaymentMarksTheOrderPaid()
+    Public Sub DibsShop_CardPaymentMarksTheOrderPaid()
         Dim name = Unique("dibs"), guid = "", jar As CookieContainer = Nothing
         Dim start = CheckOut(7, "90001|" & DibsKey & "|1|SEK|1", name, guid, jar)
         Assert.Contains("/startshopdibs.system.htm?", start.Location)
@@ -85,7 +85,7 @@ Public Class Payments1Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_74_Payson_IpnMarksTheOrderPaid()
+    Public Sub Payson_IpnMarksTheOrderPaid()
         Dim name = Unique("payson"), guid = "", jar As CookieContainer = Nothing
         Dim start = CheckOut(8, "90003|5b1e2c7a-0d4f-4c1b-9a33-2f6e8d1c7b40|shop@example.com|Shop|Owner", name, guid, jar).Location
         Approve(guid)
@@ -95,7 +95,7 @@ Public Class Payments1Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_74_PayPalExpress_ApprovedTokenIsCharged()
+    Public Sub PayPalExpress_ApprovedTokenIsCharged()
         Dim name = Unique("paypal"), guid = "", jar As CookieContainer = Nothing
         Dim start = CheckOut(14, "shop90004_api1.example.com|6QX4K8TLM2R9WZ7B|SIG|true", name, guid, jar)
         Assert.StartsWith(Stand & "/paypal/cgi-bin/webscr?cmd=_express-checkout&token=", start.Location)
@@ -116,7 +116,7 @@ Public Class Payments1Tests
     End Function
 
     <Fact>
-    Public Sub Job73_74_HandelsbankenKassa_NoticeCreatesTheOrder()
+    Public Sub HandelsbankenKassa_NoticeCreatesTheOrder()
         Dim name = Unique("hb"), guid = "", jar As CookieContainer = Nothing
         Dim kassa = AtKassa(name, guid, jar)
         Approve(CStr(Sql(SiteDb, "SELECT OrderNo FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", guid)))
@@ -137,7 +137,7 @@ Public Class Payments1Tests
     End Sub
 
     <Fact>
-    Public Sub Job82_PayAnObjectBookingByCard()
+    Public Sub PayAnObjectBookingByCard()
         PaymentOn(7, 1, "90001|" & DibsKey & "|1|SEK|1", "Dibs")
         Dim name = Unique("sauna"), mail = name & "@customer.example.com"
         Dim obj = BookingTests.AddObject(name)
@@ -185,7 +185,7 @@ Public Class Payments1Tests
     End Sub
 End Class
 
-''' <summary>Job 84: another program's page (this process, as a request to the site's host) shows the generic Dibs
+''' <summary>Another program's page (this process, as a request to the site's host) shows the generic Dibs
 ''' window; the callback to dibsgeneric is verified with the key it carries and forwarded to the program's notify URL.</summary>
 Public Class Payments1HookTests
     Inherits InSite
@@ -204,7 +204,7 @@ Public Class Payments1HookTests
     End Class
 
     <Fact>
-    Public Sub Job84_GenericCardPaymentIsForwardedToTheNotifyUrl()
+    Public Sub GenericCardPaymentIsForwardedToTheNotifyUrl()
         HttpContext.Current = New HttpContext(New SiteRequest)
         Dim port = New Random().Next(20000, 30000), orderId = Unique("GEN")
         Dim listener As New Net.HttpListener

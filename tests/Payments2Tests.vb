@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 71, 73–76 with Klarna (address lookup, invoice, Klarna Checkout, Klarna Payments), Payson Checkout 2 and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
+''' <summary>Payments with Klarna (address lookup, invoice, Klarna Checkout, Klarna Payments), Payson Checkout 2 and Nets Easy through the providers' stand-in (stubs/Payments, keys in its merchants.txt); then the rules.</summary>
 Public Class Payments2Tests
     Const Shop As String = "/en/shop/"
     Shared ReadOnly Stand As String = Payments1Tests.Stand
@@ -68,7 +68,7 @@ Public Class Payments2Tests
     End Function
 
     <Fact>
-    Public Sub Job71_KlarnaAddressLookup_FillsTheAddress()
+    Public Sub KlarnaAddressLookup_FillsTheAddress()
         Dim jar = Checkout(5, 100, "lookup@example.com")
         Dim xml = Request(Shop & "getaddress-klarna.system.xml", "nr=4103219202", Cookies:=jar).Body
         Assert.Contains("<Firstname>Testperson-se</Firstname>", xml)
@@ -77,7 +77,7 @@ Public Class Payments2Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_KlarnaInvoice_ReservesAndCreatesTheOrder()
+    Public Sub KlarnaInvoice_ReservesAndCreatesTheOrder()
         Dim mail = Unique("ki") & "@example.com", pno = New Random().Next(100000000, 999999999).ToString & "1"
         Dim jar = Checkout(5, 100, mail, pno)
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
@@ -88,7 +88,7 @@ Public Class Payments2Tests
     End Sub
 
     <Fact>
-    Public Sub Job75_76_KlarnaCheckout_SnippetFeedsAndPushCreateTheOrder()
+    Public Sub KlarnaCheckout_SnippetFeedsAndPushCreateTheOrder()
         Dim mail = Unique("kco") & "@example.com"
         Dim jar = Checkout(17, 100, mail)
         Dim pay = Iframe(Request(Shop & "check-out.htm", Cookies:=jar).Body)
@@ -102,7 +102,7 @@ Public Class Payments2Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_76_KlarnaPayments_AuthorizedSessionBecomesTheOrder()
+    Public Sub KlarnaPayments_AuthorizedSessionBecomesTheOrder()
         Dim mail = Unique("kp") & "@example.com"
         Dim jar = Checkout(19, 100, mail)
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
@@ -119,7 +119,7 @@ Public Class Payments2Tests
     End Sub
 
     <Fact>
-    Public Sub Job75_76_PaysonCheckout2_SnippetFeedsAndNotificationCreateTheOrder()
+    Public Sub PaysonCheckout2_SnippetFeedsAndNotificationCreateTheOrder()
         Dim mail = Unique("pco") & "@example.com"
         Dim jar = Checkout(16, 100, mail)
         ChangeDelivery(jar, "payson")
@@ -142,7 +142,7 @@ Public Class Payments2Tests
     End Sub
 
     <Fact>
-    Public Sub Job73_76_NetsEasy_HostedPageAndWebhookCreateTheOrder()
+    Public Sub NetsEasy_HostedPageAndWebhookCreateTheOrder()
         Dim mail = Unique("ne") & "@example.com"
         Dim jar = Checkout(18, 100, mail)
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
@@ -155,9 +155,9 @@ Public Class Payments2Tests
         Assert.True(MailTo(mail))
     End Sub
 
-    ''' <summary>Job 74: a Nets Easy payment the buyer did not complete leaves no order; the confirmation page says it waits.</summary>
+    ''' <summary>A Nets Easy payment the buyer did not complete leaves no order; the confirmation page says it waits.</summary>
     <Fact>
-    Public Sub Job74_UnpaidNetsEasy_NoOrderAndTheShopWaits()
+    Public Sub UnpaidNetsEasy_NoOrderAndTheShopWaits()
         Dim jar = Checkout(18, 100, "unpaid@example.com")
         Request(Shop & "check-out.htm?step=validate", "x=1", Cookies:=jar)
         Dim hosted = Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Location

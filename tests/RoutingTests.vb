@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
-''' <summary>Jobs 3-6, 8, 12-16, 25, 26, 83, 85: hosts, mobile, redirects, content tags, tracking, search-engine files, hooks.</summary>
+''' <summary>Hosts, mobile, redirects, content tags, tracking, search-engine files, hooks.</summary>
 Public Class RoutingTests
     Const Alias_ As String = "alias.quasadex.test", MobileHost As String = "m.quasadex.test"
     Const IPhone As String = "Mozilla/5.0 (iPhone; CPU iPhone OS 16_0 like Mac OS X) Mobile/15E148"
@@ -50,7 +50,7 @@ Public Class RoutingTests
     End Function
 
     <Fact>
-    Public Sub Job03_OtherHost_RedirectsToMainDomain()
+    Public Sub OtherHost_RedirectsToMainDomain()
         AddDomain(Alias_, False, False)
         Dim name = Unique("host")
         NewPage(name, "x")
@@ -60,7 +60,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job04_MobileVisitor_GoesToMobileSiteAndGetsMobilePage()
+    Public Sub MobileVisitor_GoesToMobileSiteAndGetsMobilePage()
         SwitchOn(4)
         AddDomain(MobileHost, True, True)
         Dim name = Unique("mob")
@@ -75,7 +75,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job05_ConfiguredRedirect_AnswersAndCounts()
+    Public Sub ConfiguredRedirect_AnswersAndCounts()
         SwitchOn(3)
         Dim from = "/" & Unique("old") & ".htm"
         Dim id = Sql(SiteDb, "INSERT INTO tbl_RedirectionService (Type, ExactMatch, UrlFrom, UrlTo, Active) VALUES (302, true, @p0, '/en/home.htm', true) RETURNING id", from)
@@ -87,7 +87,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job06_LegacyUrl_RedirectsToMappedPage()
+    Public Sub LegacyUrl_RedirectsToMappedPage()
         Dim name = Unique("legacy")
         Dim id = NewPage(name, "x")
         Dim fid = New Random().Next(100000, 900000)
@@ -99,7 +99,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job08_LanguageSelect_LinksToSameContentInOtherLanguage()
+    Public Sub LanguageSelect_LinksToSameContentInOtherLanguage()
         Sql(AdminDb, "INSERT INTO tbl_Language (id, Name, NameDomestic, GlobalTag, Flag) SELECT 1, 'Swedish', 'Svenska', 'sv', 'sv.png' WHERE NOT EXISTS (SELECT 1 FROM tbl_Language WHERE id = 1)")
         Sql(SiteDb, "UPDATE tbl_Page_Settings SET Language = CONCAT(Language, ';1') WHERE CONCAT(';', Language, ';') NOT LIKE '%;1;%'")
         Changed("DataTypes.Settings", "DataTypes.Language")
@@ -111,7 +111,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job12_ContentTags_UnknownStaysFlagTagsSetScripts()
+    Public Sub ContentTags_UnknownStaysFlagTagsSetScripts()
         Dim name = Unique("tags")
         NewPage(name, "<p>a |nosuch;x=1| b|jquery|c</p>")
         Dim body = Request(Url(name)).Body
@@ -120,7 +120,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job13_PageLinkTag_GivesPageUrl()
+    Public Sub PageLinkTag_GivesPageUrl()
         Dim target = Unique("target")
         Dim id = NewPage(target, "x")
         Dim name = Unique("link")
@@ -129,7 +129,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job14_Breadcrumbs_ShowTrail()
+    Public Sub Breadcrumbs_ShowTrail()
         Dim parent = Unique("parent")
         Dim id = NewPage(parent, "x")
         Dim child = Unique("child")
@@ -139,7 +139,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job15_TextInsert_ShowsStoredText()
+    Public Sub TextInsert_ShowsStoredText()
         Dim text = Unique("insert")
         Dim id = Sql(SiteDb, "INSERT INTO tbl_TextInsert (Name, Text, Active) VALUES ('t', @p0, true) RETURNING id", "<b>" & text & "</b>")
         Changed("DataTypes.SiteFunctions.TextInsert")
@@ -149,7 +149,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job16_SitemapAndLinksList_ListPages()
+    Public Sub SitemapAndLinksList_ListPages()
         Dim parent = Unique("lp")
         Dim id = NewPage(parent, "x")
         Dim child = Unique("lc")
@@ -161,7 +161,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job25_Tracking_GivesAnalyticsSnippet()
+    Public Sub Tracking_GivesAnalyticsSnippet()
         SwitchOn(10)
         Sql(SiteDb, "INSERT INTO tbl_Page_Settings_Short (id, Setting) SELECT 1, 'UA-0000-1' WHERE NOT EXISTS (SELECT 1 FROM tbl_Page_Settings_Short WHERE id = 1)")
         Changed("DataTypes.SiteFunctions.SettingsShort")
@@ -171,7 +171,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job26_Special_LoadsCustomerControl()
+    Public Sub Special_LoadsCustomerControl()
         Dim file = Unique("sp") & ".ascx"
         Using New SiteFile("files/special/" & file, "<%@ Control Language=""VB"" %><script runat=""server"">" & vbLf &
                 "Public Property LanguageId As Integer" & vbLf & "Public Property Variables As String" & vbLf &
@@ -185,7 +185,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job83_SitemapXmlAndRobots()
+    Public Sub SitemapXmlAndRobots()
         Dim name = Unique("bot")
         NewPage(name, "x")
         Dim r = Request("/sitemap.xml")
@@ -195,7 +195,7 @@ Public Class RoutingTests
     End Sub
 
     <Fact>
-    Public Sub Job85_Hooks_RunProcedureSelectMailAndClearCache()
+    Public Sub Hooks_RunProcedureSelectMailAndClearCache()
         Dim phone = Unique("07")
         Dim page = Unique("hooks") & ".aspx"
         Using New SiteFile(page, "<%@ Page Language=""VB"" %><%" & vbLf &

@@ -41,7 +41,7 @@ Public MustInherit Class InSite
     End Function
 End Class
 
-''' <summary>Issue 3 (step 2): what the helper library computes for the project.</summary>
+''' <summary>What the helper library computes for the project.</summary>
 Public Class HelperRuleTests
     Inherits InSite
 
@@ -60,7 +60,7 @@ Public Class HelperRuleTests
     End Sub
 End Class
 
-''' <summary>Issue 5 (step 4): the members and types the project's own code was joined to.</summary>
+''' <summary>The members and types the project's own code was joined to.</summary>
 Public Class JoinedRuleTests
     Inherits InSite
 
@@ -101,7 +101,7 @@ Public Class JoinedRuleTests
     End Sub
 End Class
 
-''' <summary>Issue 7 (step 6): the stored procedures, through the DataTypes classes that call them.</summary>
+''' <summary>The stored procedures, through the DataTypes classes that call them.</summary>
 Public Class ProcedureRuleTests
     Inherits InSite
 

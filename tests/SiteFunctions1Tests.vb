@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 7, 18-24, 27, 34-39: cookie notice, sharing, mail a page, sliders, popups, Instagram, Google search,
+''' <summary>Cookie notice, sharing, mail a page, sliders, popups, Instagram, Google search,
 ''' gallery, news/blog with comments and RSS, activities.</summary>
 Public Class SiteFunctions1Tests
     Shared Sub New()

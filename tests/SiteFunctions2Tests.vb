@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Jobs 28-33 and 40-46: web forms, contact list, newsletter, SMS signup, forum, page search, member directory.</summary>
+''' <summary>Web forms, contact list, newsletter, SMS signup, forum, page search, member directory.</summary>
 Public Class SiteFunctions2Tests
     ''' <summary>Switches a site function on (additively) so the site offers it.</summary>
     Private Shared Sub FunctionOn(Id As Integer)

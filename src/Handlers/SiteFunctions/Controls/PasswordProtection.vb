@@ -187,12 +187,12 @@ Namespace Handlers.SiteFunctions.Controls
                 iStep = 15
                 If _FromFunction <> DataTypes.SiteFunctions.PasswordProtection.tFromFunction.None AndAlso _RegId = 0 Then
                     Select Case _FromFunction
-                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking : If GroupData.GroupsList.Exists(Function(n) n.Booking And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Booking).GroupId
-                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Chat : If GroupData.GroupsList.Exists(Function(n) n.Chat And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Chat).GroupId
-                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum : If GroupData.GroupsList.Exists(Function(n) n.Forum And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Forum).GroupId
-                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember : If GroupData.GroupsList.Exists(Function(n) n.WebshopUsers And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.WebshopUsers).GroupId
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Booking : If GroupData.GroupsList.Exists(Function(n) n.Booking And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Booking And n.AutoConnect).GroupId
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Chat : If GroupData.GroupsList.Exists(Function(n) n.Chat And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Chat And n.AutoConnect).GroupId
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.Forum : If GroupData.GroupsList.Exists(Function(n) n.Forum And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.Forum And n.AutoConnect).GroupId
+                        Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopMember : If GroupData.GroupsList.Exists(Function(n) n.WebshopUsers And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.WebshopUsers And n.AutoConnect).GroupId
                         Case DataTypes.SiteFunctions.PasswordProtection.tFromFunction.WebshopReseller
-                            If GroupData.GroupsList.Exists(Function(n) n.WebshopResellers And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.WebshopResellers).GroupId
+                            If GroupData.GroupsList.Exists(Function(n) n.WebshopResellers And n.AutoConnect) = True Then _RegId = GroupData.GroupsList.Find(Function(n) n.WebshopResellers And n.AutoConnect).GroupId
                     End Select
                 End If
 

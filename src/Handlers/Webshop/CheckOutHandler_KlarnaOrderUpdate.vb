@@ -44,7 +44,7 @@ Namespace Handlers.Webshop
                         ' The tax rate is in hundredths of a percent, taken from the row's own
                         ' gross/net ratio. For example, (100 / 80 - 1) * 10000 = 2500, which is
                         ' 25.00%. A RowPrice of 0 makes this non-finite, so CInt throws.
-                        Dim taxrate As Integer = CInt(((((item.RowPrice + item.RowVat) / item.RowPrice) - 1) * 10000))
+                        Dim taxrate As Integer = If(item.RowPrice <> 0, CInt(((((item.RowPrice + item.RowVat) / item.RowPrice) - 1) * 10000)), 0)
 
                         ErrPos = 40
                         ' This adds up the rounded unit price times quantity, not RowPrice +

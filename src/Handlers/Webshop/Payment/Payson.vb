@@ -148,7 +148,7 @@ Namespace Handlers.Webshop.Payment
                         ' Expects a non-zero amount and row price on every row. The VAT rate comes
                         ' out as a fraction: row price 100 with row VAT 25 gives (125 / 100) - 1 =
                         ' 0.25.
-                        oOrderItem.SetOptionalParameters(oProduct.ArtNoAlways, oOrderDetail.Amount, oOrderDetail.RowPrice / oOrderDetail.Amount, ((oOrderDetail.RowPrice + oOrderDetail.RowVat) / oOrderDetail.RowPrice) - 1)
+                        oOrderItem.SetOptionalParameters(oProduct.ArtNoAlways, oOrderDetail.Amount, oOrderDetail.RowPrice / oOrderDetail.Amount, If(oOrderDetail.RowPrice <> 0, ((oOrderDetail.RowPrice + oOrderDetail.RowVat) / oOrderDetail.RowPrice) - 1, 0))
                         oOrderProducts.Add(oOrderItem)
 
                         oOrderItem = Nothing

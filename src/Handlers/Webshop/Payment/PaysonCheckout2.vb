@@ -92,8 +92,8 @@ Namespace Handlers.Webshop.Payment
 
 				vPhase = 40
 				' Temporary orders are searched before final orders, and both match on
-				' TransactCardtype holding the checkout id. If neither matches, the new empty
-				' order is kept and still goes down the temporary save path.
+				' TransactCardtype holding the checkout id. If neither matches, the call ends
+				' without saving an order.
 				If tOrder.TempOrderList.Exists(Function(n) n.TransactCardtype = cnn.Id.ToString) Then
 					vPhase = 50
 					vLog &= "Found temporary order" & vbNewLine
@@ -103,6 +103,8 @@ Namespace Handlers.Webshop.Payment
 					saveTempOrder = False
 					vLog &= "Found order" & vbNewLine
 					tOrder = tOrder.OrderList.Find(Function(n) n.TransactCardtype = cnn.Id.ToString)
+				Else
+					Exit Sub
 				End If
 
 				vPhase = 70

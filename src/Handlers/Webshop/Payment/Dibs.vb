@@ -492,13 +492,13 @@ Namespace Handlers.Webshop.Payment
                 DibsFields.Add(New FieldsValues() With {.Name = "merchant", .Value = MerchantID})
 
                 Step_ = 150
-                Dim TotalValueExVat As Double = ItemList.Sum(Function(item) (item.AMOUNT + item.VATAMOUNT) * item.QUANTITY)
+                Dim TotalValueInclVat As Double = ItemList.Sum(Function(item) (item.AMOUNT + item.VATAMOUNT) * item.QUANTITY)
 
                 Step_ = 200
                 Dim Currency As String = "SEK"
 
                 Dim MyCurrency As New QuasaDex.DataTypes.Webshop.Currency
-                Dim AmountTotal As Double = TotalValueExVat * 100
+                Dim AmountTotal As Double = TotalValueInclVat * 100
                 If AmountTotal.ToString.IndexOf(",") > -1 Or AmountTotal.ToString.IndexOf(".") > -1 Then
                     AmountTotal = Math.Ceiling(AmountTotal)
                 End If

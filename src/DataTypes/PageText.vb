@@ -141,9 +141,9 @@ Namespace DataTypes
                                     Dim oPP As Page = oP.Pages.Find(Function(n) n.PageId = PageLoop)
                                     ' Each segment is the lower-cased name in this text's
                                     ' language, passed through UrlCharFix.
-                                    Dim xx As String = Functions3DG.Conversion.UrlCharFix(oPP.PageTexts.Find(Function(n) n.Language = _Language).Name.ToLower())
+                                    Dim Segment As String = Functions3DG.Conversion.UrlCharFix(oPP.PageTexts.Find(Function(n) n.Language = _Language).Name.ToLower())
                                     PageLoop = oPP.ParentId.Value
-                                    Pages = "/" & xx & Pages
+                                    Pages = "/" & Segment & Pages
                                 End If
                             Loop
                             _Url = sUrl & Pages

@@ -428,7 +428,7 @@ Namespace Handlers.Webshop.Payment
                 ThisOrderGuid = context.Request.QueryString("og")
 
                 intCase = 30
-                _IsMobile = New DataTypes.Site.Domains().dnl.Find(Function(n) n.Domain = Functions3DG.URL.GetFullHost(False, False)).Mobile
+                _IsMobile = If(New DataTypes.Site.Domains().dnl.Find(Function(n) n.Domain = Functions3DG.URL.GetFullHost(False, False))?.Mobile, False)
                 intCase = 50
                 If context.Request.QueryString("result").ToString.ToLower = "yes" Then
                     intCase = 100

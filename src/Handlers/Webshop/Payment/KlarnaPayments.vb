@@ -497,8 +497,8 @@ Public Class KlarnaPayments
             Dim orderguid As String = context.Request.QueryString("og")
 
             ' The mobile flag comes from the domain entry matching the current host, not from the
-            ' query string as in ShopWindow.
-            _IsMobile = New DataTypes.Site.Domains().dnl.Find(Function(n As DataTypes.Site.Domains) n.Domain = Functions3DG.URL.GetFullHost(False, False)).Mobile
+            ' query string as in ShopWindow. A host missing from the list counts as not mobile.
+            _IsMobile = If(New DataTypes.Site.Domains().dnl.Find(Function(n As DataTypes.Site.Domains) n.Domain = Functions3DG.URL.GetFullHost(False, False))?.Mobile, False)
 
             CurrentPosition = 50
             ' The order is looked up by the og guid in the query string.

@@ -149,10 +149,17 @@ Public Class Payments2Tests
         Dim hosted = Request(Shop & "check-out.htm?step=valid", "x=1", Cookies:=jar).Location
         Assert.StartsWith(Stand & "/netseasy/hosted?paymentId=", hosted)
         Dim id = Regex.Match(hosted, "paymentId=(\w+)").Groups(1).Value
+        ' the shop asks Nets for the payment's state (as the finished page does) while the webhook comes in
+        Dim checks = Enumerable.Range(1, 12).Select(Function(i) Threading.Tasks.Task.Run(Sub()
+                                                                                         Threading.Thread.Sleep(i * 100)
+                                                                                         Request("/neasy-notify-internal.system.htm?checkout=" & id & "&localcall=true")
+                                                                                     End Sub)).ToArray
         Dim r = PayAt(hosted, id, "paymentId=" & id)
+        Threading.Tasks.Task.WaitAll(checks)
         Assert.Contains("step=finished&og=" & CartTests.CartGuid(jar), r.Location)
         Assert.Equal("18 1 402", OrderRow(jar))
-        Assert.True(MailTo(mail))
+        Assert.Equal(1, CInt(Sql(SiteDb, "SELECT count(*) FROM tbl_Webshop_Order WHERE OrderGuid = @p0", CartTests.CartGuid(jar))))
+        Assert.Equal(1, IO.Directory.GetFiles(MailFolder).Count(Function(f) IO.File.ReadAllText(f).Contains("<" & mail & ">")))
     End Sub
 
     ''' <summary>A Nets Easy payment the buyer did not complete leaves no order; the confirmation page says it waits.</summary>

@@ -371,6 +371,7 @@ Namespace Handlers.Webshop.Payment
             Dim log As String = ""
             Dim logerror As String = ""
             Dim orderGuid As String = String.Empty
+            Dim isLocked As Boolean = False
 
             Try
                 stepNo = 10
@@ -416,23 +417,29 @@ Namespace Handlers.Webshop.Payment
                 orderGuid = tOrder?.OrderGuid
 
                 stepNo = 150
-                ' The wait is bounded: one second, then up to ten more one-second checks. After
-                ' about 11 seconds processing continues even if the other call still holds the
-                ' key.
-                If InProcessOrderList.ContainsKey(orderGuid.Trim()) Then
+                ' The wait is bounded: one second, then up to ten more one-second tries to take
+                ' the key. After about 11 seconds the call fails while the other call still holds
+                ' it.
+                isLocked = InProcessOrderList.TryAdd(orderGuid.Trim(), True)
+                If Not isLocked Then
                     log &= "Order payment update in progress delaying.." & vbCrLf
                     Threading.Thread.Sleep(1000)
                     For i = 0 To 9
-                        If Not InProcessOrderList.ContainsKey(orderGuid.Trim()) Then Exit For
+                        isLocked = InProcessOrderList.TryAdd(orderGuid.Trim(), True)
+                        If isLocked Then Exit For
                         log &= "Order payment update still in progress delaying further 1 seconds.." & vbCrLf
                         Threading.Thread.Sleep(1000)
                     Next
+                    If Not isLocked Then Throw New Exception("Unable process servercall, order payment update still in progress")
                 End If
 
                 stepNo = 160
-                ' TryAdd returns False when the key is still present after the wait. The result is
-                ' ignored, so this call runs without owning the entry.
-                InProcessOrderList.TryAdd(orderGuid.Trim(), True)
+                ' The order was looked up before the key was taken: a call that held it may have
+                ' turned the temporary order into an order meanwhile.
+                If isNewOrder AndAlso tOrder.OrderList.Exists(Function(n) n.TransactCardtype = tPaymentResponse.Payment.PaymentId) Then
+                    isNewOrder = False
+                    tOrder = tOrder.OrderList.Find(Function(n) n.TransactCardtype = tPaymentResponse.Payment.PaymentId)
+                End If
 
                 stepNo = 170
                 log &= $"Order loaded [{tOrder.OrderGuid}]" & vbCrLf
@@ -505,11 +512,11 @@ Namespace Handlers.Webshop.Payment
                 Throw New Exception($"Unable process servercall (Handlers.Webshop.Payment.NetsEasyCheckout.ServerCall) [{stepNo}] {ex.Message}", ex)
             Finally
 
-                ' Runs on success and on failure. It releases the order key so that waiting calls
-                ' can go on, then writes the call log.
+                ' Runs on success and on failure. It releases the order key this call holds so
+                ' that waiting calls can go on, then writes the call log.
                 Try
                     'We are done with processing, let's make sure that we can accept new calls
-                    If Not orderGuid.IsNullOrWhiteSpace AndAlso InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
+                    If isLocked Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
 
                     'Let's try log this call even in case of error
                     stepNo = 1000
@@ -578,6 +585,7 @@ Namespace Handlers.Webshop.Payment
             Dim logerror As String = ""
             Dim RawRequest As String = String.Empty
             Dim orderGuid As String = String.Empty
+            Dim isLocked As Boolean = False
 
             Try
                 stepNo = 10
@@ -592,18 +600,19 @@ Namespace Handlers.Webshop.Payment
 
                 stepNo = 20
                 ' Same bounded wait as in CheckAndUpdatePaymentStatus: about 11 seconds at most,
-                ' then it proceeds anyway. The key is the "og" query value, not the guid found on
-                ' the order.
-                If InProcessOrderList.ContainsKey(orderGuid.Trim()) Then
+                ' then it fails. The key is the "og" query value, not the guid found on the order.
+                isLocked = InProcessOrderList.TryAdd(orderGuid.Trim(), True)
+                If Not isLocked Then
                     log &= "Order payment update in progress delaying.." & vbCrLf
                     Threading.Thread.Sleep(1000)
                     For i = 0 To 9
-                        If Not InProcessOrderList.ContainsKey(orderGuid.Trim()) Then Exit For
+                        isLocked = InProcessOrderList.TryAdd(orderGuid.Trim(), True)
+                        If isLocked Then Exit For
                         log &= "Order payment update still in progress delaying further 1 seconds.." & vbCrLf
                         Threading.Thread.Sleep(1000)
                     Next
+                    If Not isLocked Then Throw New Exception("Unable process servercall, order payment update still in progress")
                 End If
-                InProcessOrderList.TryAdd(orderGuid.Trim(), True)
 
                 stepNo = 30
                 Dim connector As Transport.IConnector
@@ -728,7 +737,7 @@ Namespace Handlers.Webshop.Payment
 
                 Try
                     'We are done with processing, let's make sure that we can accept new calls
-                    If Not orderGuid.IsNullOrWhiteSpace AndAlso InProcessOrderList.ContainsKey(orderGuid.Trim()) Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
+                    If isLocked Then InProcessOrderList.TryRemove(orderGuid.Trim(), True)
 
                     'Let's try log this call even in case of error
                     stepNo = 1000

@@ -157,6 +157,17 @@ Public Class CartTests
         Assert.Equal(15, CInt(Sql(SiteDb, "SELECT Payment FROM tbl_Webshop_Order WHERE OrderGuid = @p0", guid)))
         Assert.True(CDec(Sql(SiteDb, "SELECT Credits FROM tbl_Webshop_Member_Credit WHERE LoginGUID = @p0", member.Guid)) < 1000D)
         Assert.True(CInt(Sql(SiteDb, "SELECT Points FROM tbl_Webshop_Bonus_Member WHERE LoginGUID = @p0", member.Guid)) < 1500)
+        ' a reward no longer offered (too few points left) takes its discount off the order with it
+        jar = FilledCheckout(Unique("mc"), 100, 2, Cookies:=member.Cookies)
+        Sql(SiteDb, "UPDATE tbl_Webshop_Bonus_Member SET Points = 1500 WHERE LoginGUID = @p0", member.Guid)
+        Changed("DataTypes.Webshop.BonusMembers")
+        Request(Shop & "check-out.htm", "BonusPoints=" & reward.ToString, Cookies:=jar)
+        Request(Shop & "klarnaco-price.system.xml", Cookies:=jar)
+        Assert.Equal(10D, CDec(Sql(SiteDb, "SELECT Discount FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", CartGuid(jar))))
+        Sql(SiteDb, "UPDATE tbl_Webshop_Bonus_Member SET Points = 0 WHERE LoginGUID = @p0", member.Guid)
+        Changed("DataTypes.Webshop.BonusMembers")
+        Request(Shop & "klarnaco-price.system.xml", Cookies:=jar)
+        Assert.Equal(0D, CDec(Sql(SiteDb, "SELECT Discount FROM tbl_Webshop_Order_Temp WHERE OrderGuid = @p0", CartGuid(jar))))
     End Sub
 
     ''' <summary>Rules: the review prices the cart without VAT plus freight and invoice fee without VAT; a percent campaign code takes its share off; free freight from 1000, the hint (text 317) saying how much is left.</summary>

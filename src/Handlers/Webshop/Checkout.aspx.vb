@@ -101,7 +101,8 @@ Partial Public Class CheckOutHandler
                             stp = 430
                             Dim bonusDisc As Double = 0
                             ' If the chosen bonus level is not offered at this cart value, the
-                            ' bonus choice is reset and no bonus discount is added.
+                            ' bonus choice and its stored discount are reset and no bonus discount
+                            ' is added.
                             If RL.Exists(Function(n As CheckOutHandler.BonusHandler) n.BonusId = cCO.tOrder.BonusPointsUse) Then
                                 bonusDisc = RL.Find(Function(n As CheckOutHandler.BonusHandler) n.BonusId = cCO.tOrder.BonusPointsUse).Discount
                                 If cCO.tOrder.Discount <> bonusDisc Then
@@ -110,6 +111,7 @@ Partial Public Class CheckOutHandler
                                 End If
                             Else
                                 cCO.tOrder.BonusPointsUse = 0
+                                cCO.tOrder.Discount = 0
                                 saveOrder = True
                             End If
                             step_Discount += bonusDisc

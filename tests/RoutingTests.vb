@@ -188,6 +188,10 @@ Public Class RoutingTests
     Public Sub SitemapXmlAndRobots()
         Dim name = Unique("bot")
         NewPage(name, "x")
+        ' a page under a parent without a text in its language has no address and is left out
+        Dim parent = NewPage(Unique("notext"), "x")
+        Sql(SiteDb, "DELETE FROM tbl_Sites_Text WHERE Site = @p0", parent)
+        NewPage(Unique("under"), "x", parent)
         Dim r = Request("/sitemap.xml")
         Assert.Equal(200, r.Status)
         Assert.Contains("<loc>http://127.0.0.1" & BaseUrl.Substring(BaseUrl.LastIndexOf(":")) & Url(name) & "</loc>", r.Body)

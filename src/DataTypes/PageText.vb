@@ -134,11 +134,12 @@ Namespace DataTypes
                             ' prepended, so the root segment ends up first.
                             Do Until PageLoop = 0
                                 ' The walk returns an empty string as soon as an ancestor is
-                                ' missing from the page list.
+                                ' missing from the page list or has no text in this language.
                                 If Not oP.Pages.Exists(Function(n) n.PageId = PageLoop) Then
                                     Return ""
                                 Else
                                     Dim oPP As Page = oP.Pages.Find(Function(n) n.PageId = PageLoop)
+                                    If Not oPP.PageTexts.Exists(Function(n) n.Language = _Language) Then Return ""
                                     ' Each segment is the lower-cased name in this text's
                                     ' language, passed through UrlCharFix.
                                     Dim Segment As String = Functions3DG.Conversion.UrlCharFix(oPP.PageTexts.Find(Function(n) n.Language = _Language).Name.ToLower())

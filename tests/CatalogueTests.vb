@@ -106,6 +106,14 @@ Public Class CatalogueTests
         Dim r = Request("/getalternativeproduct.system.xml", "selectfrom=selection&mainproduct=" & mainId & "&languageid=6&ismobile=false&AttributeSelectionId=7&AttributeSelectionText=Red&sender=0")
         Assert.Contains("<altprod>" & altId & "</altprod>", r.Body)
         Assert.Contains("<text>Red</text>", r.Body)
+        ' the product page's image list keeps an image text with an apostrophe inside its script string
+        Sql(SiteDb, "UPDATE tbl_Webshop_Settings SET FunctionsAllowed = FunctionsAllowed || ';19' WHERE ';' || FunctionsAllowed || ';' NOT LIKE '%;19;%'")
+        Sql(SiteDb, "UPDATE tbl_Webshop_Products_Alternative SET AttributeId = @p1 WHERE MainProductId = @p0", CInt(mainId),
+            CStr(Sql(SiteDb, "INSERT INTO tbl_Webshop_Attribute (Name, Attribute, LanguageId, Active) VALUES ('Colour', 'Red;Blue', 6, true) RETURNING id")))
+        Dim image = Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Image (Product, Image) VALUES (@p0, 'red.jpg') RETURNING id", CInt(mainId))
+        Sql(SiteDb, "INSERT INTO tbl_Webshop_Products_Image_Text (ImageId, Language, Description) VALUES (@p0, 6, 'It''s red')", image)
+        Changed("DataTypes.Webshop.Settings", "DataTypes.Webshop.ProductAttribute", "DataTypes.Webshop.Product.AlternativeProducts", "DataTypes.Webshop.ProductImage", "DataTypes.Webshop.ProductImageText")
+        Assert.Contains("text: 'It\u0027s red'", Request(main(0)).Body)
     End Sub
 
     <Fact>

@@ -371,7 +371,7 @@ Partial Public Class ProductHandler
                     ' Only this product's own images are listed, so a variant image id not among
                     ' them is skipped by the grep below.
                     For Each oProductImage As DataTypes.Webshop.ProductImage In ThisProduct.ProductImages
-                        sJS &= "ProductImageList.push({id: " & oProductImage.Id & ", text: '" & If(oProductImage.ProductImageTexts.Exists(Function(n) n.Language = _LanguageId), oProductImage.ProductImageTexts.Find(Function(n) n.Language = _LanguageId).Text, "") & "', master: '" & imageByType(oProductImage, tImageType.Full) & "', main: '" & imageByType(oProductImage, tImageType.Base) & "', tiny: '" & imageByType(oProductImage, tImageType.Tiny) & "'});" & vbNewLine
+                        sJS &= "ProductImageList.push({id: " & oProductImage.Id & ", text: '" & System.Web.HttpUtility.JavaScriptStringEncode(If(oProductImage.ProductImageTexts.Exists(Function(n) n.Language = _LanguageId), oProductImage.ProductImageTexts.Find(Function(n) n.Language = _LanguageId).Text, "")) & "', master: '" & imageByType(oProductImage, tImageType.Full) & "', main: '" & imageByType(oProductImage, tImageType.Base) & "', tiny: '" & imageByType(oProductImage, tImageType.Tiny) & "'});" & vbNewLine
                     Next
 
                     ' The container ids cleared here and filled in AddImageToList must match the

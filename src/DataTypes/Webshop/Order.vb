@@ -183,7 +183,8 @@ Namespace DataTypes.Webshop
 		''' </summary>
 		Public ReadOnly Property StatusName() As String
 			Get
-				If _StatusName.Length = 0 Then
+				' A status without a text in the status list (the return statuses) has no name.
+				If _StatusName.Length = 0 AndAlso New OrderStatus().StatusList.Exists(Function(n) n.StatusId = _Status) Then
 					_StatusName = (New TextsStandard With {.LanguageId = _LanguageId}).Text(CInt(New OrderStatus().StatusList.Find(Function(n) n.StatusId = _Status).TextId), Nothing)
 				End If
 				Return _StatusName

@@ -70,6 +70,15 @@ Public Class SiteFunctions1Tests
         Assert.Contains("id=""linkCookieInfo"" href=""#textCookieInfo""", body)
         Assert.Contains("$.cookie('hide_cookieinfo_bar', 'yes', { expires: 365", body)
         Assert.Contains("Cookie info text", Request("/cookie.system.htm?language=6").Body)
+        ' a bar message with an apostrophe stays inside its script string
+        Try
+            Sql(AdminDb, "UPDATE tbl_Texts_Standard SET English = 'We''re using cookies' WHERE id = 3002")
+            Changed("DataTypes.TextsStandard")
+            Assert.Contains(".text('We\u0027re using cookies')", PageWith("|cookieinfo;link=true;bar=true|"))
+        Finally
+            Sql(AdminDb, "UPDATE tbl_Texts_Standard SET English = 'Cookie info bar message' WHERE id = 3002")
+            Changed("DataTypes.TextsStandard")
+        End Try
     End Sub
 
     <Fact>
@@ -171,10 +180,15 @@ Public Class SiteFunctions1Tests
         Dim b = AddBlog(1)
         AddPost(b.Blog, b.Cat, "Old one", Date.Now.AddDays(-2))
         AddPost(b.Blog, b.Cat, "New one", Date.Now.AddHours(-1))
+        Sql(SiteDb, "UPDATE tbl_NewsBlog_Posts SET CategoryId = 0 WHERE id = @p0", AddPost(b.Blog, b.Cat, "No category", Date.Now.AddHours(-1)))
         BlogChanged()
         Dim body = PageWith($"|newsblog;flow={b.Blog};posts=1|")
         Assert.Contains(">New one</a></h2>", body)
         Assert.DoesNotContain("Old one", body)
+        ' the blog's page without a text in the posts' language gives them no link
+        Sql(SiteDb, "DELETE FROM tbl_Sites_Text WHERE Site = (SELECT ShowOnPage FROM tbl_NewsBlog_Settings WHERE id = @p0)", b.Blog)
+        BlogChanged()
+        Assert.Contains(">New one</a></h2>", PageWith($"|newsblog;flow={b.Blog};posts=1|"))
     End Sub
 
     <Fact>
@@ -228,6 +242,9 @@ Public Class SiteFunctions1Tests
     <Fact>
     Public Sub Activities_ListAndCalendar()
         Dim a = AddActivity("|activity;flow={0};type=LST;table=true| |activity;flow={0};type=CAL|")
+        ' a post without a category (so without a language) is left out, not a failure
+        Sql(SiteDb, "INSERT INTO tbl_Activity_Posts (CategoryId, ActivityId, DateStart, DateStop, Title, Active) SELECT 0, ActivityId, DateStart, DateStop, 'No category', true FROM tbl_Activity_Posts WHERE id = @p0", a.Post)
+        Changed("DataTypes.SiteFunctions.Activity.Post")
         Dim body = Request(a.Url).Body
         Dim link = $"<a href=""{a.Url.Replace(".htm", "")}/Concert-aid{a.Post}.htm"">Concert</a>"
         Assert.Contains(link & "</td><td>Concerts</td></tr>", body)

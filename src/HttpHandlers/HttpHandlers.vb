@@ -91,7 +91,7 @@ Namespace HttpHandlers
             Dim tFilter As New QuasaDex.DataTypes.SiteFunctions.NewsBlog.NewsBlogPost
             ' Only posts in the page's language that are active, not hidden, inside their
             ' start/stop window and in this blog are listed.
-            For Each tPost In tFilter.Posts.FindAll(Function(n) n.Category.Language = tPageText.Language And
+            For Each tPost In tFilter.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = tPageText.Language) And
                                                         n.Active And
                                                         n.Hidden = False And
                                                         n.DateStart <= Date.Now And

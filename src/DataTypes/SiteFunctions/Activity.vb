@@ -472,8 +472,8 @@ Namespace DataTypes.SiteFunctions
             ''' Builds the post's address as the activity page's URL, then "/", then
             ''' UrlCharFix(Title &amp; "-aid" &amp; PostId). For title "Summer Fair" and PostId 42,
             ''' the text passed to UrlCharFix is "Summer Fair-aid42". Returns "" when the activity
-            ''' is missing or inactive, or when its page gives no address. A category with
-            ''' CategoryId of 1 or more must exist, because its Language is read.
+            ''' is missing or inactive, when its page gives no address, or when the post has no
+            ''' category, whose Language picks the address language.
             ''' </summary>
             Public ReadOnly Property Url(Optional IsMobile As Boolean = False) As String
                 Get
@@ -489,6 +489,7 @@ Namespace DataTypes.SiteFunctions
                     ' This sets LanguageId on a copy of the activity, not on the object held in the
                     ' shared cached list. The value set here decides which page text the next line
                     ' reads. The category's language therefore picks the address language.
+                    If Category Is Nothing Then Return ""
                     objActivity.LanguageId = Category.Language
                     returnUrl = objActivity.Url(IsMobile)
                     If returnUrl.Length = 0 Then Return ""

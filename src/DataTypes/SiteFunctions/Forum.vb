@@ -475,10 +475,9 @@ Namespace DataTypes.SiteFunctions
                         Return ""
                     Else
                         tmp = tmp.ForumList.Find(Function(n) n.ForumId = _ForumId And n.Active)
-                        ' The forum found here is the cached instance, so LanguageId is set on
-                        ' shared state. It must be set right before reading Url, because another
-                        ' caller may have left a different language on it.
-                        tmp.LanguageId = _Language
+                        ' The forum found here is the cached instance, shared by all requests, so
+                        ' the language is set on a copy of it.
+                        tmp = New Forum With {.ShowOnPage = tmp.ShowOnPage, .ShowOnPageMobile = tmp.ShowOnPageMobile, .LanguageId = _Language}
                         strUrl = tmp.Url(IsMobile)
                         If strUrl.Length = 0 Then
                             Return ""
@@ -512,9 +511,8 @@ Namespace DataTypes.SiteFunctions
                         Return ""
                     Else
                         tmp = tmp.ForumList.Find(Function(n) n.ForumId = _ForumId And n.Active)
-                        ' Same shared-instance rule as in Url: set LanguageId immediately before
-                        ' reading the forum's Url.
-                        tmp.LanguageId = _Language
+                        ' Same shared-instance rule as in Url: the language is set on a copy.
+                        tmp = New Forum With {.ShowOnPage = tmp.ShowOnPage, .ShowOnPageMobile = tmp.ShowOnPageMobile, .LanguageId = _Language}
                         url = tmp.Url(IsMobile)
                         If url.Length = 0 Then
                             Return ""
@@ -878,7 +876,7 @@ Namespace DataTypes.SiteFunctions
                     ' A reply links to its parent topic's page.
                     If _ParentId > 0 Then
                         Dim tmpP As New Post
-                        Return tmpP.Posts.Find(Function(n) n.PostId = _ParentId).Url(False)
+                        Return tmpP.Posts.Find(Function(n) n.PostId = _ParentId).Url(IsMobile)
                     Else
                         Dim strUrl As String = ""
                         Dim tmp As New Forum
@@ -886,9 +884,10 @@ Namespace DataTypes.SiteFunctions
                             Return ""
                         Else
                             tmp = tmp.ForumList.Find(Function(n) n.ForumId = _ForumId And n.Active)
-                            ' Same shared-instance rule as in Category.Url. The post's category
-                            ' must exist, since Category returns Nothing otherwise.
-                            tmp.LanguageId = Me.Category.Language
+                            ' Same shared-instance rule as in Category.Url: the language is set
+                            ' on a copy. A post without a category has no language, so no address.
+                            If Me.Category Is Nothing Then Return ""
+                            tmp = New Forum With {.ShowOnPage = tmp.ShowOnPage, .ShowOnPageMobile = tmp.ShowOnPageMobile, .Categories = tmp.Categories, .LanguageId = Me.Category.Language}
                             strUrl = tmp.Url(IsMobile)
                             If strUrl.Length = 0 Then
                                 Return ""

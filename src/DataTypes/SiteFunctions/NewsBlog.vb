@@ -193,7 +193,8 @@ Namespace DataTypes.SiteFunctions
 
         ''' <summary>
         ''' Unlike PageFind, this has no fallback. A mobile request with ShowOnPageMobile 0 returns
-        ''' an empty string, just like a page id that is not in the page list.
+        ''' an empty string, just like a page id that is not in the page list or a page with no
+        ''' text in LanguageId.
         ''' </summary>
         Public ReadOnly Property Url(Optional ByVal IsMobile As Boolean = False) As String
             Get
@@ -211,6 +212,7 @@ Namespace DataTypes.SiteFunctions
 
                 ' The address comes from the page text whose Language equals LanguageId. Category
                 ' and post URLs are built on top of this value.
+                If tPage.PageTexts.Exists(Function(n) (n.Language = _LanguageId)) = False Then Return ""
                 Return tPage.PageTexts.Find(Function(n) (n.Language = _LanguageId)).URL
             End Get
         End Property
@@ -386,9 +388,9 @@ Namespace DataTypes.SiteFunctions
                     ' empty string is returned.
                     If tNewsBlog.NewsBlogList.Exists(Function(n) (n.NewsBlogId = _NewsBlogId And n.Active = True)) = False Then Return ""
                     tNewsBlog = tNewsBlog.NewsBlogList.Find(Function(n) (n.NewsBlogId = _NewsBlogId And n.Active = True))
-                    ' List.Find returns the element itself, so this sets LanguageId on the shared
-                    ' object held in the cached list. The Url call on the next line reads it.
-                    tNewsBlog.LanguageId = _Language
+                    ' List.Find returns the element itself, shared through the cached list, so
+                    ' LanguageId is set on a copy. The Url call on the next line reads it.
+                    tNewsBlog = New DataTypes.SiteFunctions.NewsBlog With {.ShowOnPage = tNewsBlog.ShowOnPage, .ShowOnPageMobile = tNewsBlog.ShowOnPageMobile, .LanguageId = _Language}
 
                     tResult = tNewsBlog.Url(IsMobile)
                     ' An empty blog URL means no page is set for this device, so no category path
@@ -640,10 +642,10 @@ Namespace DataTypes.SiteFunctions
                     ' A post of an inactive or unknown blog has no URL.
                     If tNewsBlog.NewsBlogList.Exists(Function(n) (n.NewsBlogId = _NewsBlogId And n.Active = True)) = False Then Return ""
                     tNewsBlog = tNewsBlog.NewsBlogList.Find(Function(n) (n.NewsBlogId = _NewsBlogId And n.Active = True))
-                    ' The language for the blog page comes from the post's category. This needs a
-                    ' CategoryId that is present in the category list, because Category is
-                    ' dereferenced here.
-                    tNewsBlog.LanguageId = Category.Language
+                    ' The language for the blog page comes from the post's category, set on a copy
+                    ' as in the category's Url. A post without a category has no URL.
+                    If Category Is Nothing Then Return ""
+                    tNewsBlog = New DataTypes.SiteFunctions.NewsBlog With {.ShowOnPage = tNewsBlog.ShowOnPage, .ShowOnPageMobile = tNewsBlog.ShowOnPageMobile, .LanguageId = Category.Language}
 
                     tResult = tNewsBlog.Url(IsMobile)
                     If tResult.Length = 0 Then Return ""

@@ -137,7 +137,7 @@ Public Class Activity
                     ' Posts whose non-mobile link is empty are left out, so every row can link
                     ' somewhere. The conditions use And, not AndAlso, so each one is evaluated for
                     ' every post.
-                    PostList.AddRange((New DataTypes.SiteFunctions.Activity.Post).Posts.FindAll(Function(n As DataTypes.SiteFunctions.Activity.Post) n.ActivityId = _ActivityId And n.Category.Language = _LanguageId And n.Active = True And n.Hidden = False And n.DatePassed = False And n.UrlLink(False).Length > 0))
+                    PostList.AddRange((New DataTypes.SiteFunctions.Activity.Post).Posts.FindAll(Function(n As DataTypes.SiteFunctions.Activity.Post) n.ActivityId = _ActivityId And (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active = True And n.Hidden = False And n.DatePassed = False And n.UrlLink(False).Length > 0))
                 Else
                     xStep = 40
                     PostList.AddRange((New DataTypes.SiteFunctions.Activity.Post).Posts.FindAll(Function(n As DataTypes.SiteFunctions.Activity.Post) n.ActivityId = _ActivityId And n.CategoryId = _CategoryId And n.Active = True And n.Hidden = False And n.DatePassed = False And n.UrlLink(False).Length > 0))

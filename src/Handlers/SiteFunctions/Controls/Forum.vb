@@ -443,9 +443,9 @@ Public Class Forum
                             ShowCategory = False
                             _GlobalData.Title = Category.CategoryList.Find(Function(n) n.CategoryId = _CategoryId).Name & " - "
                         ElseIf _AlwaysShow Then
-                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And n.Category.Active = True And n.Category.Language = _LanguageId))
+                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And (n.Category IsNot Nothing AndAlso n.Category.Active = True AndAlso n.Category.Language = _LanguageId)))
                         Else
-                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And n.Category.Active = True And n.Category.Language = _LanguageId AndAlso (n.Category.AccessLevel = 0 OrElse n.Category.AccessLevel = CurAccessLevel.LoginGroup)))
+                            PostList.AddRange(Topics.Posts.FindAll(Function(n) n.ParentId = 0 And n.Active = True And n.Hidden = False And n.ForumId = _ForumId And (n.Category IsNot Nothing AndAlso n.Category.Active = True AndAlso n.Category.Language = _LanguageId) AndAlso (n.Category.AccessLevel = 0 OrElse n.Category.AccessLevel = CurAccessLevel.LoginGroup)))
                         End If
 
                         ' Any other sort setting keeps the order of the source list.

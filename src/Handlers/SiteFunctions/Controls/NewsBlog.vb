@@ -211,7 +211,7 @@ Namespace Handlers.SiteFunctions.Controls
                 ' The category branch has no language condition and matches either the single id
                 ' or any id in CategoryList.
                 If _CategoryId = 0 AndAlso CategoryList.Count = 0 Then
-                    ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
+                    ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                 Else
                     ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) (n.CategoryId = _CategoryId OrElse CategoryList.Exists(Function(y) y = n.CategoryId)) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                 End If
@@ -377,10 +377,10 @@ Namespace Handlers.SiteFunctions.Controls
                         ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) n.CategoryId = _CategoryId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                     ElseIf _PostId = 0 And _ShowYear > 0 And _ShowMonth > 0 Then
                         ErrorLine = 90
-                        ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId And n.DateStart.Year = _ShowYear And n.DateStart.Month = _ShowMonth)
+                        ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId And n.DateStart.Year = _ShowYear And n.DateStart.Month = _ShowMonth)
                     Else
                         ErrorLine = 100
-                        ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
+                        ThisPostList = NewsBlogPost.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                     End If
                     ErrorLine = 110
                     Dim PostList As New List(Of NewsBlog)
@@ -539,8 +539,8 @@ Namespace Handlers.SiteFunctions.Controls
                     LastPostsControlsSelect.Attributes.Add("class", "NewsBlogLastPostsSelect")
                     ErrorLine = 40
                     Dim Post As New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost
-                    If Post.Posts.Exists(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId) Then
-                        Post = Post.Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)(0)
+                    If Post.Posts.Exists(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId) Then
+                        Post = Post.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)(0)
                     Else
                         Return New Web.UI.Control
                     End If
@@ -556,7 +556,7 @@ Namespace Handlers.SiteFunctions.Controls
                         _ShowMonth = CurrentMonth
                     End If
                     ErrorLine = 70
-                    For Each PostItem In Post.Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
+                    For Each PostItem In Post.Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                         ErrorLine = 80
                         If LastPostsControlsSelect.Controls.Count >= PostsToShow Then Exit For
                         Dim PostControl As New Web.UI.HtmlControls.HtmlGenericControl("div")
@@ -629,7 +629,7 @@ Namespace Handlers.SiteFunctions.Controls
                     ' month.
                     ArchiveSelect.Attributes.Add("onchange", "javascript:window.location = '" & BaseUrl & "/' + this.value + '/default." & AppInfo.TopLevelExtensions.Split(","c)(0) & "';")
                     ErrorLine = 60
-                    Dim ThisPostList As List(Of DataTypes.SiteFunctions.NewsBlog.NewsBlogPost) = (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
+                    Dim ThisPostList As List(Of DataTypes.SiteFunctions.NewsBlog.NewsBlogPost) = (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                     ' Sorting newest first before grouping makes the groups, and so the dropdown,
                     ' run from the newest month down. Count is the number of posts in that month.
                     Dim ByYearMonth = From BlogPost In ThisPostList _
@@ -675,7 +675,7 @@ Namespace Handlers.SiteFunctions.Controls
                     CategoryControlsSelect.Attributes.Add("class", "NewsBlogCategorySelect")
                     ErrorLine = 40
                     ' Only this list also requires the category itself to be active.
-                    Dim ThisPostList As List(Of DataTypes.SiteFunctions.NewsBlog.NewsBlogPost) = (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) n.Category.Language = _LanguageId And n.Active And n.Category.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
+                    Dim ThisPostList As List(Of DataTypes.SiteFunctions.NewsBlog.NewsBlogPost) = (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) (n.Category IsNot Nothing AndAlso n.Category.Language = _LanguageId AndAlso n.Category.Active) And n.Active And Not n.Hidden And n.DateStart <= Now And n.DateStop >= Now And n.NewsBlogId = _NewsBlogId)
                     Dim ByCategory = From BlogPost In ThisPostList _
                                 Order By BlogPost.Category.Sort, BlogPost.Category.Name _
                                 Group By CategoryId = BlogPost.CategoryId, Name = BlogPost.Category.Name, URLlink = BlogPost.Category.URLlink(False), URLlinkMobile = BlogPost.Category.URLlinkMobile Into MyBlog = Group, Count()

@@ -252,7 +252,7 @@ Namespace Handlers.SiteFunctions.Controls
                             ' A post is listed only while now lies between DateStart and DateStop,
                             ' both inclusive. The text match runs only after the language check
                             ' passes.
-                            For Each postTemp In (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And DateTime.Compare(n.DateStart, DateTime.Now) <= 0 And DateTime.Compare(n.DateStop, DateTime.Now) >= 0 And n.Category.Language = Me._LanguageId AndAlso (Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0 Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
+                            For Each postTemp In (New DataTypes.SiteFunctions.NewsBlog.NewsBlogPost).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And DateTime.Compare(n.DateStart, DateTime.Now) <= 0 And DateTime.Compare(n.DateStop, DateTime.Now) >= 0 And (n.Category IsNot Nothing AndAlso n.Category.Language = Me._LanguageId) AndAlso (Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0 Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
                                 iErrLine = 320
                                 ' _TempId and _PageId are fields so the lambdas below read the
                                 ' current post's values. They are overwritten on each pass.
@@ -285,7 +285,7 @@ Namespace Handlers.SiteFunctions.Controls
                             Dim fa As New DataTypes.SiteFunctions.Activity
                             ' Activities use the DatePassed flag instead of a start and stop
                             ' window.
-                            For Each postTemp In (New DataTypes.SiteFunctions.Activity.Post).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And n.DatePassed = False And n.Category.Language = Me._LanguageId AndAlso (Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0 Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
+                            For Each postTemp In (New DataTypes.SiteFunctions.Activity.Post).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And n.DatePassed = False And (n.Category IsNot Nothing AndAlso n.Category.Language = Me._LanguageId) AndAlso (Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0 Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
                                 iErrLine = 420
                                 Me._TempId = postTemp.ActivityId
                                 If fa.ActivityList.Exists(Function(n) n.ActivityId = Me._TempId And n.Active = True) Then
@@ -312,7 +312,7 @@ Namespace Handlers.SiteFunctions.Controls
 
                             ' A title only counts for top-level posts (ParentId 0). Body text
                             ' counts for every post.
-                            For Each postTemp In (New DataTypes.SiteFunctions.Forum.Post).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And n.Category.Language = Me._LanguageId AndAlso ((n.ParentId = 0 AndAlso Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0) Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
+                            For Each postTemp In (New DataTypes.SiteFunctions.Forum.Post).Posts.FindAll(Function(n) n.Active = True And n.Hidden = False And (n.Category IsNot Nothing AndAlso n.Category.Language = Me._LanguageId) AndAlso ((n.ParentId = 0 AndAlso Functions3DG.Security.RemoveHTML(n.Title, True, False).ToLower.IndexOf(Me._SearchString) >= 0) Or Functions3DG.Security.RemoveHTML(n.Post, True, False).ToLower.IndexOf(Me._SearchString) >= 0))
                                 iErrLine = 520
                                 Me._TempId = postTemp.ForumId
                                 If ff.ForumList.Exists(Function(n) n.ForumId = Me._TempId And n.Active = True) Then
